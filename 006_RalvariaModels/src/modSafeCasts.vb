@@ -1,6 +1,6 @@
 Imports Ralvaria.Models.modXPEModelDataTypes
 
-Module modSafeCasts
+Public Module modSafeCasts
 
     Public Const INVALID_ID As Integer = -1
 
