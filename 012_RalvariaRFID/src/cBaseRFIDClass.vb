@@ -25,10 +25,10 @@ Public Class cBaseRFIDClass
     ''' tags are tracked.
     ''' </summary>
     Public Sub InitializeBaseClass()
+        m_cdTagsInField = New System.Collections.Concurrent.ConcurrentDictionary(Of String, RFIDTagWithCount)
         Dim tRoomEnterMq As New Thread(AddressOf RemoveTagsInFieldLoop)
         tRoomEnterMq.IsBackground = True
         tRoomEnterMq.Start()
-        m_cdTagsInField = New System.Collections.Concurrent.ConcurrentDictionary(Of String, RFIDTagWithCount)
 
     End Sub
 

@@ -555,9 +555,9 @@ Public Class cFreedomRFIDObject
                 If Not sResult.Contains("Error") Then
                     ba = modByteFunctions.HexStringToByteArray(sResult)
 
-                    If Not ba Is Nothing AndAlso ba.Length >= m_iPageSize AndAlso iPageNum >= 0 AndAlso (CLng(iPageNum) + 1) * m_iPageSize <= baEmulate.Length Then
+                    If Not ba Is Nothing AndAlso ba.Length >= m_iPageSize * 4 AndAlso iPageNum >= 0 AndAlso (CLng(iPageNum) + 4) * m_iPageSize <= baEmulate.Length Then
                         Dim iStart As Integer = iPageNum * m_iPageSize
-                        Dim iEnd As Integer = iStart + m_iPageSize - 1
+                        Dim iEnd As Integer = iStart + m_iPageSize * 4 - 1
                         Dim baIndex As Integer = 0
                         For j As Integer = iStart To iEnd
                             baEmulate(j) = ba(baIndex)
@@ -1356,7 +1356,7 @@ Public Class cFreedomRFIDObject
             Dim sBadge As String = lsBadges(i)
             sHex &= sBadge
         Next
-        Return modByteFunctions.HexToByteArray(sHex)
+        Return modByteFunctions.HexStringToByteArray(sHex)
     End Function
 
     ''' <summary>

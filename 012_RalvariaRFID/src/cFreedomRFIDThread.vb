@@ -298,7 +298,7 @@ Public Class cFreedomRFIDThread
                 If m_bDeleteActivities Or (m_iDaysBetweenPurges > 0 And iElapsedDays >= m_iDaysBetweenPurges And ((DateTime.Now.Hour >= iPurgeStartHour) And (DateTime.Now.Hour <= iPurgeEndHour))) Then
                     Dim iResult As DELETE_ACTIVITY_RESULT = oFreedom.DownloadAndDeleteAllActivities(sErr)
                     Select Case iResult
-                        Case DELETE_ACTIVITY_RESULT.FAILED_TO_DOWNLOAD_ACTIVITIES, DELETE_ACTIVITY_RESULT.FAILED_TO_DELETE_ACTIVITIES
+                        Case DELETE_ACTIVITY_RESULT.FAILED, DELETE_ACTIVITY_RESULT.ACTIVITIES_DOWNLOADED
                             RaiseRFIDMessage(Logging.LOG_TYPE.ERR, m_sIPAddress & ":" & m_iTCPPort & "-Failed to delete activities from board. " & Chr(13) & Chr(10) & sErr & vbCrLf & "A hard reset of the board may be required.")
                         Case DELETE_ACTIVITY_RESULT.ACTIVITIES_DELETED
                             m_dLastPurge = DateTime.Now
@@ -584,6 +584,7 @@ Public Class cFreedomRFIDThread
 
             Threading.Thread.Sleep(10)
         Loop
+        MyBase.Close()
     End Sub
 
 #Region "IDisposable Support"

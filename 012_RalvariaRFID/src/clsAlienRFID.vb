@@ -147,8 +147,8 @@ Public Class clsAlienRFID
                     m_bReapplySettings = False
                 End If
 
-                ' TagList is read once for this test and again below.
-                If m_bConnected AndAlso (m_Reader.TagList IsNot Nothing And m_Reader.TagList <> "") Then
+                ' TagList is read once, below; an empty list is skipped by HandleTagsReported.
+                If m_bConnected Then
 
 
 
@@ -334,6 +334,7 @@ Public Class clsAlienRFID
         Do Until m_bThreadDone OrElse Now - dtStart >= dtTimeout
             Thread.Sleep(10)
         Loop
+        MyBase.Close()
     End Sub
 
 

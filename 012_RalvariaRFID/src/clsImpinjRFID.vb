@@ -435,6 +435,7 @@ Public Class clsImpinjRFID
         Do Until m_bThreadDone OrElse Now - dtStart >= dtTimeout
             Thread.Sleep(10)
         Loop
+        MyBase.Close()
     End Sub
 
 #End Region

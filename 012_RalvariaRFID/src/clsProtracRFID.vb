@@ -39,11 +39,11 @@ Public Class clsProtracRFID
         m_bConnected = False
         m_bIsR6000 = bIsR6000
 
-        m_iConnectionType = enuConnectionType.SerialPort
+        m_iConnectionType = RFID_CONNECTION_MODE.SERIAL
         m_iComPort = iComPort
         m_iBaudRate = iBaud
 
-        m_iRFIDType = enuRFIDType.ProTrac
+        m_iRFIDType = RFID_READER_TYPES.PROTRAC
         m_iTagCollectionIntervalMS = iCollectionInterval
         m_iWaitToAlarmMS = iWaitToAlarm
 
@@ -65,8 +65,8 @@ Public Class clsProtracRFID
         m_sIPAddress = sIP
 
 
-        m_iConnectionType = enuConnectionType.IPSocket
-        m_iRFIDType = enuRFIDType.ProTrac
+        m_iConnectionType = RFID_CONNECTION_MODE.TCPIP
+        m_iRFIDType = RFID_READER_TYPES.PROTRAC
         m_iTagCollectionIntervalMS = iCollectionInterval
         m_iWaitToAlarmMS = iWaitToAlarm
 
@@ -85,6 +85,7 @@ Public Class clsProtracRFID
     ''' </summary>
     Public Overrides Sub Close()
         Dim bThreadTerminated = False
+        m_bDisconnect = True
         m_bAbortThread = True
 
         Dim dateStart As DateTime = Now
@@ -242,7 +243,7 @@ Public Class clsProtracRFID
         Dim bBuf As Byte() = ProtracCreateBasicCommand(PROTRAC_COMMAND_CODE.PING_RECEIVER, 1, Nothing)
 
         'Send Command
-        If m_iConnectionType = enuConnectionType.IPSocket Then
+        If m_iConnectionType = RFID_CONNECTION_MODE.TCPIP Then
             If m_tcpClient IsNot Nothing Then
                 If m_tcpClient.Connected Then
                     m_tcpClient.GetStream.Write(bBuf, 0, 6)
@@ -260,13 +261,13 @@ Public Class clsProtracRFID
     ''' </summary>
     Private Function IsObjectAlive() As Boolean
         Dim bRet As Boolean = False
-        If m_iConnectionType = enuConnectionType.IPSocket Then
+        If m_iConnectionType = RFID_CONNECTION_MODE.TCPIP Then
             If m_tcpClient IsNot Nothing Then
                 If m_tcpClient.Connected Then
                     bRet = True
                 End If
             End If
-        ElseIf m_iConnectionType = enuConnectionType.SerialPort Then
+        ElseIf m_iConnectionType = RFID_CONNECTION_MODE.SERIAL Then
             bRet = m_serialPort.IsOpen
         End If
 
@@ -274,7 +275,7 @@ Public Class clsProtracRFID
     End Function
 
     Private Sub ReaderConnectionCreate()
-        If m_iConnectionType = enuConnectionType.IPSocket Then
+        If m_iConnectionType = RFID_CONNECTION_MODE.TCPIP Then
             Try
                 If m_tcpClient Is Nothing Then m_tcpClient = New TcpClient
                 ' Anything that is not a dotted quad, such as a host name, is resolved through
@@ -297,7 +298,7 @@ Public Class clsProtracRFID
             Catch ex As Exception
                 Throw New Exception("Failed to create TCP object: " & ex.Message)
             End Try
-        ElseIf m_iConnectionType = enuConnectionType.SerialPort Then
+        ElseIf m_iConnectionType = RFID_CONNECTION_MODE.SERIAL Then
             Dim bBuf(6) As Byte
             Try
                 ' SerialPort throws if PortName or BaudRate is changed while the port is open.
@@ -330,7 +331,8 @@ Public Class clsProtracRFID
                         m_serialPort.Close()
                         Threading.Thread.Sleep(200)
                     Next
-
+                Else
+                    m_serialPort.Open()
                 End If
             Catch ex As Exception
                 Throw New Exception("Could not Open " & m_serialPort.PortName & " at Baudrate " & m_iBaudRate & vbCrLf & ex.Message)
@@ -349,7 +351,7 @@ Public Class clsProtracRFID
         Dim bDataAvailable As Boolean = False
         Dim lstStatus As New List(Of String)
 
-        If m_iConnectionType = enuConnectionType.IPSocket Then
+        If m_iConnectionType = RFID_CONNECTION_MODE.TCPIP Then
 
             If m_tcpClient IsNot Nothing Then
                 If m_tcpClient.Connected Then
@@ -413,7 +415,7 @@ Public Class clsProtracRFID
     ''' </summary>
     Private Sub ReaderConnectionDispose()
         Try
-            If m_iConnectionType = enuConnectionType.IPSocket Then
+            If m_iConnectionType = RFID_CONNECTION_MODE.TCPIP Then
                 If m_tcpClient IsNot Nothing Then
                     If m_tcpClient.Connected Then
                         m_tcpClient.GetStream.Close()

@@ -123,7 +123,7 @@ Public Class clsTagMasterControl
 		tmReader.UserName = sUser
 		tmReader.Password = sPass
 
-		m_iRFIDType = eReaderTypes.TagMaster
+		m_iRFIDType = RFID_READER_TYPES.TAGMASTER_XT_3
 		m_iTagCollectionIntervalMS = iMSUntilDownload
 		m_iWaitToAlarmMS = iWaitToAlarm
 		m_iID = localId
@@ -193,7 +193,7 @@ Public Class clsTagMasterControl
 						' reset to one hour after each successful connection.
 						If tsReconnectInterval < (Date.Now - tStart) Then
 							RaiseRFIDMessage(Utilities.Logging.LOG_TYPE.LOG_ERROR, "Failed to connect to Reader.  Last connection: " & tStart.ToString("dd-MM-yyyy hh:mm tt", System.Globalization.CultureInfo.InvariantCulture) + vbNewLine & sErr)
-							Select Case tsReconnectInterval.TotalSeconds
+							Select Case tsReconnectInterval.TotalHours
 								Case 1
 									tsReconnectInterval = New TimeSpan(0, 5, 0, 0)
 								Case 5
@@ -201,7 +201,7 @@ Public Class clsTagMasterControl
 								Case 12
 									tsReconnectInterval = New TimeSpan(1, 0, 0, 0)
 								Case > 12
-									tsReconnectInterval = New TimeSpan(tsReconnectInterval.Minutes + 1, 0, 0, 0)
+									tsReconnectInterval = New TimeSpan(tsReconnectInterval.Days + 1, 0, 0, 0)
 							End Select
 						End If
 					End If
@@ -306,13 +306,12 @@ Public Class clsTagMasterControl
 				End If
 
 				If m_bVendGate Then
-					tmReader.VendOrLowerGate(True, sErr)
+					tmReader.VendOrLowerGate(m_bOpenGate, sErr)
 					RaiseEvent GateOpened(True)
 					' A period of -1 makes the timer fire once, after NumberOfMilliSecondsVendGate
-					' ms, to lower the gate. Holding it in a field keeps it from being
-					' garbage-collected before it fires. The gate is always opened here;
-					' m_bOpenGate only chooses the log text.
-					m_tmrThread = New System.Threading.Timer(AddressOf SendLower, Nothing, m_iNumberMilliSecondsVendGate, -1)
+					' ms, to lower an opened gate. Holding it in a field keeps it from being
+					' garbage-collected before it fires.
+					If m_bOpenGate Then m_tmrThread = New System.Threading.Timer(AddressOf SendLower, Nothing, m_iNumberMilliSecondsVendGate, -1)
 					If m_bOpenGate And bOK Then
 						RaiseRFIDMessage(Utilities.Logging.LOG_TYPE.LOG_ACTIVITY, "Gate Manually Opened")
 					ElseIf m_bOpenGate And Not bOK Then
@@ -472,11 +471,11 @@ Public Class clsTagMasterControl
 				"ing" & vbTab & "Sat. early" & vbTab & "Sat. peak" & vbTab & "Sat. evening" & vbTab &
 				"Sun. early" & vbTab & "Sun. peak" & vbTab & "Sun. evening" + vbNewLine
 			For Each dr As DataRow In dt.Rows
-				If Utilities.NullToBoolean(dr.Item("is_uhf")) Then
-					Dim sActivationDate As String = Utilities.NullToString(dr.Item("activation_date"), "")
-					Dim sExpirationDate As String = Utilities.NullToString(dr.Item("expiration_date"), "")
-					Dim sFirstName As String = UnicodeToAsciiString(Utilities.NullToString(dr.Item("first_name"), ""))
-					Dim sLastName As String = UnicodeToAsciiString(Utilities.NullToString(dr.Item("last_name"), ""))
+				If NullToBoolean(dr.Item("is_uhf")) Then
+					Dim sActivationDate As String = NullToString(dr.Item("activation_date"), "")
+					Dim sExpirationDate As String = NullToString(dr.Item("expiration_date"), "")
+					Dim sFirstName As String = UnicodeToAsciiString(NullToString(dr.Item("first_name"), ""))
+					Dim sLastName As String = UnicodeToAsciiString(NullToString(dr.Item("last_name"), ""))
 
 					sFirstName = sFirstName.Replace("'", "")
 					sLastName = sLastName.Replace("'", "")
@@ -504,7 +503,7 @@ Public Class clsTagMasterControl
 					Dim start As Boolean = Not (dr.Item("Early") Is DBNull.Value)
 					Dim stop1 As Boolean = Not (dr.Item("Peak") Is DBNull.Value)
 					Dim eve As Boolean = Not (dr.Item("Eve") Is DBNull.Value)
-					If Utilities.NullToString(dr.Item("24x7"), "") <> "" Then
+					If NullToString(dr.Item("24x7"), "") <> "" Then
 						start = True
 						stop1 = True
 						eve = True
@@ -527,7 +526,7 @@ Public Class clsTagMasterControl
 					Dim peakSun As String = IIf(eve, "1", "0")
 					Dim eveSun As String = IIf(eve, "1", "0")
 
-					Dim sCompany As String = UnicodeToAsciiString(Utilities.NullToString(dr.Item("company_name"), ""))
+					Dim sCompany As String = UnicodeToAsciiString(NullToString(dr.Item("company_name"), ""))
 					If sCompany = "" Then
 						' Empty companies become "Generic Company", the value the edit path also
 						' uses.
@@ -539,7 +538,7 @@ Public Class clsTagMasterControl
 					sLastName = LimitLength(sLastName)
 					sCompany = LimitLength(sCompany)
 
-					Dim sBadge As String = UnicodeToAsciiString(Utilities.NullToString(dr.Item("badge_no"), ""))
+					Dim sBadge As String = UnicodeToAsciiString(NullToString(dr.Item("badge_no"), ""))
 					sBadge = FormatUserBadgeToTagMaster(sBadge)
 
 					' Floor, licence plate, model and colour are fixed filler values, the same
@@ -736,7 +735,7 @@ Public Class clsTagMasterControl
 		End If
 		bMessageSaved = True
 		For Each dr As DataRow In dtBadgeReads.Rows
-			tCurrent = Utilities.NullToDate(dr.Item("timestamp"))
+			tCurrent = NullToDate(dr.Item("timestamp"))
 			' dPreviousMax is an in-memory high-water mark. A row is reported only if its
 			' timestamp is later than every row reported before, in this download or an earlier
 			' one. Rows must arrive in ascending order: with 10:00, 10:05, 10:03 the third is
@@ -885,7 +884,7 @@ Public Class clsTagMasterControl
 						'Match each user on the reader to a database entry
 						Dim bFoundBadge As Boolean = False
 						For Each badge In lsBadgeNumbersToAdd
-							If (Utilities.NullToString(badge.id, "") = Utilities.NullToString(dr.Item("serialno"), "")) Then
+							If (NullToString(badge.id, "") = NullToString(dr.Item("serialno"), "")) Then
 								bFoundBadge = True
 								Exit For
 							End If
@@ -901,19 +900,19 @@ Public Class clsTagMasterControl
 						'compare one entery for each, what does this do?  <= 10 when 10 is list size.
 						For x As Integer = dUXTable.Rows.Count - 1 To 0 Step -1
 							Dim s1 As String
-							s1 = Utilities.NullToString(dr.Item("serialno"), "")
+							s1 = NullToString(dr.Item("serialno"), "")
 
 							' Database rows with no badge number are dropped here, so they are
 							' never compared or uploaded.
-							If Utilities.NullToString(dUXTable.Rows(x).Item("badge_no"), "") = "" Then
+							If NullToString(dUXTable.Rows(x).Item("badge_no"), "") = "" Then
 								dUXTable.Rows(x).Delete()
 								dUXTable.AcceptChanges()
-							ElseIf s1 = Utilities.NullToString(dUXTable.Rows(x).Item("badge_id"), "") Then
+							ElseIf s1 = NullToString(dUXTable.Rows(x).Item("badge_id"), "") Then
 								bFound = True
-								Dim sActivationDate As String = Utilities.NullToString(dUXTable.Rows(x).Item("activation_date"), "")
-								Dim sExpirationDate As String = Utilities.NullToString(dUXTable.Rows(x).Item("expiration_date"), "")
+								Dim sActivationDate As String = NullToString(dUXTable.Rows(x).Item("activation_date"), "")
+								Dim sExpirationDate As String = NullToString(dUXTable.Rows(x).Item("expiration_date"), "")
 
-								Dim bIs24x7 As Boolean = (Utilities.NullToString(dUXTable.Rows(x).Item("24x7"), "") <> "")
+								Dim bIs24x7 As Boolean = (NullToString(dUXTable.Rows(x).Item("24x7"), "") <> "")
 
 
 								Dim TimeE As Boolean = Not (dUXTable.Rows(x).Item("Early") Is DBNull.Value)
@@ -929,9 +928,9 @@ Public Class clsTagMasterControl
 								' Only the reader's weekday columns are compared. Uploads and
 								' edits always set a band on all three days together, so the
 								' weekday columns stand for Saturday and Sunday as well.
-								Dim TimeEtm As Boolean = Utilities.NullToString(dr.Item("wkearly"), "") = "1"
-								Dim TimePtm As Boolean = Utilities.NullToString(dr.Item("wkpeak"), "") = "1"
-								Dim TimeXtm As Boolean = Utilities.NullToString(dr.Item("wkevening"), "") = "1"
+								Dim TimeEtm As Boolean = NullToString(dr.Item("wkearly"), "") = "1"
+								Dim TimePtm As Boolean = NullToString(dr.Item("wkpeak"), "") = "1"
+								Dim TimeXtm As Boolean = NullToString(dr.Item("wkevening"), "") = "1"
 
 								' Empty database dates take the same defaults as the bulk upload,
 								' 1999-12-30 and 2037-12-30, so the value compared is the one the
@@ -950,13 +949,13 @@ Public Class clsTagMasterControl
 									Dim dEnd As New Date(2037, 12, 30)
 									sExpirationDate = dEnd.Date.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 								End If
-								Dim firstName As String = UnicodeToAsciiString(Utilities.NullToString(dUXTable.Rows(x).Item("first_name"), "").Replace("'", "").Trim)
-								Dim lastName As String = UnicodeToAsciiString(Utilities.NullToString(dUXTable.Rows(x).Item("last_name"), "").Replace("'", "").Trim)
-								Dim badge As String = UnicodeToAsciiString(Utilities.NullToString(dUXTable.Rows(x).Item("badge_no"), "").Trim)
+								Dim firstName As String = UnicodeToAsciiString(NullToString(dUXTable.Rows(x).Item("first_name"), "").Replace("'", "").Trim)
+								Dim lastName As String = UnicodeToAsciiString(NullToString(dUXTable.Rows(x).Item("last_name"), "").Replace("'", "").Trim)
+								Dim badge As String = UnicodeToAsciiString(NullToString(dUXTable.Rows(x).Item("badge_no"), "").Trim)
 								badge = FormatUserBadgeToTagMaster(badge)
 
-								Dim companyName As String = UnicodeToAsciiString(Utilities.NullToString(dUXTable.Rows(x).Item("company_name"), "").Replace("'", "").Trim)
-								Dim companyNameTm As String = Utilities.NullToString(dr.Item("company"), "").Trim
+								Dim companyName As String = UnicodeToAsciiString(NullToString(dUXTable.Rows(x).Item("company_name"), "").Replace("'", "").Trim)
+								Dim companyNameTm As String = NullToString(dr.Item("company"), "").Trim
 								If companyName = "" Then
 									companyName = "Generic Company"
 								End If
@@ -978,12 +977,12 @@ Public Class clsTagMasterControl
 									dr.Item("expdate") = ""
 								End If
 
-								If ((sActivationDate <> Utilities.NullToString(dr.Item("effdate"), "")) _
-									 Or (sExpirationDate <> Utilities.NullToString(dr.Item("expdate"), "")) _
-									 Or (firstName <> Utilities.NullToString(dr.Item("fname"), "")) _
-									 Or (lastName <> Utilities.NullToString(dr.Item("lname"), "")) _
+								If ((sActivationDate <> NullToString(dr.Item("effdate"), "")) _
+									 Or (sExpirationDate <> NullToString(dr.Item("expdate"), "")) _
+									 Or (firstName <> NullToString(dr.Item("fname"), "")) _
+									 Or (lastName <> NullToString(dr.Item("lname"), "")) _
 									 Or (companyName <> companyNameTm) _
-									 Or (badge <> Utilities.NullToString(dr.Item("cardid"), "")) _
+									 Or (badge <> NullToString(dr.Item("cardid"), "")) _
 									 Or (TimeE <> TimeEtm) _
 									 Or (TimeP <> TimePtm) _
 									 Or (TimeX <> TimeXtm) _
@@ -991,28 +990,28 @@ Public Class clsTagMasterControl
 									'We want TM to be the same as what we see on sitemgr/badge interface
 									Dim sUpdate As String = ""
 									sUpdate += "Edit Required. Differing Fields (XPE : TM)" + vbNewLine
-									If (sActivationDate <> Utilities.NullToString(dr.Item("effdate"), "")) Then
+									If (sActivationDate <> NullToString(dr.Item("effdate"), "")) Then
 
-										sUpdate += "Activation Date:" & sActivationDate & ":" & Utilities.NullToString(dr.Item("effdate"), "") + vbNewLine
+										sUpdate += "Activation Date:" & sActivationDate & ":" & NullToString(dr.Item("effdate"), "") + vbNewLine
 									End If
 
-									If sExpirationDate <> Utilities.NullToString(dr.Item("expdate"), "") Then
-										sUpdate += "Expiration Date:" & sExpirationDate & ":" & Utilities.NullToString(dr.Item("expdate"), "") + vbNewLine
+									If sExpirationDate <> NullToString(dr.Item("expdate"), "") Then
+										sUpdate += "Expiration Date:" & sExpirationDate & ":" & NullToString(dr.Item("expdate"), "") + vbNewLine
 									End If
 
-									If firstName <> Utilities.NullToString(dr.Item("fname"), "") Then
-										sUpdate += "First Name:" & firstName & ":" & Utilities.NullToString(dr.Item("fname"), "") + vbNewLine
+									If firstName <> NullToString(dr.Item("fname"), "") Then
+										sUpdate += "First Name:" & firstName & ":" & NullToString(dr.Item("fname"), "") + vbNewLine
 									End If
 
-									If lastName <> Utilities.NullToString(dr.Item("lname"), "") Then
-										sUpdate += "Last Name:" & lastName & ":" & Utilities.NullToString(dr.Item("lname"), "") + vbNewLine
+									If lastName <> NullToString(dr.Item("lname"), "") Then
+										sUpdate += "Last Name:" & lastName & ":" & NullToString(dr.Item("lname"), "") + vbNewLine
 									End If
 
 									If companyName <> companyNameTm Then
 										sUpdate += "Company Name:" & companyName & ":" & companyNameTm + vbNewLine
 									End If
-									If badge <> Utilities.NullToString(dr.Item("cardid"), "") Then
-										sUpdate += "Tag No:" & badge & ":" & Utilities.NullToString(dr.Item("cardid"), "") + vbNewLine
+									If badge <> NullToString(dr.Item("cardid"), "") Then
+										sUpdate += "Tag No:" & badge & ":" & NullToString(dr.Item("cardid"), "") + vbNewLine
 									End If
 
 									If (TimeE <> TimeEtm) _
@@ -1026,9 +1025,9 @@ Public Class clsTagMasterControl
 
 									' target is the cardid the reader holds now and cardid is the
 									' new value, so an edit can also renumber the tag.
-									saParams.Add("target", Utilities.NullToString(dr.Item("cardid"), ""))
+									saParams.Add("target", NullToString(dr.Item("cardid"), ""))
 									saParams.Add("cardid", badge)  'not sure what "Target" is
-									saParams.Add("serialno", Utilities.NullToString(dr.Item("serialno"), ""))  'serialno, which is actually ID?
+									saParams.Add("serialno", NullToString(dr.Item("serialno"), ""))  'serialno, which is actually ID?
 									saParams.Add("file", "")
 
 
@@ -1036,16 +1035,16 @@ Public Class clsTagMasterControl
 
 									saParams.Add("lname", lastName)
 
-									If (sActivationDate <> Utilities.NullToString(dr.Item("effdate"), "")) Then
+									If (sActivationDate <> NullToString(dr.Item("effdate"), "")) Then
 										saParams.Add("effdate", sActivationDate)
 									Else
-										saParams.Add("effdate", Utilities.NullToString(dr.Item("effdate"), ""))
+										saParams.Add("effdate", NullToString(dr.Item("effdate"), ""))
 									End If
 
-									If (sExpirationDate <> Utilities.NullToString(dr.Item("expdate"), "")) Then
+									If (sExpirationDate <> NullToString(dr.Item("expdate"), "")) Then
 										saParams.Add("expdate", sExpirationDate)
 									Else
-										saParams.Add("expdate", Utilities.NullToString(dr.Item("expdate"), ""))
+										saParams.Add("expdate", NullToString(dr.Item("expdate"), ""))
 									End If
 
 									saParams.Add("company", companyName)
@@ -1093,7 +1092,7 @@ Public Class clsTagMasterControl
 									If sRetVal.Contains("Successfully saved") Then
 										RaiseRFIDMessage(Utilities.Logging.LOG_TYPE.LOG_ACTIVITY, "TM User Edited: " & saParams("serialno") + " - " + saParams("cardid") + vbNewLine + sUpdate)
 									ElseIf sRetVal.Length > 50 Then
-										RaiseRFIDMessage(Utilities.Logging.LOG_TYPE.LOG_ERROR, "Personel Edit Failed: Failed to edit badge: " & Utilities.NullToString(dUXTable.Rows(x).Item("badge_no"), "") & vbNewLine & "Name: " & Utilities.NullToString(dUXTable.Rows(x).Item("first_name"), "") & " " & Utilities.NullToString(dUXTable.Rows(x).Item("last_name"), "") + vbNewLine + sRetVal + vbNewLine + sErr)
+										RaiseRFIDMessage(Utilities.Logging.LOG_TYPE.LOG_ERROR, "Personel Edit Failed: Failed to edit badge: " & NullToString(dUXTable.Rows(x).Item("badge_no"), "") & vbNewLine & "Name: " & NullToString(dUXTable.Rows(x).Item("first_name"), "") & " " & NullToString(dUXTable.Rows(x).Item("last_name"), "") + vbNewLine + sRetVal + vbNewLine + sErr)
 										sErr = "Failed to edit badge: " & sErr
 									Else
 										RaiseRFIDMessage(Utilities.Logging.LOG_TYPE.LOG_ERROR, "Failed to Connect: Connection failed while attempting to update reader personel: " & sErr)
@@ -1117,7 +1116,7 @@ Public Class clsTagMasterControl
 						' Reader rows with no database match are queued for deletion by cardid.
 						' This appends to the caller's list; the control loop passes its own
 						' queue, which it clears only when this method returns True.
-						lsBadgeNumbersToDelete.Add(Utilities.NullToString(dr.Item("cardid"), ""))
+						lsBadgeNumbersToDelete.Add(NullToString(dr.Item("cardid"), ""))
 					End If
 				Next
 			End If
@@ -1285,7 +1284,7 @@ Public Class clsTagMasterControl
 		Dim saErr As String = ""
 		Dim dt = m_db.GetDataTableBySQL(sSQL, conn, trans, saErr)
 		If (Not dt Is Nothing AndAlso dt.Rows.Count > 0) Then
-			bRes = Utilities.NullToBoolean(dt.Rows(0).Item("is_uhf"))
+			bRes = NullToBoolean(dt.Rows(0).Item("is_uhf"))
 		End If
 		Return bRes
 	End Function
@@ -1367,6 +1366,7 @@ Public Class clsTagMasterControl
 			End If
 			Threading.Thread.Sleep(10)
 		End While
+		MyBase.Close()
 	End Sub
 #End Region
 End Class

@@ -84,7 +84,7 @@ Public Module modRFIDHelpers
 
                 sHexOutput = sInput.ToUpper & sExtraZeros
 
-                baOutput = HexToByteArray(sHexOutput)
+                baOutput = HexStringToByteArray(sHexOutput)
 
                 ' Rebuilds the hex text from the bytes so all modes format it the same way.
                 sHexOutput = ByteArrayToHexString(baOutput, True, -1, -1)
@@ -97,7 +97,7 @@ Public Module modRFIDHelpers
 
                 sHexOutput = sExtraZeros & sInput.ToUpper
 
-                baOutput = HexToByteArray(sHexOutput)
+                baOutput = HexStringToByteArray(sHexOutput)
 
                 sHexOutput = ByteArrayToHexString(baOutput, True, -1, -1)
             Case Else
@@ -156,6 +156,14 @@ Public Module modRFIDHelpers
     Public Enum RFID_CONNECTION_MODE
         TCPIP = 0
         SERIAL = 1
+    End Enum
+
+    ''' <summary>
+    ''' The connection values RaiseConnectionEstablished reads: 0 failed, 1 (re-)established.
+    ''' </summary>
+    Public Enum REASON_CONNECTION_TYPE
+        ONLY_TIME_NOT_CONNECTED = 0
+        ONLY_TIME_CONNECTION = 1
     End Enum
 
     ''' <summary>

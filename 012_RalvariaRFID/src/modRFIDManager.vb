@@ -592,21 +592,21 @@ Public Module modRFIDManager
                     ' For Alien and Impinj, each bucket counts reads per side. raLastEntry and
                     ' raLastExit end as the last read of each side in list order.
                     If (raFirstScan.ReaderType = RFID_READER_TYPES.ALIEN) Or (raFirstScan.ReaderType = RFID_READER_TYPES.IMPINJ) Then
-                        If (ra.lAntennaModes.Contains(ANTENNA_MODE_TYPES._ENTRY)) Then
+                        If (ra.lAntennaModes.Contains(RFID_ENTRY_MODE.MODE_ENTRY)) Then
                             listiEntryValues(iBucketIndex) += 1
                             raLastEntry = ra
-                        ElseIf (ra.lAntennaModes.Contains(ANTENNA_MODE_TYPES._EXIT)) Then
+                        ElseIf (ra.lAntennaModes.Contains(RFID_ENTRY_MODE.MODE_EXIT)) Then
                             listiExitValues(iBucketIndex) += 1
                             raLastExit = ra
                         End If
                     Else
-                        If (ra.lAntennaModes.Contains(ANTENNA_MODE_TYPES._ENTRY)) Then
+                        If (ra.lAntennaModes.Contains(RFID_ENTRY_MODE.MODE_ENTRY)) Then
                             Dim iPreviousVal As Int32 = listiEntryValues(iBucketIndex)
                             ' For other types, the bucket holds the RSSI of the last read in list
                             ' order, not the strongest.
                             listiEntryValues(iBucketIndex) = ra.RSSI
                             raLastEntry = ra
-                        ElseIf (ra.lAntennaModes.Contains(ANTENNA_MODE_TYPES._EXIT)) Then
+                        ElseIf (ra.lAntennaModes.Contains(RFID_ENTRY_MODE.MODE_EXIT)) Then
                             Dim iPreviousVal As Int32 = listiEntryValues(iBucketIndex)
                             listiExitValues(iBucketIndex) = ra.RSSI
                             raLastExit = ra
@@ -721,27 +721,27 @@ Public Module modRFIDManager
                         Dim dblpercentage As Double = dSmoothedExit / (dSmoothedEntry + dSmoothedExit)
                         If ((dblpercentage * 100) > m_iTrendProcessPercentageThreshold) Then
                             If m_bEnableTrendDebug Then
-                                sDebug &= "Min Threshold Return Exit- Tag " & raLastEntry.TagNo & " Percentage = " & Math.Round(dblpercentage, 2) & " Smooth Entry = " & Math.Round(dSmoothedEntry, 2) & " Smooth Exit = " & Math.Round(dSmoothedExit, 2)
-                                RaiseRFIDMessage(sDebug, LOG_TYPE.DEBUG, raLastEntry.TagNo)
+                                sDebug &= "Min Threshold Return Exit- Tag " & raFirstScan.TagNo & " Percentage = " & Math.Round(dblpercentage, 2) & " Smooth Entry = " & Math.Round(dSmoothedEntry, 2) & " Smooth Exit = " & Math.Round(dSmoothedExit, 2)
+                                RaiseRFIDMessage(sDebug, LOG_TYPE.DEBUG, raFirstScan.TagNo)
                             Else
-                                sDebug &= "Min Threshold Return Exit- Tag " & raLastEntry.TagNo & " Percentage = " & dblpercentage & " Smooth Entry = " & dSmoothedEntry & " Smooth Exit = " & dSmoothedExit
+                                sDebug &= "Min Threshold Return Exit- Tag " & raFirstScan.TagNo & " Percentage = " & dblpercentage & " Smooth Entry = " & dSmoothedEntry & " Smooth Exit = " & dSmoothedExit
                             End If
                             raToUse = raLastExit
                         Else
                             If m_bEnableTrendDebug Then
-                                sDebug &= "Min Threshold Return Nothing- Tag " & raLastEntry.TagNo & " Percentage = " & Math.Round(dblpercentage, 2) & " Smooth Entry = " & Math.Round(dSmoothedEntry, 2) & " Smooth Exit = " & Math.Round(dSmoothedExit, 2)
-                                RaiseRFIDMessage(sDebug, LOG_TYPE.DEBUG, raLastEntry.TagNo)
+                                sDebug &= "Min Threshold Return Nothing- Tag " & raFirstScan.TagNo & " Percentage = " & Math.Round(dblpercentage, 2) & " Smooth Entry = " & Math.Round(dSmoothedEntry, 2) & " Smooth Exit = " & Math.Round(dSmoothedExit, 2)
+                                RaiseRFIDMessage(sDebug, LOG_TYPE.DEBUG, raFirstScan.TagNo)
                             Else
-                                sDebug &= "Min Threshold Return Nothing- Tag " & raLastEntry.TagNo & " Percentage = " & dblpercentage & " Smooth Entry = " & dSmoothedEntry & " Smooth Exit = " & dSmoothedExit
+                                sDebug &= "Min Threshold Return Nothing- Tag " & raFirstScan.TagNo & " Percentage = " & dblpercentage & " Smooth Entry = " & dSmoothedEntry & " Smooth Exit = " & dSmoothedExit
                             End If
                             raToUse = Nothing
                         End If
                     Else
                         If m_bEnableTrendDebug Then
-                            sDebug &= "Return Exit- Tag " & raLastEntry.TagNo & " Smooth Entry = " & Math.Round(dSmoothedEntry, 2) & " Smooth Exit = " & Math.Round(dSmoothedExit, 2)
-                            RaiseRFIDMessage(sDebug, LOG_TYPE.DEBUG, raLastEntry.TagNo)
+                            sDebug &= "Return Exit- Tag " & raFirstScan.TagNo & " Smooth Entry = " & Math.Round(dSmoothedEntry, 2) & " Smooth Exit = " & Math.Round(dSmoothedExit, 2)
+                            RaiseRFIDMessage(sDebug, LOG_TYPE.DEBUG, raFirstScan.TagNo)
                         Else
-                            sDebug &= "Return Exit- Tag " & raLastEntry.TagNo & " Smooth Entry = " & dSmoothedEntry & " Smooth Exit = " & dSmoothedExit
+                            sDebug &= "Return Exit- Tag " & raFirstScan.TagNo & " Smooth Entry = " & dSmoothedEntry & " Smooth Exit = " & dSmoothedExit
                         End If
                         raToUse = raLastExit
                     End If
@@ -804,7 +804,7 @@ Public Module modRFIDManager
 
                 Dim iLastEntrySequenceSeen As Int32 = -1
                 Dim iLastExitSequenceSeen As Int32 = -1
-                If (raLastScan.lAntennaModes.Contains(ANTENNA_MODE_TYPES._ENTRY)) Then
+                If (raLastScan.lAntennaModes.Contains(RFID_ENTRY_MODE.MODE_ENTRY)) Then
                     iLastEntrySequenceSeen = raLastScan.TagSequence
                 Else
                     iLastExitSequenceSeen = raLastScan.TagSequence
@@ -821,7 +821,7 @@ Public Module modRFIDManager
 
                     'make sure the current tag is after the first time stamp
                     If ra.TimeStamp > dFirstTimeStamp Then
-                        If ra.lAntennaModes.Contains(ANTENNA_MODE_TYPES._ENTRY) Then
+                        If ra.lAntennaModes.Contains(RFID_ENTRY_MODE.MODE_ENTRY) Then
                             ' dFirstEntryTagTime starts at DateTime.MinValue, so the first entry
                             ' read always passes. It ends up holding the newest entry read time,
                             ' and iLastEntrySequenceSeen holds that read's sequence.
@@ -873,7 +873,7 @@ Public Module modRFIDManager
                                 ' the window and leaves raLastEntry as Nothing.
                                 RaiseRFIDMessage("Trend processing cannot support RSSI or NONE FILTER MODE", LOG_TYPE.ALARM)
                             End If
-                        ElseIf ra.lAntennaModes.Contains(ANTENNA_MODE_TYPES._EXIT) Then
+                        ElseIf ra.lAntennaModes.Contains(RFID_ENTRY_MODE.MODE_EXIT) Then
                             If ra.TimeStamp > dFirstExitTagTime Then
                                 iLastExitSequenceSeen = ra.TagSequence
                                 dFirstExitTagTime = ra.TimeStamp
@@ -966,7 +966,7 @@ Public Module modRFIDManager
                 ' Walks forward from the slot after the newest sequence, wrapping, to the first
                 ' slot with a read on either side. That slot is the oldest of the cycle ending at
                 ' the newest scan. Example: newest 10 checks 11 to 255, then 0 to 10. If no slot
-                ' holds a read, iFirstSequence stays -1.
+                ' holds a read, there is nothing to evaluate.
                 Dim iFilteredEntryStartSequence As Int32 = 0
                 Do
                     Dim iindex As Int32 = iFilteredEntryStartSequence + iLastEntrySequence + 1
@@ -978,6 +978,7 @@ Public Module modRFIDManager
                     iFilteredEntryStartSequence += 1
 
                 Loop While iFilteredEntryStartSequence < 256
+                If iFirstSequence = -1 Then Return Nothing
 
                 Dim raToUse As RecentActivity = Nothing
 
@@ -992,7 +993,7 @@ Public Module modRFIDManager
                 End Select
 
                 If Not debuginfo Is Nothing Then
-                    If raToUse.lAntennaModes.Contains(ANTENNA_MODE_TYPES._ENTRY) Then
+                    If raToUse.lAntennaModes.Contains(RFID_ENTRY_MODE.MODE_ENTRY) Then
                         debuginfo.bEntry = True
                     Else
                         debuginfo.bEntry = False
@@ -1534,7 +1535,7 @@ Public Module modRFIDManager
                 ' In a wrapped range, the part from iFirstSequence up to 255 and the part from 0
                 ' onward are tested separately against the newest sequences.
                 If (iindex >= iFirstSequence) Then
-                    If ((iLastEntrySequence > iFirstSequence) And (iLastEntrySequence <= iindex)) Or ((iLastExitSequence > iFirstSequence) And (iLastEntrySequence <= iindex)) Then
+                    If ((iLastEntrySequence > iFirstSequence) And (iLastEntrySequence <= iindex)) Or ((iLastExitSequence > iFirstSequence) And (iLastExitSequence <= iindex)) Then
                         bAllowed = False
                     End If
                 ElseIf (iindex <= iLastSequenceToProcess) AndAlso ((iLastEntrySequence <= iindex) Or (iLastExitSequence <= iindex)) Then
@@ -2217,7 +2218,7 @@ Public Module modRFIDManager
                             ProtracRFIDReader.ConnectionType = ReaderInfo.iConnectionType
                             ProtracRFIDReader.BaudRate = ReaderInfo.iBaudRate
                             ' ComPort and IsR6000 are taken only for serial connections.
-                            If ProtracRFIDReader.ConnectionType = RFID_CONNECTION_TYPE.SERIAL Then
+                            If ProtracRFIDReader.ConnectionType = RFID_CONNECTION_MODE.SERIAL Then
                                 ProtracRFIDReader.ComPort = ReaderInfo.iComPort
                                 ProtracRFIDReader.IsR6000 = ReaderInfo.bIsR6000
                             End If
@@ -2294,7 +2295,7 @@ Public Module modRFIDManager
 
                         If (ReaderInfo.iTypeId = RFID_READER_TYPES.PROTRAC) Then
 
-                            If ReaderInfo.iConnectionType = RFID_CONNECTION_TYPE.SERIAL Then
+                            If ReaderInfo.iConnectionType = RFID_CONNECTION_MODE.SERIAL Then
                                 Dim rdr As cBaseRFIDClass = New clsProtracRFID(ReaderInfo.iComPort, ReaderInfo.iBaudRate, ReaderInfo.iRFIDReaderID, False, ReaderInfo.iTagCollectionInterval, ReaderInfo.iWaitToSendAlarmMS, ReaderInfo.bIsR6000)
 
                                 lstreaders(ReaderInfo.iRFIDReaderID) = rdr
@@ -2305,7 +2306,7 @@ Public Module modRFIDManager
                                 lReturn.Add(rdr)
                             End If
 
-                        ElseIf ReaderInfo.iTypeId = RFID_READER_TYPES.TAGMASTER Then
+                        ElseIf ReaderInfo.iTypeId = RFID_READER_TYPES.TAGMASTER_XT_3 Then
 
                             Dim rdr As cBaseRFIDClass = New clsTagMasterControl(ReaderInfo.sIPAddress, ReaderInfo.sUsername, ReaderInfo.sPassword, ReaderInfo.iRFIDReaderID, ReaderInfo.iTagCollectionInterval, ReaderInfo.bOnlyKnownTags, ReaderInfo.iSecondsUntilUpdatePersonel, ReaderInfo.iWaitToSendAlarmMS, m_db)
                             lstreaders(ReaderInfo.iRFIDReaderID) = rdr
@@ -2318,7 +2319,7 @@ Public Module modRFIDManager
                             lReturn.Add(rdr)
 
                         ElseIf ReaderInfo.iTypeId = RFID_READER_TYPES.ALIEN Then
-                            If (ReaderInfo.iConnectionType = RFID_CONNECTION_TYPE.TCPIP) Then
+                            If (ReaderInfo.iConnectionType = RFID_CONNECTION_MODE.TCPIP) Then
                                 Dim rdr As cBaseRFIDClass = New clsAlienRFID(ReaderInfo.sIPAddress, ReaderInfo.iTCPPort, ReaderInfo.sReaderName, ReaderInfo.iRFIDReaderID, ReaderInfo.sUsername, ReaderInfo.sPassword, ConvertXPEAntennaInfoToGeneric(ReaderInfo.lAntennaInfo), ReaderInfo.bSingleTagMode, ReaderInfo.iTagCollectionInterval, ReaderInfo.iWaitToSendAlarmMS)
                                 lstreaders(ReaderInfo.iRFIDReaderID) = rdr
                                 lReturn.Add(rdr)

@@ -1,9 +1,4 @@
-Public Module modSharedRFIDEnums
-
-    Public Enum ERROR_STATES
-        ACTIVE
-        READER_DISCONNECTED
-    End Enum
+Partial Public Module modSharedRFIDEnums
 
 
     Public Enum RFID_FILTER_MODE

@@ -1,4 +1,4 @@
-Public Module modSharedRFIDEnums
+Partial Public Module modSharedRFIDEnums
     ''' <summary>
     ''' NONE is 0, so an unset ErrorState field reads as NONE.
     ''' </summary>
@@ -7,5 +7,7 @@ Public Module modSharedRFIDEnums
         SHORT_NETWORK_OUTAGE
         LONG_NETWORK_OUTAGE
         CANT_FIND_FAMILIAR
+        ACTIVE
+        READER_DISCONNECTED
     End Enum
 End Module
