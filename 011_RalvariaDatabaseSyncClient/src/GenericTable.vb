@@ -47,7 +47,7 @@ Public MustInherit Class GenericTable
     ''' </summary>
     Public Function BuildCreateTableStatement(iConnType As DB_TYPES) As String
         Dim sRet As String = String.Format("CREATE TABLE {0} (", getTableName())
-        If iConnType = DB_TYPES.SqlCe Then
+        If iConnType = DB_TYPES.SqlCe OrElse iConnType = DB_TYPES.SQLSERVER Then
             ' Public instance fields include inherited ones, so id and deleted_at are found here
             ' too.
             Dim t As Type = Me.GetType(), fields() As System.Reflection.FieldInfo = t.GetFields(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public)
@@ -69,9 +69,9 @@ Public MustInherit Class GenericTable
                     ' A marker that is not listed here adds no column.
                     Select Case sAttName
                         Case "DBTypeBoolean"
-                            Dim sDefault As String = GetAttValue(customAttribute, "iDefault")
+                            Dim sDefault As String = GetAttValue(customAttribute, "bDefault")
                             If Not String.IsNullOrEmpty(sDefault) Then
-                                sDefault = " NOT NULL DEFAULT " & sDefault 'True/false
+                                sDefault = " NOT NULL DEFAULT " & If(CBool(sDefault), "1", "0") 'True/false
                             End If
                             ' Names are bracketed so that words such as timestamp, value or status
                             ' are read as column names.
@@ -120,7 +120,7 @@ Public MustInherit Class GenericTable
                     Dim sAttName As String = customAttribute.Constructor.DeclaringType.Name
                     Select Case sAttName
                         Case "DBTypeBoolean"
-                            Dim sDefault As String = GetAttValue(customAttribute, "iDefault")
+                            Dim sDefault As String = GetAttValue(customAttribute, "bDefault")
                             If Not String.IsNullOrEmpty(sDefault) Then
                                 sDefault = " NOT NULL DEFAULT " & sDefault 'True/false
                             End If

@@ -154,7 +154,7 @@ Public MustInherit Class cSyncDB
     ''' If the settings query returns Nothing, the database is treated as new: all enabled tables
     ''' are created and stamped. Otherwise a missing db_version row counts as version 0.
     ''' </summary>
-    Private Function CreateDatabaseTablesAndMigrate(sErr As String) As Boolean
+    Private Function CreateDatabaseTablesAndMigrate(ByRef sErr As String) As Boolean
         Dim bResult As Boolean
         Dim iDBVersion As Int32 = -1
         Dim bDBVersionExists As Boolean = False
@@ -247,9 +247,9 @@ Public MustInherit Class cSyncDB
         ' version and repeats its steps next time, so migration steps must tolerate being re-run.
         If bResult Then
             If bDBVersionExists Then
-                bResult = (m_db.ExecuteNonQuery("UPDATE settings SET value = " & GetMigrationVersion() & " WHERE name='db_version'", sErr, Nothing, Nothing) <> 0)
+                bResult = (m_db.ExecuteNonQuery("UPDATE settings SET value = " & GetMigrationVersion() & " WHERE name='db_version'", sErr, Nothing, Nothing) > 0)
             Else
-                bResult = (m_db.ExecuteNonQuery("INSERT INTO settings(name, value) values('db_version', " & GetMigrationVersion() & ")", sErr, Nothing, Nothing) <> 0)
+                bResult = (m_db.ExecuteNonQuery("INSERT INTO settings(name, value) values('db_version', " & GetMigrationVersion() & ")", sErr, Nothing, Nothing) > 0)
             End If
         End If
 

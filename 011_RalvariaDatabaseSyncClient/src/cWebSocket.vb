@@ -61,7 +61,7 @@ Public Class cWebSocket
 
         ' The constructor never starts the thread itself. The first tick, 2 s later, sees the link
         ' as not connected and starts it.
-        m_tWatchdogCheckerTimer = New Threading.Timer(AddressOf CheckToRestartReaderStream, Nothing, 2000, 5000)
+        m_tWatchdogCheckerTimer = New Threading.Timer(New Threading.TimerCallback(AddressOf CheckToRestartReaderStream), Nothing, 2000, 5000)
     End Sub
 
     Private Sub CheckToRestartReaderStream()

@@ -1,7 +1,8 @@
 Imports Ralvaria.Utilities
 Imports System.IO
 
-Module modGlobaXPElINI
+Namespace Utilities
+Public Module modGlobaXPElINI
     Public Const GLOBAL_INI_FILENAME As String = "default_settings.ini"
 
     ''' <summary>
@@ -37,15 +38,12 @@ Module modGlobaXPElINI
         Return bReturn
     End Function
 
-    Public Function LoadGlobalINIValuesIntoHT(ByRef sErr As String) As Hashtable
+    Public Function LoadGlobalINIValuesIntoHT(sINIPath As String, ByRef sErr As String) As Hashtable
         Dim ht_ini As Hashtable = Nothing
         Dim line() As String
         Dim line0 As String
 
-        Dim sINIPath As String = ""
         Dim comma_pos As Integer
-
-        sINIPath = "C:\ProgramData\Ralvaria\XPressEntry\default_settings.ini"
 
         Try
             If File.Exists(sINIPath) Then
@@ -90,3 +88,4 @@ Module modGlobaXPElINI
     End Function
 
 End Module
+End Namespace
