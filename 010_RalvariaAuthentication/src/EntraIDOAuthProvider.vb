@@ -75,7 +75,7 @@ Public Class EntraIDOAuthProvider
             Dim validationParameters As New TokenValidationParameters() With {
                 .ValidateIssuer = True,
                 .ValidIssuers = New List(Of String) From {
-                    $"https://login.microsoftonline.com/{tenantId}/v2.0",
+                    $"{LoginBaseUrl}/{tenantId}/v2.0",
                     $"https://sts.windows.net/{tenantId}/"
                 },
                 .ValidateAudience = True,
@@ -147,7 +147,7 @@ Public Class EntraIDOAuthProvider
             End If
 
             ' Use transitiveMemberOf endpoint to get all groups including nested memberships
-            Dim graphUrl = $"https://graph.microsoft.com/v1.0/users/{userId}/transitiveMemberOf"
+            Dim graphUrl = $"{GraphBaseUrl}/v1.0/users/{userId}/transitiveMemberOf"
 
             ' _httpClient is shared, so its default headers are cleared first so that only
             ' this bearer token is sent.
@@ -258,7 +258,7 @@ Public Class EntraIDOAuthProvider
                         New JProperty("requests", batchRequests)
                     )
 
-                    Dim batchUrl = "https://graph.microsoft.com/v1.0/$batch"
+                    Dim batchUrl = GraphBaseUrl & "/v1.0/$batch"
                     Dim batchContent As New StringContent(batchPayload.ToString(), Text.Encoding.UTF8, "application/json")
 
                     Dim batchResponse = Await _httpClient.PostAsync(batchUrl, batchContent)
@@ -299,7 +299,7 @@ Public Class EntraIDOAuthProvider
             End If
 
             ' Otherwise, fetch all groups with optional filter
-            Dim graphUrl = "https://graph.microsoft.com/v1.0/groups"
+            Dim graphUrl = GraphBaseUrl & "/v1.0/groups"
 
             ' Add filter if search term is provided
             If Not String.IsNullOrEmpty(searchFilter) Then
@@ -370,7 +370,7 @@ Public Class EntraIDOAuthProvider
             ' to callers only as Nothing.
             Dim sErr As String = ""
             ' Use client credentials flow to get an application token for Microsoft Graph
-            Dim tokenUrl As String = $"https://login.microsoftonline.com/{ExtractTenantId(_config.discovery_url, sErr)}/oauth2/v2.0/token"
+            Dim tokenUrl As String = $"{LoginBaseUrl}/{ExtractTenantId(_config.discovery_url, sErr)}/oauth2/v2.0/token"
 
             Dim tokenParams As New Dictionary(Of String, String) From {
                 {"grant_type", "client_credentials"},

@@ -62,7 +62,7 @@ Public Class InternalJwtTokenService
             ' the settings read for clock skew, the service stays uninitialized and Initialize can
             ' be called again.
             _initialized = True
-            m_writeLogDelegate.Invoke($"Internal JWT Token Service initialized with certificate: {certificate.Subject}", LOG_TYPE.INFO, LOG_SOURCE.ENGINE_MAIN)
+            m_writeLogDelegate?.Invoke($"Internal JWT Token Service initialized with certificate: {certificate.Subject}", LOG_TYPE.INFO, LOG_SOURCE.ENGINE_MAIN)
         End SyncLock
     End Sub
 
@@ -145,7 +145,7 @@ Public Class InternalJwtTokenService
 
             Return tokenString
         Catch ex As Exception
-            m_writeLogDelegate.Invoke($"Error generating JWT token: {GetExceptionText(ex, 25)}", LOG_TYPE.ERR, LOG_SOURCE.ENGINE_MAIN)
+            m_writeLogDelegate?.Invoke($"Error generating JWT token: {GetExceptionText(ex, 25)}", LOG_TYPE.ERR, LOG_SOURCE.ENGINE_MAIN)
             ' Rethrow after logging keeps the original exception and stack for the caller.
             Throw
         End Try
@@ -192,7 +192,7 @@ Public Class InternalJwtTokenService
 
             Return tokenString
         Catch ex As Exception
-            m_writeLogDelegate.Invoke($"Error generating refresh token: {GetExceptionText(ex, 25)}", LOG_TYPE.ERR, LOG_SOURCE.ENGINE_MAIN)
+            m_writeLogDelegate?.Invoke($"Error generating refresh token: {GetExceptionText(ex, 25)}", LOG_TYPE.ERR, LOG_SOURCE.ENGINE_MAIN)
             Throw
         End Try
     End Function
@@ -432,19 +432,19 @@ Public Class InternalJwtTokenService
 
     ' Get the access token expiration time in minutes from settings (private)
     Private Shared Function GetAccessTokenExpirationMinutes() As Integer
-        Return NullToInteger(cSettingsHelper.GetOrInsertSetting(m_db, "access_token_expiration_minutes", CStr(60), "", Nothing, Nothing), -1)
+        Return NullToInteger(cSettingsHelper.GetOrInsertSetting(m_db, "access_token_expiration_minutes", CStr(60), "", Nothing, Nothing), 60)
     End Function
 
     ' Get the refresh token expiration time in minutes from settings (private)
     Private Shared Function GetRefreshTokenExpirationMinutes() As Integer
-        Return NullToInteger(cSettingsHelper.GetOrInsertSetting(m_db, "refresh_token_expiration_minutes", CStr(1440), "", Nothing, Nothing), -1) ' 24 hours = 1440 minutes
+        Return NullToInteger(cSettingsHelper.GetOrInsertSetting(m_db, "refresh_token_expiration_minutes", CStr(1440), "", Nothing, Nothing), 1440) ' 24 hours = 1440 minutes
     End Function
 
     ' Get the clock skew allowance from settings
     Private Shared Function GetClockSkewMinutes() As Integer
         ' Read only once, inside Initialize, when the validation parameters are built. A changed
         ' clock_skew_minutes setting has no effect until the process starts again.
-        Return NullToInteger(cSettingsHelper.GetOrInsertSetting(m_db, "clock_skew_minutes", CStr(5), "", Nothing, Nothing), -1)
+        Return NullToInteger(cSettingsHelper.GetOrInsertSetting(m_db, "clock_skew_minutes", CStr(5), "", Nothing, Nothing), 5)
     End Function
 
     ' Convert DateTime to Unix epoch seconds

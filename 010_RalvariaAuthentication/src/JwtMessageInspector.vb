@@ -29,7 +29,7 @@ Public Class JwtMessageInspector
                 Return Nothing
             End If
 
-            Dim header = MessageHeader.CreateHeader("Authorization", "http://issuer.example/jwt", $"Bearer {token}")
+            Dim header = MessageHeader.CreateHeader("Authorization", "http://ralvaria.com/jwt", $"Bearer {token}")
             request.Headers.Add(header)
 
             ' Also add as HTTP header for REST calls

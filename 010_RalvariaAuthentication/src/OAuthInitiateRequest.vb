@@ -26,6 +26,7 @@ Public Class OAuthInitiateRequest
     <DataMember> Public Property client_id As String           ' Optional client ID override
     <DataMember> Public Property client_secret As String       ' Optional
     <DataMember> Public Property refresh_token As String       ' For refresh_token grant
+    <DataMember> Public Property redirect_uri As String        ' The callback the client sent to the provider
 
 End Class
 

@@ -131,7 +131,7 @@ Public Class OAuthProviderClient
 
             Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) True
             Using apiClient = New HttpClient
-                Dim input As String = JsonConvert.SerializeObject(New With {.state = state, .provider_id = providerId, .code_verifier = codeVerifier})
+                Dim input As String = JsonConvert.SerializeObject(New With {.state = state, .provider_id = providerId, .code_verifier = codeVerifier, .redirect_uri = _backendUrl & "/callback"})
                 Dim content = New StringContent(input, Encoding.UTF8, "application/json")
                 Dim msg = Await apiClient.PostAsync(_backendUrl & "/initiate", content, cancellationToken)
                 loginResult.Success = msg.IsSuccessStatusCode

@@ -13,7 +13,7 @@ Public Class OAuthProviderInfo
     <DataMember> Public Property id As Integer
     <DataMember> Public Property name As String
     <DataMember> Public Property provider_type As Integer
-    <DataMember> Public Property authority_url As String
+    <DataMember> Public Property discovery_url As String
     <DataMember> Public Property client_id As String
     <DataMember> Public Property enabled As Boolean
 

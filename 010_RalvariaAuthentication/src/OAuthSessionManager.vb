@@ -181,4 +181,5 @@ Public Class OAuthSession
     Public Property User As String
     Public Property Email As String
     Public Property Username As String
+    Public Property RedirectUri As String
 End Class

@@ -29,7 +29,7 @@ Public Class OktaOAuthProvider
     Private Function ExtractOktaDomain(authorityUrl As String) As String
         Try
             Dim uri As New Uri(authorityUrl)
-            Return uri.Host
+            Return uri.Authority
         Catch ex As Exception
             Return authorityUrl
         End Try

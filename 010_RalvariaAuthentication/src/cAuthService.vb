@@ -50,6 +50,8 @@ Public Class cAuthService
         m_writeLogDelegate = Logger
         m_db = New cDb(g_sConn, cDb.GetDbConnNameType(g_iConnType))
         m_cert = cert
+        cLDAPService.SetDB(m_db)
+        If cert IsNot Nothing Then InternalJwtTokenService.Initialize(cert, Logger, m_db)
         Initialize()
     End Sub
 
@@ -119,7 +121,7 @@ Public Class cAuthService
             Next
             LoadOAuthProvidersFromDatabase()
             For Each provider In _jwtService.GetAllProviders()
-                m_writeLogDelegate(provider.ProviderName, LOG_TYPE.DEBUG, LOG_SOURCE.ADM_VB)
+                LogMessage(provider.ProviderName, LOG_TYPE.DEBUG, LOG_SOURCE.ADM_VB)
             Next
             LogMessage("OAuth providers reloaded successfully", LOG_TYPE.INFORMATION, LOG_SOURCE.ADM_VB)
         Catch ex As Exception
@@ -174,6 +176,7 @@ Public Class cAuthService
                 config = jwtProvider.GetConfigData
             End If
             If _sessionManager.CreateSession(request.state, config, request.code_verifier) Then
+                _sessionManager.GetSession(request.state).RedirectUri = request.redirect_uri
                 Return New LoginResult With {.Success = True, .Status = ResponseStatus.Okay}
             Else
                 Return New LoginResult With {.Success = False, .Status = ResponseStatus.Re_Authenticate,
@@ -406,7 +409,7 @@ Public Class cAuthService
         End If
     End Sub
 
-    Public Shared Function AttemptLDAPLogin(username As String, password As String, ByRef bRet As Boolean, sErr As String) As LoginResult
+    Public Shared Function AttemptLDAPLogin(username As String, password As String, ByRef bRet As Boolean, ByRef sErr As String) As LoginResult
         Dim user As New LDAPUser
         Dim config As New LDAPConfigData
         bRet = cLDAPService.Authenticate(username, password, sErr, user, config)
@@ -494,7 +497,7 @@ Public Class cAuthService
                     If Not String.IsNullOrWhiteSpace(validationResult.User) Then
                         updateMsg &= $" and OAuth user ID {validationResult.User}"
                     End If
-                    m_writeLogDelegate(updateMsg, LOG_TYPE.INFORMATION, LOG_SOURCE.ADM_VB)
+                    LogMessage(updateMsg, LOG_TYPE.INFORMATION, LOG_SOURCE.ADM_VB)
                 End If
                 Return GetXpressEntryLoginInfo(validationResult.Username, "", -1, generateToken)
             End If
@@ -613,7 +616,7 @@ Public Class cAuthService
             End If
             If existingLogin IsNot Nothing Then
                 Dim loginId As Integer = NullToInteger(existingLogin("id"), -1)
-                Dim sSql = "UPDATE logins SET ldap_config_id = @ldap_config_id, ldap_info = @ldap_info, role_id = @role_id, updated_at = CURRENT_TIMESTAMP WHERE id = @id"
+                Dim sSql = "UPDATE logins SET ldap_config_id = @ldap_config_id, ldap_info = @ldap_info, role_id = CASE WHEN @role_id > 0 THEN @role_id ELSE role_id END, updated_at = CURRENT_TIMESTAMP WHERE id = @id"
                 Dim params As New List(Of DbParameter) From {m_db.NewDbParameter("@ldap_config_id", DbType.Int32, config.Id)}
                 params.Add(m_db.NewDbParameter("@ldap_info", DbType.String, user.GUID.ToString))
                 params.Add(m_db.NewDbParameter("@role_id", DbType.Int32, If(roleId > 0, roleId, -1)))
@@ -737,12 +740,12 @@ Public Class cAuthService
     ''' </summary>
     Public Shared Function GetOAuthProviders() As OAuthProvidersResponse
         Try
-            Dim sSql As String = "SELECT id, name, provider_type, authority_url, client_id FROM oauth_providers WHERE enabled = 1 AND deleted_at IS NULL"
+            Dim sSql As String = "SELECT id, name, provider_type, discovery_url, client_id FROM oauth_providers WHERE enabled = 1 AND deleted_at IS NULL"
             Dim sErr As String = "", dt As DataTable = m_db.GetDataTableBySQL(sSql, Nothing, Nothing, sErr)
             Dim providers As New List(Of OAuthProviderInfo)
             If dt IsNot Nothing Then
                 For Each row As DataRow In dt.Rows
-                    providers.Add(New OAuthProviderInfo() With {.id = NullToInteger(row("id"), -1), .name = NullToString(row("name"), ""), .provider_type = CInt(NullToString(row("provider_type"), "")), .authority_url = NullToString(row("authority_url"), ""), .client_id = NullToString(row("client_id"), "")})
+                    providers.Add(New OAuthProviderInfo() With {.id = NullToInteger(row("id"), -1), .name = NullToString(row("name"), ""), .provider_type = NullToInteger(row("provider_type"), -1), .discovery_url = NullToString(row("discovery_url"), ""), .client_id = NullToString(row("client_id"), "")})
                 Next
             End If
             Return New OAuthProvidersResponse() With {.providers = providers}
@@ -961,7 +964,7 @@ Public Class cAuthService
                 _sessionManager.RejectSession(state, "OAuth provider not initialized")
                 Return Nothing
             End If
-            Dim redirectUri As String = BuildRedirectUri()
+            Dim redirectUri As String = If(session.RedirectUri, BuildRedirectUri())
             Dim tokenResult As LoginResult = Await jwtProvider.ExchangeCodeForTokensAsync(code, codeVerifier, redirectUri)
             If Not tokenResult.Success Then
                 _sessionManager.RejectSession(state, "Token exchange failed: " & tokenResult.ErrorMessage)
@@ -988,7 +991,6 @@ Public Class cAuthService
             Else
                 LogMessage($"No groups found for OAuth user {validationResult.Username}, no role assigned", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
             End If
-            _sessionManager.SetTokens(state, tokenResult.AccessToken, tokenResult.IdToken, tokenResult.RefreshToken, tokenResult.ExpiresIn)
             session.User = validationResult.User
             session.Email = validationResult.Email
             session.Username = validationResult.Username
@@ -996,6 +998,7 @@ Public Class cAuthService
             If placeholderResult.Success AndAlso placeholderResult.Login IsNot Nothing Then
                 session.Login = placeholderResult.Login
             End If
+            _sessionManager.SetTokens(state, tokenResult.AccessToken, tokenResult.IdToken, tokenResult.RefreshToken, tokenResult.ExpiresIn)
             Return placeholderResult
         Catch ex As Exception
             _sessionManager.RejectSession(state, "Error during token exchange: " & ex.Message)
