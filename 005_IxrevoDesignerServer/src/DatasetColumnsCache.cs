@@ -191,7 +191,7 @@ public sealed class DatasetColumnsCache
             report.UpdateParamsBeforeOpen(report.DataInfo.IndexOf(alias), true);
             db = report.DatabaseInfo[connectionIndex];
             // Thrown after binding, so the finally block still disconnects the report.
-            if (db.Driver == DriverType.Agent)
+            if (db.Driver == DriverType.HttpAgent)
                 throw new InvalidOperationException("The SQL of an Agent connection is checked by the cloud.");
 
             IDbCommand command;

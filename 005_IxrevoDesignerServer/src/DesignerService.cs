@@ -50,7 +50,7 @@ public sealed class DesignerService
     }
 
     /// <summary>Splits "ALIAS/path.rep" into the connection and the stored logical path (relative).</summary>
-    public static (string Alias, string Path) SplitName(string? reportName)
+    public static (string Category, string Path) SplitName(string? reportName)
     {
         // Backslashes become slashes and outer spaces and slashes are dropped. For example, "
         // \SALES\q1\a.rep/" becomes "SALES/q1/a.rep" and splits at the first slash into alias

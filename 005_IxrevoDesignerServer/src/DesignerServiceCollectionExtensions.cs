@@ -7,6 +7,7 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Options;
 using Ixrevo.Reporting;
+using Ixrevo.Designer.Server.Controllers;
 
 namespace Ixrevo.Designer.Server;
 

@@ -138,7 +138,7 @@ namespace Ixrevo.Designer.Server.Ai
         /// The cloud is sent maxRows, and the cap is applied again here, so an answer with extra
         /// rows is cut; with maxRows 0 or below no rows are kept.
         /// </summary>
-        public async Task<(List<string> Columns, List<List<string>> Rows)> PreviewAsync(long hubDatabaseId,
+        public async Task<(List<string> Labels, List<List<string>> Rows)> PreviewAsync(long hubDatabaseId,
             string? apiKey, string table, int maxRows, CancellationToken ct)
         {
             var result = await CallAsync("previewdata",

@@ -60,12 +60,14 @@ public sealed class AccessStore
     public bool HasUsers { get { lock (_gate) return Load().Users.Count > 0; } }
 
     public AccessUser CreateUser(string name, string? displayName, string password, bool admin,
-        IEnumerable<string>? groups, string createdBy, bool enforcePolicy = true, bool disabled = false)
+        IEnumerable<string>? groups, string createdBy, bool enforcePolicy = true, bool disabled = false,
+        bool logAccess = false, bool forceChange = false, bool encodedPassword = false, bool requireRepair = false)
     {
         name = (name ?? "").Trim();
         if (!ValidName.IsMatch(name))
             throw new ArgumentException("A user name has letters, digits and . _ @ - (up to 64).");
-        if (enforcePolicy)
+        // An encoded password is already a stored hash: kept as given, with no policy to check.
+        if (enforcePolicy && !encodedPassword)
         {
             var policyProblem = PasswordHasher.Problem(password);
             if (policyProblem != null) throw new ArgumentException(policyProblem);
@@ -80,7 +82,8 @@ public sealed class AccessStore
             {
                 Name = name,
                 DisplayName = (displayName ?? "").Trim(),
-                PasswordHash = PasswordHasher.Hash(password),
+                PasswordHash = encodedPassword ? password : PasswordHasher.Hash(password),
+                MustChangePassword = forceChange || requireRepair,
                 Admin = admin,
                 Groups = KnownGroups(config, groups),
                 Disabled = disabled,
@@ -90,6 +93,7 @@ public sealed class AccessStore
             };
             config.Users.Add(user);
             Save(config);
+            if (logAccess) _logger.LogInformation("User {User} created by {CreatedBy}", user.Name, createdBy);
             return Clone(user);
         }
     }
@@ -124,7 +128,7 @@ public sealed class AccessStore
         }
     }
 
-    public AccessUser SetPassword(string name, string password, bool enforcePolicy = true)
+    public AccessUser SetPassword(string name, string password, bool enforcePolicy = true, bool keepSessions = false)
     {
         if (enforcePolicy)
         {
@@ -137,7 +141,8 @@ public sealed class AccessStore
             var user = config.Users.FirstOrDefault(u => Same(u.Name, name))
                 ?? throw new KeyNotFoundException("Unknown user " + name + ".");
             user.PasswordHash = PasswordHasher.Hash(password);
-            user.Stamp = NewStamp(); // a new credential: old sessions no longer count
+            user.MustChangePassword = false;
+            if (!keepSessions) user.Stamp = NewStamp(); // a new credential: old sessions no longer count
             Save(config);
             return Clone(user);
         }
@@ -341,6 +346,7 @@ public sealed class AccessStore
         Groups = u.Groups.ToList(),
         Disabled = u.Disabled,
         Stamp = u.Stamp,
+        MustChangePassword = u.MustChangePassword,
         CreatedUtc = u.CreatedUtc,
         CreatedBy = u.CreatedBy,
         LastLoginUtc = u.LastLoginUtc,

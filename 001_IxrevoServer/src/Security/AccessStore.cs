@@ -22,6 +22,8 @@ public sealed class AccessUser
     public List<string> Groups { get; set; } = new();
     public bool Disabled { get; set; }
     public string Stamp { get; set; } = "";
+    /// <summary>Set for an account whose password is to be replaced at its first login.</summary>
+    public bool MustChangePassword { get; set; }
     public DateTime CreatedUtc { get; set; }
     public DateTime? LastLoginUtc { get; set; }
     public string CreatedBy { get; set; } = "";
