@@ -76,7 +76,8 @@ Namespace Utilities
                 Case Else : p = New SqlParameter()
             End Select
             p.ParameterName = sName
-            p.DbType = eType
+            ' Mono's SQLite provider stores DateTime2 as culture text that it can't read back.
+            p.DbType = If(m_eType = DB_TYPES.Sqlite AndAlso eType = DbType.DateTime2, DbType.DateTime, eType)
             p.Value = If(oValue, DBNull.Value)
             Return p
         End Function
