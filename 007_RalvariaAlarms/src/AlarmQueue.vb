@@ -17,6 +17,7 @@ Public Class AlarmQueue
     Private m_alarmQueue As New Queue(Of AlarmActivityData)
     Private m_db As cDb = Nothing
     Private m_settings As XPressEntry.cSettingsVariables = Nothing
+    Private m_writeLogDelegate As Logging.WriteLogDelegate = AddressOf Logging.DatabaseLogger.AddToDatabaseLog
 
     Private ds_ServerLogInsert As DbCommand = Nothing
     Private ds_AlarmMusterInsert As DbCommand = Nothing
@@ -45,11 +46,12 @@ Public Class AlarmQueue
         Return True
     End Function
 
-    Public Function AddNewAlarm(ByVal sDescription As String, ByVal sSource As String, ByVal iSourceType As modAlarms.ALARM_SOURCE_TYPE) As Boolean
+    Public Function AddNewAlarm(ByVal sDescription As String, ByVal sSource As String, ByVal iSourceType As modAlarms.ALARM_SOURCE_TYPE, Optional ByVal iUserId As Integer = -1) As Boolean
         Dim al As New AlarmActivityData
         al.source = sSource
         al.source_type = iSourceType
         al.description = sDescription
+        al.user_id = iUserId
         al.timestamp = cDb.UtcNowForDBInsert()
         m_alarmQueue.Enqueue(al)
         ProcessNextAlarmQueueIfPossible()

@@ -383,7 +383,7 @@ Public Class cAlarmNotificationsProcessor
                 ' retry_count and come back on a later pass. The cache lives only in memory,
                 ' so after a restart every destination passes at once.
                 If Not GetLastSent(audRecord.destination, dtLastSend) OrElse DateTime.UtcNow >= dtLastSend.AddMinutes(m_settings.INotificationRecipientDelay) Then
-                    Dim sRecipient As String = modGeneral.NullToString(drRow("destination"), "")
+                    Dim sRecipient As String = NullToString(drRow("destination"), "")
                     If Not String.IsNullOrEmpty(sRecipient) Then
                         ' The email bit is tested first, so a row with both bits goes only as
                         ' email. Rows with neither bit land in no list and stay pending.
@@ -707,7 +707,7 @@ Public Class cAlarmNotificationsProcessor
 
         For Each drRow As DataRow In sTableNames.Rows
             Dim lstTempDestinations As List(Of String) = Nothing
-            Dim sTableName As String = modGeneral.NullToString(drRow("table_name"), "")
+            Dim sTableName As String = NullToString(drRow("table_name"), "")
             lstTempDestinations = GetDestinationsForSourceNotification(sTableName, source, notificationType, conn)
             For Each sDestination As String In lstTempDestinations
                 ' Removes destinations reached through more than one table, so a user in both
@@ -728,7 +728,7 @@ Public Class cAlarmNotificationsProcessor
         If dt IsNot Nothing Then
             For Each dr As DataRow In dt.Rows
                 Dim sDestination As String
-                sDestination = modGeneral.NullToString(dr("destination"), "")
+                sDestination = NullToString(dr("destination"), "")
                 ' Blank destinations, the COALESCE fallback of '', are dropped.
                 If Not String.IsNullOrWhiteSpace(sDestination) Then
                     lstDestinations.Add(sDestination)

@@ -24,8 +24,8 @@ Public Class cTwilio
         m_db = db
         m_settings = settings
         ' Init sets the process-wide Twilio client credentials that every later MessageResource
-        ' call uses, so the settings must already hold the account before construction.
-        Twilio.TwilioClient.Init(m_settings.STwilioAccountId, m_settings.STwilioAuthentication)
+        ' call uses; without an account (email alone) it is left to the first send.
+        If Not String.IsNullOrEmpty(m_settings.STwilioAccountId) Then Twilio.TwilioClient.Init(m_settings.STwilioAccountId, m_settings.STwilioAuthentication)
     End Sub
 
     ''' <summary>
@@ -39,6 +39,7 @@ Public Class cTwilio
                 bSuccess = modTwilio.TryFormatPhoneForDbInsert(sPhone, sErr)
                 If Not bSuccess Then
                     sErr = "Phone number has invalid format"
+                    Return False
                 End If
 
                 ' A body over 1600 characters is cut to its first 1550. A body of 1600 or fewer is
@@ -49,7 +50,7 @@ Public Class cTwilio
 
                 Dim twMsg As MessageResource = Twilio.Rest.Api.V2010.Account.MessageResource.Create(
                     New Twilio.Types.PhoneNumber(sPhone),
-                    from:=New Twilio.Types.PhoneNumber(m_settings.STwilioPhoneNumber),
+                    from:=New Twilio.Types.PhoneNumber(sTwilioPhone),
                     body:=sMessage
                 )
                 ' Only Failed and Undelivered count as failure, so a message still queued or
@@ -235,12 +236,7 @@ Public Class cTwilio
                     m_Lastdt = DateTime.UtcNow.Date.AddDays(-1)
                 End If
                 lst.AddRange(DownloadTwilioMessages(m_settings.STwilioAccountId, m_settings.STwilioAuthentication, m_settings.STwilioPhoneNumber, errMsg, m_Lastdt))
-
-                If lst.Count > 0 Then
-                    ' The next run asks only for messages sent after the newest DateSent seen. A
-                    ' message with no DateSent counts as DateTime.MinValue here.
-                    m_Lastdt = lst.Max(Function(m) m.DateSent.GetValueOrDefault()).ToUniversalTime
-                End If
+                Dim bAllStored As Boolean = True
 
                 Dim dbcon As Data.Common.DbConnection = Nothing
                 Dim trans As Data.Common.DbTransaction = Nothing
@@ -271,7 +267,7 @@ Public Class cTwilio
                         Dim sSQL = "SELECT COUNT(id) FROM twilio_messages_recieved WHERE Sid = @Sid"
                         ' Sid is the duplicate key. A stored message returned again by the date
                         ' window is neither inserted nor passed to the handler.
-                        If m_db.ExecuteScalarQuery(sSQL, params, "", dbcon, trans, errMsg) <= 0 Then
+                        If CInt(m_db.ExecuteScalarQuery(sSQL, params, "", dbcon, trans, errMsg)) <= 0 Then
                             Dim lstFields As New List(Of String)
                             Dim vals As New List(Of Object)
                             lstFields.Add("Sid")
@@ -306,6 +302,8 @@ Public Class cTwilio
                             If m_db.InsertRecord(lstFields, vals, "twilio_messages_recieved", nRecordCount, dbcon, trans, errMsg, False, -1) Then
                                 nAddedCount += nRecordCount
                                 NewRecieved.Add(sms)
+                            Else
+                                bAllStored = False
                             End If
                         End If
                     Next
@@ -313,6 +311,12 @@ Public Class cTwilio
                     ' transaction is disposed without committing.
                     If nAddedCount > 0 Then
                         trans.Commit()
+                    End If
+                    If bAllStored AndAlso lst.Count > 0 Then
+                        ' The next run asks only for messages sent after the newest DateSent seen,
+                        ' once every message is stored. A message with no DateSent counts as
+                        ' DateTime.MinValue here.
+                        m_Lastdt = lst.Max(Function(m) m.DateSent.GetValueOrDefault()).ToUniversalTime
                     End If
                 Catch ex As Exception
                     errMsg = ex.Message

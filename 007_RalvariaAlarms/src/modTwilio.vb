@@ -79,7 +79,7 @@ Public Module modTwilio
             If bRes Then
                 ' Example: "(555) 123-4567" strips to "5551234567" and gets "1" to reach 11
                 ' characters. The "+" is then added, giving "+15551234567".
-                If nLenGoal > sPhone.Length Then
+                If bStartsWithOne AndAlso nLenGoal > sPhone.Length Then
                     sPhone = "1" & sPhone
                 End If
                 If bStartsWithOne Then
