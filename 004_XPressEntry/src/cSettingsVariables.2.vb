@@ -17,6 +17,10 @@ Partial Class cSettingsVariables
     Public Sub New()
         m_htAllChangedSettings = New Collections.Hashtable
     End Sub
+    <System.Runtime.Serialization.OnDeserialized>
+    Private Sub OnDeserializedNewChanges(context As System.Runtime.Serialization.StreamingContext)
+        m_htAllChangedSettings = New Collections.Hashtable
+    End Sub
     ''' <summary>
     ''' Returns the live table, not a copy. Callers see later changes, and anything they add or
     ''' remove alters what gets serialized.

@@ -7,8 +7,8 @@ Imports Ralvaria.Models
 Partial Public Class cSettingsVariables
 
     ''' <summary>
-    ''' Marked NonSerialized, so binary serialization leaves this table out. On a deserialized
-    ''' instance it starts as Nothing, and anything recorded in it before serialization is gone.
+    ''' Marked NonSerialized, so binary serialization leaves this table out. A deserialized
+    ''' instance gets a new empty table (OnDeserialized), and anything recorded before is gone.
     ''' </summary>
     <NonSerialized()> _
     Private m_htAllChangedSettings As Hashtable

@@ -1,5 +1,5 @@
 Imports Ralvaria.Models
-Module modLoggedInUser
+Public Module modLoggedInUser
 
     Public Function SQL_USERS_LOGIN_FIELDS() As String
         ' Both branches of each CASE pick the same column, so a role with no client_settings row
@@ -12,7 +12,7 @@ Module modLoggedInUser
             " CASE WHEN r_settings.id IS NOT NULL THEN r_settings.enabled_muster_sites ELSE r_settings.enabled_muster_sites END as [enabled_muster_sites]," +
             " CASE WHEN r_settings.id IS NOT NULL THEN r_settings.enabled_reports ELSE r_settings.enabled_reports END as [enabled_reports]," +
             " CASE WHEN r_settings.id IS NOT NULL THEN r_settings.layout_locked ELSE r_settings.layout_locked END as [layout_locked]," +
-            " CASE WHEN r_settings.id IS NOT NULL THEN r_settings.enabled_bdf ELSE r_settings.enabled_bdf END as [enabled_bdf]," +
+            " CASE WHEN r_settings.id IS NOT NULL THEN r_settings.enabled_bdf ELSE r_settings.enabled_bdf END as [enabled_bdfs]," +
             " CASE WHEN r_settings.id IS NOT NULL THEN r_settings.allow_update_badge ELSE r_settings.allow_update_badge END as [allow_update_badge] "
     End Function
     Public Function SQL_USERS_LOGIN_FROM_SID() As String

@@ -45,7 +45,8 @@ Public Module modXPEModelDataTypes
     End Enum
 
     ''' <summary>
-    ''' LOGIN is the only negative page; the rest run from 0 to 18 with no gaps.
+    ''' LOGIN is the only negative page; the rest run from 0 to 21 with no gaps. GUARD, EDIT_INFO
+    ''' and ENROLL_EDUCATION are the client's names of VISITOR, ADD_EDIT_INFO and EDUCATION_ENROLL.
     ''' </summary>
     Public Enum GUARD_PAGES
         LOGIN = -1
@@ -68,6 +69,12 @@ Public Module modXPEModelDataTypes
         ALARMS = CInt(16)
         MAP_VIEW = CInt(17)
         MAP_DATA_VIEW = CInt(18)
+        HEALTHCHECK = CInt(19)
+        SWITCH_VIEW = CInt(20)
+        REPORTS = CInt(21)
+        GUARD = VISITOR
+        EDIT_INFO = ADD_EDIT_INFO
+        ENROLL_EDUCATION = EDUCATION_ENROLL
     End Enum
 
     Public Enum READER_CARD_MODE
@@ -178,6 +185,8 @@ Public Module modXPEModelDataTypes
         HolidayData
         RFIDReaderData
         ReaderLocationData
+        ''' <summary>The name the client uses for UDFData.</summary>
+        UDF = UDFData
     End Enum
 
     Public Enum ActivityType

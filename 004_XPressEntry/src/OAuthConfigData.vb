@@ -2,6 +2,8 @@ Imports System.Runtime.Serialization
 Imports Ralvaria.Models
 Imports Ralvaria.Utilities
 
+Namespace Global.Ralvaria.Authentication
+
 <ParentTable("oauth_providers", "name", "name")>
 <DataContract>
 Public Class OAuthConfigData
@@ -114,3 +116,5 @@ Public Class OAuthConfigData
     End Function
 
 End Class
+
+End Namespace

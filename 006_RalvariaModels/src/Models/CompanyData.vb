@@ -1,0 +1,6 @@
+Imports System.Runtime.Serialization
+
+<DataContract>
+Partial Public Class CompanyData
+    Inherits BaseData
+End Class

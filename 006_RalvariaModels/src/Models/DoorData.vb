@@ -1,0 +1,6 @@
+Imports System.Runtime.Serialization
+
+<DataContract>
+Partial Public Class DoorData
+    Inherits BaseData
+End Class

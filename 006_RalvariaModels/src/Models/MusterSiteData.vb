@@ -1,0 +1,6 @@
+Imports System.Runtime.Serialization
+
+<DataContract>
+Partial Public Class MusterSiteData
+    Inherits BaseData
+End Class

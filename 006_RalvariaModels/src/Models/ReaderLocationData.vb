@@ -1,0 +1,6 @@
+Imports System.Runtime.Serialization
+
+<DataContract>
+Partial Public Class ReaderLocationData
+    Inherits BaseData
+End Class

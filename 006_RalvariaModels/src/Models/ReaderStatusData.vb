@@ -1,0 +1,6 @@
+Imports System.Runtime.Serialization
+
+<DataContract>
+Partial Public Class ReaderStatusData
+    Inherits BaseData
+End Class
