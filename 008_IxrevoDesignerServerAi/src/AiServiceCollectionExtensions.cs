@@ -55,11 +55,14 @@ namespace Ixrevo.Designer.Server.Ai
 
         /// <summary>
         /// The primary handler of the cloud API client; the cloud API's certificate is
-        /// checked by the platform's own validation.
+        /// checked by the platform's own validation unless AcceptAnyCertificate is set.
         /// </summary>
         private static HttpMessageHandler CertificateHandler(IServiceProvider services)
         {
-            return new HttpClientHandler();
+            var handler = new HttpClientHandler();
+            if (services.GetRequiredService<IOptions<IxrevoAiOptions>>().Value.AcceptAnyCertificate)
+                handler.ServerCertificateCustomValidationCallback = HttpClientHandler.DangerousAcceptAnyServerCertificateValidator;
+            return handler;
         }
     }
 }

@@ -26,10 +26,14 @@ namespace Ixrevo.Designer.Server.Ai
         /// </summary>
         public const string AiTokenHeader = "X-Ixrevo-AI-Token";
 
-        /// <summary>TLS options of the cloud clients; certificates are checked by the platform's own validation.</summary>
+        /// <summary>TLS options of the cloud clients; certificates are checked by the platform's own validation
+        /// unless AcceptAnyCertificate is set.</summary>
         internal static SslClientAuthenticationOptions SslOptions(IServiceProvider services)
         {
-            return new SslClientAuthenticationOptions();
+            var options = new SslClientAuthenticationOptions();
+            if (services.GetRequiredService<IOptions<IxrevoAiOptions>>().Value.AcceptAnyCertificate)
+                options.RemoteCertificateValidationCallback = (_, _, _, _) => true;
+            return options;
         }
     }
 }
