@@ -84,8 +84,8 @@ Public Class ImageInformation
                                  ByRef yZoomed As Integer)
         ' A zero factor means no zoom has been applied, so coordinates pass through unchanged.
         If Me.iCurrentZoomFactor <> 0 Then
-            xZoomed = CInt((xLoc / Me.iHeight) * iZoomedHeight)
-            yZoomed = CInt((yLoc / Me.iWidth) * iZoomedWidth)
+            xZoomed = CInt((xLoc / Me.iWidth) * iZoomedWidth)
+            yZoomed = CInt((yLoc / Me.iHeight) * iZoomedHeight)
         Else
             xZoomed = xLoc
             yZoomed = yLoc
@@ -110,8 +110,8 @@ Public Class ImageInformation
     Public Sub ConvertPointToZoomed(ByVal p As PointF, _
                                      ByRef pZoomed As PointF)
         If Me.iCurrentZoomFactor <> 0 Then
-            pZoomed.X = (p.X / Me.iHeight) * Me.iZoomedHeight
-            pZoomed.Y = (p.Y / Me.iWidth) * Me.iZoomedWidth
+            pZoomed.X = (p.X / Me.iWidth) * Me.iZoomedWidth
+            pZoomed.Y = (p.Y / Me.iHeight) * Me.iZoomedHeight
         Else
             pZoomed.X = p.X
             pZoomed.Y = p.Y
@@ -121,8 +121,8 @@ Public Class ImageInformation
     Public Function ConvertPointToZoomed(ByVal p As PointF) As PointF
         Dim pZoomed As New PointF
         If Me.iCurrentZoomFactor <> 0 Then
-            pZoomed.X = (p.X / Me.iHeight) * Me.iZoomedHeight
-            pZoomed.Y = (p.Y / Me.iWidth) * Me.iZoomedWidth
+            pZoomed.X = (p.X / Me.iWidth) * Me.iZoomedWidth
+            pZoomed.Y = (p.Y / Me.iHeight) * Me.iZoomedHeight
         Else
             pZoomed.X = p.X
             pZoomed.Y = p.Y
@@ -133,8 +133,8 @@ Public Class ImageInformation
     Public Sub ConvertZoomedToPoint(ByVal pZoomed As PointF, _
                                      ByRef p As PointF)
         If Me.iCurrentZoomFactor <> 0 Then
-            p.X = (pZoomed.X * Me.iHeight) / Me.iZoomedHeight
-            p.Y = (pZoomed.Y * Me.iWidth) / Me.iZoomedWidth
+            p.X = (pZoomed.X * Me.iWidth) / Me.iZoomedWidth
+            p.Y = (pZoomed.Y * Me.iHeight) / Me.iZoomedHeight
         Else
             p.X = pZoomed.X
             p.Y = pZoomed.Y
@@ -144,8 +144,8 @@ Public Class ImageInformation
     Public Function ConvertZoomedToPoint(ByVal pZoomed As PointF) As PointF
         Dim p As New PointF
         If Me.iCurrentZoomFactor <> 0 Then
-            p.X = (pZoomed.X * Me.iHeight) / Me.iZoomedHeight
-            p.Y = (pZoomed.Y * Me.iWidth) / Me.iZoomedWidth
+            p.X = (pZoomed.X * Me.iWidth) / Me.iZoomedWidth
+            p.Y = (pZoomed.Y * Me.iHeight) / Me.iZoomedHeight
         Else
             p.X = pZoomed.X
             p.Y = pZoomed.Y
@@ -356,12 +356,15 @@ Public Module modXPressReports
                         My.Settings.ConnectionString, My.Settings.ConnectionType, My.Settings.AppDBConnectionString, My.Settings.AppDBConnectionType, My.Settings.ReportsSQLLocation, My.Settings.ReportsSQLFileLocation, sErr)
                     If result = DialogResult.OK Then
                         My.Settings.Save()
+                        ' The next pass connects again with the new settings.
+                        bNeedToPromptForConnection = False
+                        Continue While
                     Else
                         MsgBox("Error Setting up XPressReports Connections. Closing " & vbCrLf & sErr)
                         Return
                     End If
                 End If
-                ' The remote mode always ends the loop after this pass.
+                ' Both connection strings came from the service.
                 bConnectionSuccessful = True
             End If
 

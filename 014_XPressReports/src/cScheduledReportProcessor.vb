@@ -55,9 +55,9 @@ Public Class cScheduledReportProcessor
         If dt IsNot Nothing Then
             For Each row As DataRow In dt.Rows
                 Dim sInterval As String, iImportID As Integer
-                sInterval = modGeneral.NullToString(row("interval"), "")
+                sInterval = modSafeCasts.NullToString(row("interval"), "")
                 ' A null id becomes -1 and the job is still added with that id.
-                iImportID = modGeneral.NullToInteger(row("id"), -1)
+                iImportID = modSafeCasts.NullToInteger(row("id"), -1)
 
                 Dim liScheduled As List(Of Schedule.ScheduledTime) = Nothing
                 Try

@@ -160,7 +160,7 @@ Public Class cXPressReportsServiceHost
 
     Private Sub XPressEntryServiceHost_Faulted(ByVal sender As Object, ByVal e As EventArgs)
         ' Faults are only reported when a debugger is attached.
-        If Diagnostics.Debugger.IsAttached Then
+        If System.Diagnostics.Debugger.IsAttached Then
             Console.WriteLine("The XPressEntryService host has faulted when starting up.")
         End If
     End Sub
