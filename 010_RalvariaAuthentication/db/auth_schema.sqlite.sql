@@ -3,7 +3,8 @@ CREATE TABLE IF NOT EXISTS client_settings (id INTEGER PRIMARY KEY AUTOINCREMENT
   enabled_pages TEXT, enabled_muster_sites TEXT, enabled_reports TEXT, layout_locked INTEGER DEFAULT 0, enabled_bdf TEXT,
   allow_update_badge INTEGER DEFAULT 0);
 CREATE TABLE IF NOT EXISTS roles (id INTEGER PRIMARY KEY AUTOINCREMENT, name TEXT, client_settings_id INTEGER,
-  is_admin INTEGER DEFAULT 0, can_view_records INTEGER DEFAULT 0, can_edit_records INTEGER DEFAULT 0,
+  is_admin INTEGER DEFAULT 0, can_view_records INTEGER DEFAULT 0, can_edit_records INTEGER DEFAULT 0, can_enter_exit INTEGER DEFAULT 0,
+  can_print_badges INTEGER DEFAULT 0, can_set_badge_status INTEGER DEFAULT 0,
   can_add_records INTEGER DEFAULT 0, can_delete_records INTEGER DEFAULT 0,
   created_at DATETIME, updated_at DATETIME, deleted_at DATETIME);
 CREATE TABLE IF NOT EXISTS users (id INTEGER PRIMARY KEY AUTOINCREMENT, first_name TEXT, last_name TEXT, mi TEXT,

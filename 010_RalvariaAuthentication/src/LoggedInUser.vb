@@ -103,8 +103,8 @@ Public Class LoggedInUser
         If gInfo Is Nothing Then Return -1
         ' A stored startup page of -1 falls back to REPORTS, so -1 is returned only when
         ' nobody is logged in.
-        Dim g As modGuardSharedEnums.GUARD_PAGES = gInfo.startup_page
-        If g = -1 Then g = modGuardSharedEnums.GUARD_PAGES.REPORTS
+        Dim g As modXPEModelDataTypes.GUARD_PAGES = gInfo.startup_page
+        If g = -1 Then g = modXPEModelDataTypes.GUARD_PAGES.REPORTS
         Return g
     End Function
     Public Shared Sub SetStartupPage(ByVal startPage As Integer)

@@ -49,6 +49,8 @@ Public Class cAuthHelpers
         Select Case method
             Case eXPEEncryptionMethod.bcrypt
                 Try
+                    ' PHP writes $2y$ hashes; BCrypt.Net reads the same hash as $2a$.
+                    If sHash.StartsWith("$2y$") Then sHash = "$2a$" & sHash.Substring(4)
                     Return BCrypt.Net.BCrypt.Verify(sPassword, sHash)
                 Catch ex As Exception
                     Return False
