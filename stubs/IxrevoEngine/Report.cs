@@ -90,11 +90,12 @@ public class Report
         stream.Write(bytes);
     }
 
-    /// Points every dataset and parameter back at this report.
+    /// Points every dataset, parameter and subreport back at this report.
     public void UpdateReferences()
     {
         foreach (var d in DataInfo) d.Report = this;
         foreach (var p in Params) p.Report = this;
+        foreach (var s in SubReports) s.Report = this;
     }
 
     /// Drivers the host can't run directly become plain ADO.NET connections.
@@ -166,6 +167,7 @@ public class SubReport
     public string Name { get; set; }
     /// The dataset whose rows the subreport lists.
     public string Alias { get; set; }
+    [JsonIgnore] public Report Report { get; set; }
 }
 
 public static class ExternalReport
@@ -175,6 +177,12 @@ public static class ExternalReport
     {
         var owner = new Report();
         owner.SubReports.Add(subReport);
+        if (subReport.Report?.DataInfo[subReport.Alias ?? ""] is { } data)
+        {
+            owner.DataInfo.Add(data);
+            owner.DatabaseInfo.AddRange(subReport.Report.DatabaseInfo.Where(d => string.Equals(d.Alias, data.DatabaseAlias, StringComparison.OrdinalIgnoreCase)));
+            owner.Params.AddRange(subReport.Report.Params.Where(p => p.Datasets.IndexOf(data.Alias) >= 0));
+        }
         stream.Write(System.Text.Encoding.UTF8.GetBytes(new ReportBatchJsonAdapter().SerializeReport(owner, ReportDocumentFormat.NativeXml)));
     }
 

@@ -21,6 +21,7 @@ public class ReportBatchJsonAdapter
         DateParseHandling = DateParseHandling.DateTime,
         DateTimeZoneHandling = DateTimeZoneHandling.RoundtripKind,
         MissingMemberHandling = MissingMemberHandling.Ignore,
+        Converters = { new Newtonsoft.Json.Converters.StringEnumConverter() },
     };
 
     public string SerializeReport(Report report, ReportDocumentFormat format)

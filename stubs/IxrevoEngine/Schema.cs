@@ -201,13 +201,15 @@ public static class LocalSchemaStore
             GeneratedUtc = DateTime.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'"),
             Tables = tables,
         };
-        return previous == null ? fresh : Merge(previous, fresh);
+        return Merge(previous, fresh);
     }
 
     /// The fresh catalog with what people wrote in the previous one: contexts, allowed values,
     /// subschemas and excluded relations; tables the fresh one did not read keep their old columns.
     public static LocalSchemaFile Merge(LocalSchemaFile previous, LocalSchemaFile fresh)
     {
+        if (previous == null)
+            return fresh;
         foreach (var table in fresh.Tables)
         {
             var old = previous.Tables.FirstOrDefault(t => string.Equals(t.Name, table.Name, StringComparison.OrdinalIgnoreCase));
