@@ -515,12 +515,12 @@ Public Class clsRFIDTag
         TimeStamp = dt
         ' Spaces are removed so that "AB CD" and "ABCD" give the same TagNo.
         TagNo = sTag.Replace(" ", "")
-        iAntennaPort = iANtennaPort
+        Me.iAntennaPort = iANtennaPort
     End Sub
 
     Public Sub New(ByVal sTag As String, ByVal iANtennaPort As Integer)
         TagNo = sTag.Replace(" ", "")
-        iAntennaPort = iANtennaPort
+        Me.iAntennaPort = iANtennaPort
     End Sub
 
     ''' <summary>

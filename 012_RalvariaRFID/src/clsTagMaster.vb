@@ -711,6 +711,8 @@ Public Class clsTagMaster
             requestStream.Close()
 
             returnValue = reader.ReadToEnd()
+            ' Closing frees the connection for the next request (Mono does not on reading to the end).
+            response.Close()
 
         Catch ex As Exception
             requestStream = Nothing
@@ -816,6 +818,8 @@ Public Class clsTagMaster
             requestStream.Close()
 
             returnValue = reader.ReadToEnd()
+            ' Closing frees the connection for the next request (Mono does not on reading to the end).
+            response.Close()
 
         Catch ex As Exception
             sErr = ex.Message
@@ -882,6 +886,8 @@ Public Class clsTagMaster
             requestStream.Close()
 
             returnValue = reader.ReadToEnd()
+            ' Closing frees the connection for the next request (Mono does not on reading to the end).
+            response.Close()
 
         Catch ex As Exception
             sErr = ex.Message

@@ -305,6 +305,12 @@ Public Class clsTagMasterControl
 					End If
 				End If
 
+				If m_bSetDefaultSettings Then
+					bOK = SetDefaultSettings(sErr) <> ""
+					RaiseEvent SettingsSaved(bOK)
+					m_bSetDefaultSettings = False
+				End If
+
 				If m_bVendGate Then
 					tmReader.VendOrLowerGate(m_bOpenGate, sErr)
 					RaiseEvent GateOpened(True)

@@ -49,7 +49,7 @@ Public Class FreedomTests
             run.Manager.NotifyReaderThreadsToUpdatePersonel(New List(Of RFIDUserInfo) From {User(33, "0000000001ABCD")})
             Assert.True(RFIDRun.WaitFor(Function() board.Badges().Count = 1))
             Dim messages As New List(Of String)
-            AddHandler run.Reader(33).RFIDMessage, Sub(lt, sMsg, sIP, iType, iId) SyncLock messages : messages.Add(sMsg) : End SyncLock
+            AddHandler run.Reader(33).RFIDMessage, Sub(lt, sMsg, sIP, iType, iId) RFIDRun.Collect(messages, {sMsg})
             run.Manager.NotifyReadersToDeleteActivities(33)
             Assert.True(RFIDRun.WaitFor(Function() messages.Any(Function(m) m.Contains("Successfully deleted activities"))))
             Dim mem = board.Memory()

@@ -53,7 +53,7 @@ Public Class ManagerTests
             run.Load(info)
             Assert.True(RFIDRun.WaitFor(Function() run.Manager.GetReaderState(74, "") = 1))
             Dim alarms As New List(Of String)
-            AddHandler run.Reader(74).RFIDAlarm, Sub(sDesc, sSource) SyncLock alarms : alarms.Add(sDesc) : End SyncLock
+            AddHandler run.Reader(74).RFIDAlarm, Sub(sDesc, sSource) RFIDRun.Collect(alarms, {sDesc})
             dev.Answering = False
             Assert.True(RFIDRun.WaitFor(Function() run.Manager.GetReaderState(74, "") = 0))
             Assert.True(RFIDRun.WaitFor(Function() alarms.Any(Function(a) a.Contains("Reader is offline"))))

@@ -16,12 +16,16 @@ Public Class RFIDRun
 
     Public Sub New(Optional filter As RFID_FILTER_MODE = RFID_FILTER_MODE.FIRST_SCAN, Optional db As cDb = Nothing)
         Manager = New cRFIDManager(db, 0, filter, AddressOf SaveMemory, 2500, iTrendIntervalMs:=500)
-        AddHandler Manager.TagsScanned, Sub(l) SyncLock Scanned : Scanned.AddRange(l) : End SyncLock
-        AddHandler Manager.TagScannedThroughDoor, Sub(l) SyncLock ThroughDoor : ThroughDoor.AddRange(l) : End SyncLock
-        AddHandler Manager.RFIDMessage, Sub(sMsg, lvl, sTag)
-                                            If lvl = Logging.LOG_TYPE.ALARM Then SyncLock Alarms : Alarms.Add(sMsg) : End SyncLock
-                                        End Sub
+        AddHandler Manager.TagsScanned, Sub(l) Collect(Scanned, l)
+        AddHandler Manager.TagScannedThroughDoor, Sub(l) Collect(ThroughDoor, l)
+        AddHandler Manager.RFIDMessage, Sub(sMsg, lvl, sTag) If lvl = Logging.LOG_TYPE.ALARM Then Collect(Alarms, {sMsg})
         Manager.Start()
+    End Sub
+
+    Public Shared Sub Collect(Of T)(l As List(Of T), items As IEnumerable(Of T))
+        SyncLock l
+            l.AddRange(items)
+        End SyncLock
     End Sub
 
     Private Sub SaveMemory(iReaderID As Integer, baMemory() As Byte, iLastNumberOfActivities As Integer)
@@ -50,11 +54,14 @@ Public Class RFIDRun
 
     Public Shared Function WaitFor(cond As Func(Of Boolean), Optional iSeconds As Integer = 25) As Boolean
         Dim dtEnd = DateTime.Now.AddSeconds(iSeconds)
-        Do Until cond()
+        Do
+            Try
+                If cond() Then Return True
+            Catch ex As InvalidOperationException
+            End Try
             If DateTime.Now > dtEnd Then Return False
             Thread.Sleep(100)
         Loop
-        Return True
     End Function
 
     ''' <summary>An antenna record: its door and mode (entry/exit), read as trend or as plain reads.</summary>

@@ -2,7 +2,7 @@ Imports Ralvaria.Utilities
 
 ''' <summary>
 ''' TagMaster personnel sync against MariaDB. The given MySQL query quotes one name as tz.[id], which
-''' MariaDB reads only in sql_mode MSSQL: the test's own database user gets that mode when it connects.
+''' MariaDB reads only in sql_mode MSSQL: the test's own database user gets that mode on each new connection.
 ''' </summary>
 Public Class TagMasterPersonnelTests
 
@@ -37,7 +37,7 @@ INSERT INTO groups_readers VALUES (1,1,3,NULL,NULL),(2,2,3,7,NULL);
 INSERT INTO readers VALUES (3,80,NULL);
 INSERT INTO rfid_readers VALUES (80,NULL);
 INSERT INTO timezones VALUES (7,'Early',NULL);")
-        Dim db As New cDb("Server=127.0.0.1;Port=3306;User ID=xpe_rfid;Password=xpe_rfid;Database=xpe_rfid", DB_TYPES.MYSQL)
+        Dim db As New cDb("Server=127.0.0.1;Port=3306;User ID=xpe_rfid;Password=xpe_rfid;Database=xpe_rfid;Pooling=false", DB_TYPES.MYSQL)
         Using dev As New TagMasterDevice("admin", "pw"), run As New RFIDRun(db:=db)
             dev.AddPerson("00000000000000000000AB12", "10", "Leigh", "Ann", "1999-12-30", "2037-12-30", "Acme", "1", "AAA1234", "Placeholder", "Color", "1", "1", "1", "1", "1", "1", "1", "1", "1")
             dev.AddPerson("00000000000000000000F00F", "99", "Old", "User", "1999-12-30", "2037-12-30", "Acme", "1", "AAA1234", "Placeholder", "Color", "1", "1", "1", "1", "1", "1", "1", "1", "1")
