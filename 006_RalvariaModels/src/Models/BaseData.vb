@@ -5,6 +5,7 @@ Imports System.Runtime.Serialization
 ''' row with its id. Subclasses read their own columns in Fill after MyBase.Fill.
 ''' </summary>
 <DataContract>
+<KnownType("GetKnownTypes")>
 Public Class BaseData
     <DataMember>
     Public id As Integer = modSafeCasts.INVALID_ID
@@ -19,6 +20,11 @@ Public Class BaseData
     Public Overridable Sub Fill(dr As DataRow)
         If dr.Table.Columns.Contains("id") Then id = NullToInteger(dr("id"))
     End Sub
+
+    ''' <summary>Every data class of this assembly, so that a member typed BaseData can carry any of them over WCF.</summary>
+    Private Shared Function GetKnownTypes() As IEnumerable(Of Type)
+        Return GetType(BaseData).Assembly.GetTypes().Where(Function(t) t.IsSubclassOf(GetType(BaseData)))
+    End Function
 
     Public Overridable Function GetSingularName() As String
         Return Me.GetType().Name.Replace("Data", "")
