@@ -19,16 +19,17 @@ Public Class NotificationsTests
                   INSERT INTO alarm_targets (alarm_source_type, table_name, record_id, enabled) VALUES (0, 'users', 1, 1), (0, 'groups', 1, 1), (0, 'users', 2, 0), (4, 'users', 3, 1);")
         Dim s = Settings()
         s.INotificationTypeOnRFIDError = modAlarms.ALARM_NOTIFICATION_TYPE.EMAIL Or modAlarms.ALARM_NOTIFICATION_TYPE.SMS Or modAlarms.ALARM_NOTIFICATION_TYPE.POPUP
-        Dim p As New cAlarmNotificationsProcessor(db, Logger(), s, Nothing)
+        Dim aq As New AlarmQueue(db, s)
+        Dim p As New cAlarmNotificationsProcessor(db, Logger(), s, aq)
         Dim lstPopups As New List(Of AlarmNotificationData)
         AddHandler p.AlarmNotificationsAvailable, Sub(lst) lstPopups.AddRange(lst)
-        p.ProcessAlarmNotifications(New List(Of AlarmActivityData) From {
-            New AlarmActivityData With {.id = 9, .source = "Reader 3", .source_type = 0, .description = "Reader 3 stopped reading"}}, 1)
+        aq.AddNewAlarm("Reader 3 stopped reading", "Reader 3", modAlarms.ALARM_SOURCE_TYPE.RFID)
         p.Dispose()
+        aq.Close()
 
         Dim dr = Rows(db, "SELECT * FROM alarm_notifications ORDER BY notification_type, destination")
         Assert.Equal({"ann@corp.example|1", "+15552223333|4", "555-123-4567|4"}, dr.Cast(Of DataRow).Select(Function(r) r("destination") & "|" & r("notification_type")))
-        Assert.All(dr.Cast(Of DataRow), Sub(r) Assert.Equal(9, CInt(r("alarm_id"))))
+        Assert.All(dr.Cast(Of DataRow), Sub(r) Assert.Equal(1, CInt(r("alarm_id"))))
         Assert.Equal("POPUP", lstPopups.Single().destination)
         Assert.Empty(m_lstLog)
     End Sub
