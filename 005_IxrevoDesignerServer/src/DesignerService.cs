@@ -506,9 +506,10 @@ public sealed class DesignerService
                     continue;
                 // apply the report's params default values first, then run the given query
                 BindWithDefaults(report);
-                // The given SQL is assigned to SQLOverride before Connect, and binding happens
-                // just before that.
+                // The given SQL is assigned to SQLOverride and the parameter values are pushed
+                // into the dataset before Connect, and binding happens just before that.
                 info.SQLOverride = sql;
+                report.UpdateParamsBeforeOpen(report.DataInfo.IndexOf(info.Alias), true);
                 info.Connect();
                 var dataset = new DataSetInformation { Name = info.Alias };
                 foreach (var (name, type) in ReportConnections.Columns(info))

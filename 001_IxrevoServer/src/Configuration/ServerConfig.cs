@@ -60,6 +60,8 @@ public sealed class ServerConfigStore(ServerPaths paths,
             {
                 config = new ServerConfig();
             }
+            // Deserializing gives a case-sensitive dictionary; alias names ignore case.
+            config.Aliases = new Dictionary<string, string>(config.Aliases, StringComparer.OrdinalIgnoreCase);
             if (config.Aliases.Count == 0)
             {
                 config.Aliases["INFORMES"] = ".";

@@ -126,7 +126,7 @@ public sealed class ServerPaths : Ixrevo.Designer.Server.Ai.IAiInstallation
     }
 
     /// SAMPLES schema of a Sample DB an older build left behind (bundled Fishes had no
-    /// GRAPHIC): the table is FISHES, so the Fishes subschema gets the column in place.
+    /// GRAPHIC): the table is FISHES, so the table and the Fishes subschema get the column in place.
     /// Returns true when the file was updated.
     public bool UpgradeSampleSchema()
     {
@@ -161,6 +161,12 @@ public sealed class ServerPaths : Ixrevo.Designer.Server.Ai.IAiInstallation
                 return false;
             }
             columns.Add("GRAPHIC");
+            // The FISHES table gets the column too, or cleaning the subschema would drop the pick.
+            if (file.Tables.FirstOrDefault(t => string.Equals(t.Name, tableColumns, StringComparison.OrdinalIgnoreCase)) is { } table
+                && !table.Columns.Any(c => string.Equals(c.Name, "GRAPHIC", StringComparison.OrdinalIgnoreCase)))
+            {
+                table.Columns.Add(new LocalSchemaColumn { Name = "GRAPHIC", DataType = "TextLong", DetectedType = "BLOB" });
+            }
             fishes.Description = FishesDescription;
             LocalSchemaStore.Save(file, SampleSchemaFile);
             return true;

@@ -84,11 +84,11 @@ public sealed class AccessService
         {
             try
             {
-                _store.CreateUser(
+                var created = _store.CreateUser(
                     string.IsNullOrWhiteSpace(_options.AdminUser) ? "ADMIN" : _options.AdminUser,
                     null, _options.AdminPassword, admin: true, groups: null,
                     createdBy: "environment", logAccess: true);
-                _logger.LogInformation("Administrator {User} created from the container settings", _options.AdminUser);
+                _logger.LogInformation("Administrator {User} created from the container settings", created.Name);
             }
             catch (ArgumentException ex)
             {

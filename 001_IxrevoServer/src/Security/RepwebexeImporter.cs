@@ -92,7 +92,8 @@ public static class RepwebexeImporter
 
             try
             {
-                // The random password is 16 bytes written as 32 hex characters; requireRepair is
+                // The random password is 16 bytes written as 32 hex characters; an .ini password is
+                // the old encoded one and is stored as given, not as a password. requireRepair is
                 // set only when the .ini had no password for this user.
                 store.CreateUser(
                     name: name,
@@ -103,7 +104,7 @@ public static class RepwebexeImporter
                     admin: false,
                     groups: userGroups,
                     createdBy: importedBy,
-                    encodedPassword: false,
+                    encodedPassword: !noPassword,
                     requireRepair: noPassword);
                 result.Users.Add(name);
                 if (noPassword)
@@ -129,8 +130,8 @@ public static class RepwebexeImporter
             var allowed = Section(sections, "GROUPALLOW" + alias)
                 .Select(kv => kv.Key).Where(g => groups.Contains(g, StringComparer.OrdinalIgnoreCase)).ToList();
             // The allow-list is imported as run; design keeps what the
-            // server already has for this alias.
-            var existingDesign = store.IsConfigured(alias) ? store.Permission(alias).Design : [];
+            // server already has for this alias (everyone, TODOS, when it has no record).
+            var existingDesign = store.Permission(alias).Design;
             store.SetPermission(alias,
                 run: allowed.Count > 0 ? [.. allowed] : ["TODOS"],
                 design: existingDesign);
