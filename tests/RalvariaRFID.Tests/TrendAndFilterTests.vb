@@ -77,4 +77,19 @@ Public Class TrendAndFilterTests
             Assert.Equal(CInt(expected), run.DoorTag("4242").lAntennaModes(0))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ProtracTagHeardWithoutSignalGivesNoMovementAndHoldsBackNoOther()
+        Using devIn As New ProtracDevice("127.0.0.13"), devOut As New ProtracDevice("127.0.0.14"), run As New RFIDRun()
+            run.Load(RFIDRun.ReaderInfo(64, RFID_READER_TYPES.PROTRAC, "127.0.0.13", RFIDRun.Antenna(64, 1, 22, RFID_ENTRY_MODE.MODE_ENTRY, RFID_READER_TYPES.PROTRAC, True)),
+                     RFIDRun.ReaderInfo(65, RFID_READER_TYPES.PROTRAC, "127.0.0.14", RFIDRun.Antenna(65, 1, 22, RFID_ENTRY_MODE.MODE_EXIT, RFID_READER_TYPES.PROTRAC, True)))
+            Assert.True(RFIDRun.WaitFor(Function() run.Manager.GetReaderState(64, "") = 1 AndAlso run.Manager.GetReaderState(65, "") = 1))
+            devIn.PresentTag(777, 0, 30)
+            devOut.PresentTag(777, 0, 31)
+            devIn.PresentTag(4343, 60, 10)
+            devOut.PresentTag(4343, 60, 11)
+            Assert.True(RFIDRun.WaitFor(Function() run.DoorTag("4343") IsNot Nothing))
+            Assert.Null(run.DoorTag("777"))
+        End Using
+    End Sub
 End Class
