@@ -86,6 +86,14 @@ Public Class OAuthTests
         m_env.Sql("INSERT INTO logins(username, role_id, oauth_provider_id, oauth_user_id) VALUES ('olive.sync', 3, 1, '00u-olive')")
         Assert.True(cAuthService.SyncOAuthProvider(okta).Result)
         Assert.Equal(1, CInt(m_env.Sql("SELECT role_id FROM logins WHERE username = 'olive.sync'").Rows(0)(0)))
+        ' The same through the scheduled sync of every enabled provider.
+        m_env.Sql("UPDATE logins SET role_id = 3 WHERE username = 'olive.sync'")
+        cAuthService.StartOAuthSyncProcessor("BySecond;1")
+        Try
+            AuthEnvironment.WaitFor(Function() CInt(m_env.Sql("SELECT role_id FROM logins WHERE username = 'olive.sync'").Rows(0)(0)) = 1, 15)
+        Finally
+            cAuthService.StopOAuthSyncProcessor()
+        End Try
     End Sub
 
     <Fact>
