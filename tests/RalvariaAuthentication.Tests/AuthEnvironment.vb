@@ -63,6 +63,7 @@ Public Class AuthEnvironment
             OidcUrl & "/oauth2/default/.well-known/openid-configuration", OktaClient)
         Sql("INSERT INTO oauth_providers(id, name, enabled, provider_type, discovery_url, client_id, client_secret, role_mappings) VALUES (2, 'Entra', 1, 2, @d, @c, 'entra-secret', '{""6f0d2c57-8a3e-4c51-9d0a-1b2c3d4e5f60"":2}')",
             $"{OidcUrl}/{EntraTenant}/v2.0/.well-known/openid-configuration", EntraClient)
+        Sql("INSERT INTO oauth_providers(id, name, enabled, discovery_url) VALUES (3, 'Not set up', 1, 'https://localhost:1/')")
         Sql("INSERT INTO settings(name, value) VALUES ('entra_login_url', @u), ('entra_graph_url', @u)", OidcUrl)
         Sql("INSERT INTO ldap_configs(id, name, enabled, host, port, base_dn, username, password, group_mappings) VALUES (1, 'Test AD', 1, '127.0.0.1', @p, 'dc=xpe,dc=test', 'cn=admin,dc=xpe,dc=test', 'admin-pw', '{""a1b2c3d4-0002-4000-8000-000000000002"":2,""a1b2c3d4-0001-4000-8000-000000000001"":3}')", LdapPort)
     End Sub

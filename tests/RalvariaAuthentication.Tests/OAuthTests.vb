@@ -71,6 +71,7 @@ Public Class OAuthTests
         cAuthService.ReloadOAuthProviders()
         Assert.Equal({1, 2}, cAuthService.JwtService.GetAllProviders().Select(Function(p) p.Id).OrderBy(Function(i) i).ToArray())
         Dim listed = cAuthService.GetOAuthProviders().providers
+        Assert.Equal({1, 2, -1}, listed.OrderBy(Function(p) p.id).Select(Function(p) p.provider_type).ToArray())
         Assert.Equal(m_env.OidcUrl & "/oauth2/default/.well-known/openid-configuration", listed.First(Function(p) p.id = 1).discovery_url)
 
         Dim okta = cAuthService.JwtService.GetProviderById(1).GetConfigData()
