@@ -48,7 +48,9 @@ public class SetupSessionTests
         await admin.PutAsJsonAsync("/api/console/permissions/COMPRAS", new { run = new[] { "VENTAS" }, design = Array.Empty<string>() });
         Assert.Equal("users", (await Json(await admin.GetAsync("/api/session/config"))).GetProperty("mode").GetString());
 
-        var ana = await server.LoginAsync("ana");
+        var ana = server.CreateClient();
+        var login = await ana.PostAsJsonAsync("/api/session/login", new { userName = "ana", password = Password });
+        Assert.StartsWith("rpsrv_session=", login.Headers.GetValues("Set-Cookie").Single());
         var aliases = (await Json(await ana.GetAsync("/api/session/me"))).GetProperty("aliases").EnumerateArray()
             .ToDictionary(a => a.GetProperty("alias").GetString()!, a => a.GetProperty("design").GetBoolean());
         Assert.Equal(new Dictionary<string, bool> { ["COMPRAS"] = false, ["INFORMES"] = true }, aliases);
