@@ -80,7 +80,7 @@ Public Class cAuthService
             If dtRevoked IsNot Nothing Then
                 For Each row As DataRow In dtRevoked.Rows
                     Dim gParsed As Guid
-                    If Guid.TryParse(NullToString(row("id"), ""), gParsed) Then
+                    If Guid.TryParse(Convert.ToString(row("id")), gParsed) Then
                         _revokedClients.TryAdd(gParsed, DateTime.UtcNow)
                     End If
                 Next

@@ -25,10 +25,11 @@ Public Class AuthEnvironment
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=localhost -addext subjectAltName=DNS:localhost")
+        Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=localhost/O={Guid.NewGuid():N} -addext subjectAltName=DNS:localhost")
         Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
         Cert = New X509Certificate2(Path.Combine(Dir, "cert.pfx"), "test", X509KeyStorageFlags.Exportable)
-        ' HttpClient on Mono checks the chain against Mono's store (and names, not addresses): trust the test certificate there for the run.
+        ' HttpClient on Mono checks the chain against Mono's store (and names, not addresses): trust the test certificate there
+        ' for the run, under a file name (subject hash) of its own, so that other test runs keep theirs.
         Run("cert-sync", "--user cert.pem")
         m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run("openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
         Dim hash As String = Cert.GetCertHashString()

@@ -49,6 +49,7 @@ Public Class LoginTests
 
         Assert.False(Grant("client_credentials", AuthEnvironment.ClientId, "other").Success)
         Assert.False(Grant("client_credentials", AuthEnvironment.RevokedClientId, "client-secret").Success)
+        Assert.True(cAuthService.IsClientRevoked(New Guid(AuthEnvironment.RevokedClientId))) ' loaded from oauth_clients at start
     End Sub
 
     <Fact>
