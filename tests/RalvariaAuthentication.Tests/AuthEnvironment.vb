@@ -16,14 +16,23 @@ Public Class AuthEnvironment
     Public Const OktaClient As String = "okta-client", EntraClient As String = "entra-client", EntraTenant As String = "0d6c3f4e-5a7b-4c8d-9e0f-a1b2c3d4e5f6"
     Public Const ClientId As String = "6a1c0e7d-2f3b-4a5c-8d9e-0f1a2b3c4d5e", RevokedClientId As String = "7b2d1f8e-3a4c-4b6d-9e0f-1a2b3c4d5e6f"
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "auth-tests-" & Guid.NewGuid().ToString("N"))
-    Public ReadOnly Db As cDb
-    Public ReadOnly Cert As X509Certificate2
-    Public ReadOnly OidcUrl As String
-    Public ReadOnly LdapPort As Integer
-    Private ReadOnly m_oidc As Process
-    Private ReadOnly m_trustFile As String
+    Public Db As cDb
+    Public Cert As X509Certificate2
+    Public OidcUrl As String
+    Public LdapPort As Integer
+    Private m_oidc As Process
+    Private m_trustFile As String
 
     Public Sub New()
+        Try
+            Start()
+        Catch
+            Dispose() ' stops whatever had started
+            Throw
+        End Try
+    End Sub
+
+    Private Sub Start()
         Directory.CreateDirectory(Dir)
         Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=localhost/O={Guid.NewGuid():N} -addext subjectAltName=DNS:localhost")
         Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
@@ -138,12 +147,16 @@ Public Class AuthEnvironment
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            m_oidc.Kill()
+            m_oidc?.Kill()
         Catch
         End Try
         If m_trustFile IsNot Nothing Then File.Delete(m_trustFile)
         Dim pidFile = Path.Combine(Dir, "ldap", "slapd.pid")
         If File.Exists(pidFile) Then Process.Start("kill", File.ReadAllText(pidFile).Trim()).WaitForExit()
+        Try
+            Directory.Delete(Dir, True)
+        Catch
+        End Try
     End Sub
 End Class
 
