@@ -152,7 +152,7 @@ Public Class cXPressReportsServiceHost
 
             Return XPressReportsServiceHost
         Catch e As Exception
-            WriteLog("ERROR:" & vbCrLf & e.Message & "Press any key to stop the service.", EventLogEntryType.Information)
+            WriteLog("ERROR:" & vbCrLf & e.Message & "Press any key to stop the service.", EventLogEntryType.Error)
         End Try
         Return Nothing
     End Function
