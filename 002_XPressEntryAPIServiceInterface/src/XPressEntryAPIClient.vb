@@ -90,11 +90,10 @@ Partial Public Class cXPressEntryAPIServiceInterface
         End Function
 
         ''' <summary>
-        ''' Many Optional parameters follow, and ByRef sErr sits among them. Named arguments keep
-        ''' sDestination, sCompany or sFullData from moving into the wrong slot. actRet is filled
-        ''' from the reply.
+        ''' ByRef sErr sits among the string parameters, so sDestination, sCompany and sFullData
+        ''' must be passed in their order. actRet is filled from the reply.
         ''' </summary>
-        Public Function EnterExitUser(iUserID As Integer, sUserName As String, iBadgeID As Integer, sBadgeNo As String, bAccessGranted As Boolean, iReaderID As Integer, iDoorID As Integer, dtTimestamp As Date, bEntryDirection As Boolean, ByRef actRet As BadgeActivityData, Optional sMessage As String = "", Optional iOccupants As Integer = 0, Optional sDestination As String = "", Optional sCompany As String = "", Optional ByRef sErr As String = "", Optional sFullData As String = "") As Boolean Implements IXPressEntryAPI.EnterExitUser
+        Public Function EnterExitUser(iUserID As Integer, sUserName As String, iBadgeID As Integer, sBadgeNo As String, bAccessGranted As Boolean, iReaderID As Integer, iDoorID As Integer, dtTimestamp As Date, bEntryDirection As Boolean, ByRef actRet As BadgeActivityData, sMessage As String, iOccupants As Integer, sDestination As String, sCompany As String, ByRef sErr As String, sFullData As String) As Boolean Implements IXPressEntryAPI.EnterExitUser
             Return MyBase.Channel.EnterExitUser(iUserID, sUserName, iBadgeID, sBadgeNo, bAccessGranted, iReaderID, iDoorID, dtTimestamp, bEntryDirection, actRet, sMessage, iOccupants, sDestination, sCompany, sErr, sFullData)
         End Function
 
@@ -117,8 +116,6 @@ Partial Public Class cXPressEntryAPIServiceInterface
         Public Function GenerateAlarm(sDescription As String, sSource As String, iSourceType As Integer) As Boolean Implements IXPressEntryAPI.GenerateAlarm
             Return MyBase.Channel.GenerateAlarm(sDescription, sSource, iSourceType)
         End Function
-
-        Public Event OnShowAlarmPopupNotification As IXPressEntryAPI.OnShowAlarmPopupNotificationEventHandler Implements IXPressEntryAPI.OnShowAlarmPopupNotification
 
 
         ''' <summary>

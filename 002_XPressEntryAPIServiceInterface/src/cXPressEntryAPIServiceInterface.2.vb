@@ -250,7 +250,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' This method is declared on a callbacks interface yet returns a value. Whoever invokes the
     ''' callback waits for the forwarded call to finish.
     ''' </summary>
-    Public Function GetDataManagerSyncStatus(dmGuid As Guid) As Dictionary(Of modXPEModelDataTypes.SyncType, Boolean) Implements IXPressEntryApiCallbacks.GetDataManagerSyncStatus
+    Public Function GetDataManagerSyncStatus(dmGuid As Guid) As Dictionary(Of modXPEModelDataTypes.SyncType, Boolean) Implements IXPressEntryApi.GetDataManagerSyncStatus
 
         Return _XPressEntryAPIInstance(False).GetDataManagerSyncStatus(dmGuid)
     End Function
@@ -264,7 +264,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' ClearChanges is skipped if the forwarded call throws. Without a Public modifier this Sub is
     ''' still Public, because that is the default for class methods in Visual Basic.
     ''' </summary>
-    Sub XPESettingsUpdated(settings As cSettingsVariables) Implements IXPressEntryAPICallbacks.XPESettingsUpdated
+    Sub XPESettingsUpdated(settings As cSettingsVariables) Implements IXPressEntryAPI.XPESettingsUpdated
         _XPressEntryAPIInstance(False).XPESettingsUpdated(settings)
         settings.ClearChanges()
     End Sub
@@ -274,15 +274,15 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' methods in Visual Basic. clientId is forwarded as it is; Guid is a value type, so it can
     ''' never be Nothing.
     ''' </summary>
-    Sub RevokeTranslatorClient(clientId As Guid) Implements IXPressEntryAPICallbacks.RevokeTranslatorClient
+    Sub RevokeTranslatorClient(clientId As Guid) Implements IXPressEntryAPI.RevokeTranslatorClient
         _XPressEntryAPIInstance(False).RevokeTranslatorClient(clientId)
     End Sub
 
-    Public Sub ServerActivityData(lActivityData As List(Of ActivityData)) Implements IXPressEntryAPICallbacks.ServerActivityData
+    Public Sub ServerActivityData(lActivityData As List(Of ActivityData)) Implements IXPressEntryAPI.ServerActivityData
         _XPressEntryAPIInstance(False).ServerActivityData(lActivityData)
     End Sub
 
-    Public Sub XPEUDFsUpdated(lUDFs As List(Of UDFData)) Implements IXPressEntryAPICallbacks.XPEUDFsUpdated
+    Public Sub XPEUDFsUpdated(lUDFs As List(Of UDFData)) Implements IXPressEntryAPI.XPEUDFsUpdated
         _XPressEntryAPIInstance(False).XPEUDFsUpdated(lUDFs)
     End Sub
 
@@ -291,11 +291,11 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' this object receive the message. With no handler attached, RaiseEvent does nothing and the
     ''' message is dropped.
     ''' </summary>
-    Sub ShowErrorMessage(sMsg As String) Implements IXPressEntryAPICallbacks.ShowErrorMessage
+    Sub ShowErrorMessage(sMsg As String) Implements IXPressEntryAPI.ShowErrorMessage
         RaiseEvent OnShowErrorMessage(sMsg)
     End Sub
 
-    Public Sub UpdateCachedVersionsResponse() Implements IXPressEntryAPICallbacks.UpdateCachedVersionsResponse
+    Public Sub UpdateCachedVersionsResponse() Implements IXPressEntryAPI.UpdateCachedVersionsResponse
         _XPressEntryAPIInstance(False).UpdateCachedVersionsResponse()
     End Sub
 
@@ -304,11 +304,11 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' methods in Visual Basic. It is forwarded with no local check, so deciding whether the import
     ''' is required happens entirely in the callee.
     ''' </summary>
-    Sub RunStartupImportIfRequired() Implements IXPressEntryAPICallbacks.RunStartupImportIfRequired
+    Sub RunStartupImportIfRequired() Implements IXPressEntryAPI.RunStartupImportIfRequired
         _XPressEntryAPIInstance(False).RunStartupImportIfRequired()
     End Sub
 
-    Public Function GetConnectedReaderStreams() As List(Of ReaderData) Implements IXPressEntryAPIConnectionPing.GetConnectedReaderStreams
+    Public Function GetConnectedReaderStreams() As List(Of ReaderData) Implements IXPressEntryAPI.GetConnectedReaderStreams
         Return _xpressEntryApiInstance(False).GetConnectedReaderStreams()
     End Function
 
@@ -615,11 +615,11 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' text of its own. iLimit and iOffset page the results in the same way as the other list
     ''' calls.
     ''' </summary>
-    Public Function FindDataObjects(t1 As modXPEModelDataTypes.ApplicationDataTypes, sFilters As String, iLimit As Integer, iOffset As Integer, sOrder As String, ByRef sErr As String, Optional sFilterValue As String = "") As List(Of BaseData) Implements IXPressEntryCommonAPI.FindDataObjects
+    Public Function FindDataObjects(t1 As modXPEModelDataTypes.ApplicationDataTypes, sFilters As String, iLimit As Integer, iOffset As Integer, sOrder As String, ByRef sErr As String, Optional sFilterValue As String = "") As List(Of BaseData) Implements IXPressEntryAPI.FindDataObjects
         Return _XPressEntryAPIInstance(False).FindDataObjects(t1, sFilters, iLimit, iOffset, sOrder, sErr, sFilterValue)
     End Function
 
-    Public Function GetDataObjectCount(tName As modXPEModelDataTypes.ApplicationDataTypes, sField As String, sFilters As String, ByRef sErr As String, Optional sFilterValue As String = "") As Integer Implements IXPressEntryCommonAPI.GetDataObjectCount
+    Public Function GetDataObjectCount(tName As modXPEModelDataTypes.ApplicationDataTypes, sField As String, sFilters As String, ByRef sErr As String, Optional sFilterValue As String = "") As Integer Implements IXPressEntryAPI.GetDataObjectCount
         Return _XPressEntryAPIInstance(False).GetDataObjectCount(tName, sField, sFilters, sErr, sFilterValue)
     End Function
 
@@ -640,7 +640,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
     End Function
 
 
-    Public Sub DataObjectsUpdated(lst As List(Of BaseData)) Implements IXPressEntryApiCallbacks.DataObjectsUpdated
+    Public Sub DataObjectsUpdated(lst As List(Of BaseData)) Implements IXPressEntryAPI.DataObjectsUpdated
         _XPressEntryAPIInstance(False).DataObjectsUpdated(lst)
     End Sub
 
@@ -665,11 +665,11 @@ Partial Public Class cXPressEntryAPIServiceInterface
         Return _XPressEntryAPIInstance(False).RestoreDataObject(XPEType, bd, sErr)
     End Function
 
-    Public Sub UserLastZoneHasChanged(lst As List(Of UserLastZoneData)) Implements IXPressEntryApiCallbacks.UserLastZoneHasChanged
+    Public Sub UserLastZoneHasChanged(lst As List(Of UserLastZoneData)) Implements IXPressEntryAPI.UserLastZoneHasChanged
         _XPressEntryAPIInstance(False).UserLastZoneHasChanged(lst)
     End Sub
 
-    Public Function GetPictures(lstUserIds As List(Of Integer), lstPictureIds As List(Of Integer), bPicture As Boolean, bThumbnail As Boolean, bTiny As Boolean, ByRef sErr As String) As List(Of PictureData) Implements IXPressEntryCommonAPI.GetPictures
+    Public Function GetPictures(lstUserIds As List(Of Integer), lstPictureIds As List(Of Integer), bPicture As Boolean, bThumbnail As Boolean, bTiny As Boolean, ByRef sErr As String) As List(Of PictureData) Implements IXPressEntryAPI.GetPictures
         Return _XPressEntryAPIInstance(False).GetPictures(lstUserIds, lstPictureIds, bPicture, bThumbnail, bTiny, sErr)
     End Function
 

@@ -36,25 +36,25 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' slow handler delays the callback's return, and a handler exception propagates back to
     ''' the caller. With no handlers attached, nothing happens.
     ''' </summary>
-    Public Sub ReaderLocationUpdatedCallback(ByVal rLoc As Ralvaria.Models.ReaderLocationData) Implements XPressEntry.IXPressEntryEventsCallbacks.ReaderLocationUpdated
+    Public Sub ReaderLocationUpdatedCallback(ByVal rLoc As Ralvaria.Models.ReaderLocationData) Implements XPressEntry.IXPressEntryAPICallbacks.ReaderLocationUpdatedCallback
         RaiseEvent ReaderLocationUpdated(rLoc)
     End Sub
 
-    Public Sub ActivityCreatedCallback(ByVal lst As System.Collections.Generic.List(Of Ralvaria.Models.ActivityData)) Implements XPressEntry.IXPressEntryEventsCallbacks.ActivityCreated
+    Public Sub ActivityCreatedCallback(ByVal lst As System.Collections.Generic.List(Of Ralvaria.Models.ActivityData)) Implements XPressEntry.IXPressEntryAPICallbacks.ActivityCreatedCallback
         RaiseEvent ActivityCreated(lst)
     End Sub
 
     Public Event AlarmUpdated As XPressEntry.IXPressEntryAPICallbacks.AlarmUpdatedEventHandler Implements XPressEntry.IXPressEntryAPICallbacks.AlarmUpdated
 
-    Public Sub AlarmUpdatedCallback(ByVal lst As List(Of AlarmActivityData)) Implements XPressEntry.IXPressEntryEventsCallbacks.AlarmUpdated
+    Public Sub AlarmUpdatedCallback(ByVal lst As List(Of AlarmActivityData)) Implements XPressEntry.IXPressEntryAPICallbacks.AlarmUpdatedCallback
         RaiseEvent AlarmUpdated(lst)
     End Sub
 
-    Public Sub DataObjectsChangedCallBack(ByVal lst As System.Collections.Generic.List(Of Ralvaria.Models.BaseData)) Implements XPressEntry.IXPressEntryEventsCallbacks.DataObjectsChanged
+    Public Sub DataObjectsChangedCallBack(ByVal lst As System.Collections.Generic.List(Of Ralvaria.Models.BaseData)) Implements XPressEntry.IXPressEntryAPICallbacks.DataObjectsChangedCallBack
         RaiseEvent DataObjectsChanged(lst)
     End Sub
 
-    Public Sub DataObjectsDeletedCallBack(ByVal lst As System.Collections.Generic.List(Of Ralvaria.Models.BaseData)) Implements XPressEntry.IXPressEntryEventsCallbacks.DataObjectsDeleted
+    Public Sub DataObjectsDeletedCallBack(ByVal lst As System.Collections.Generic.List(Of Ralvaria.Models.BaseData)) Implements XPressEntry.IXPressEntryAPICallbacks.DataObjectsDeletedCallBack
         RaiseEvent DataObjectsDeleted(lst)
     End Sub
 
@@ -78,20 +78,20 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' This callback does not raise an event. It acts directly on the local instance, so no
     ''' application handler sees it.
     ''' </summary>
-    Public Sub ClearHTTPServiceCache() Implements XPressEntry.IXPressEntryAPICallbacks.ClearHTTPServiceCache
+    Public Sub ClearHTTPServiceCache() Implements XPressEntry.IXPressEntryAPI.ClearHTTPServiceCache
         _XPressEntryAPIInstance(False).ClearHTTPServiceCache()
 
     End Sub
 
-    Public Sub DumpHTTPServiceCache(ByVal sTable As String) Implements XPressEntry.IXPressEntryAPICallbacks.DumpHTTPServiceCache
+    Public Sub DumpHTTPServiceCache(ByVal sTable As String) Implements XPressEntry.IXPressEntryAPI.DumpHTTPServiceCache
         _XPressEntryAPIInstance(False).DumpHTTPServiceCache(sTable)
     End Sub
 
-    Public Sub OnShowErrorMessage(ByVal smsg As String) Implements XPressEntry.IXPressEntryEventsCallbacks.OnShowErrorMessage
+    Public Sub OnShowErrorMessageCallback(ByVal smsg As String) Implements XPressEntry.IXPressEntryAPICallbacks.OnShowErrorMessage
         RaiseEvent OnShowErrorMessage(smsg)
     End Sub
 
-    Public Sub ShowAlarmPopupNotifications(notifications As List(Of AlarmNotificationData)) Implements XPressEntry.IXPressEntryEventsCallbacks.ShowAlarmPopupNotifications
+    Public Sub ShowAlarmPopupNotifications(notifications As List(Of AlarmNotificationData)) Implements XPressEntry.IXPressEntryAPICallbacks.ShowAlarmPopupNotifications
         RaiseEvent OnShowAlarmPopupNotification(notifications)
     End Sub
 
@@ -121,47 +121,47 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' changing a default needs callers rebuilt.
     ''' </summary>
     Public Function FindDataObjectsAsync(tName As modXPEModelDataTypes.ApplicationDataTypes, sFilters As String, iLimit As Integer, iOffset As Integer, sOrder As String, operationID As System.Guid, Optional sFilterValue As String = "") As System.Threading.Tasks.Task(Of System.Collections.Generic.List(Of Ralvaria.Models.BaseData)) Implements IXPressEntryAPI.FindDataObjectsAsync
-        Return _XPressEntryAPIClient.FindDataObjectsAsync(tName, sFilters, iLimit, iOffset, sOrder, operationID, sFilterValue)
+        Return _XPressEntryAPIInstance(False).FindDataObjectsAsync(tName, sFilters, iLimit, iOffset, sOrder, operationID, sFilterValue)
     End Function
 
     Public Function GetDataObjectAsync(XPEType As modXPEModelDataTypes.ApplicationDataTypes, iXPressEntryID As Integer, operationID As System.Guid) As System.Threading.Tasks.Task(Of Ralvaria.Models.BaseData) Implements IXPressEntryAPI.GetDataObjectAsync
-        Return _XPressEntryAPIClient.GetDataObjectAsync(XPEType, iXPressEntryID, operationID)
+        Return _XPressEntryAPIInstance(False).GetDataObjectAsync(XPEType, iXPressEntryID, operationID)
     End Function
 
     Public Function GetDataObjectAsyncCount(tName As modXPEModelDataTypes.ApplicationDataTypes, sField As String, sFilters As String, operationID As System.Guid, Optional sFilterValue As String = "") As System.Threading.Tasks.Task(Of Integer) Implements IXPressEntryAPI.GetDataObjectAsyncCount
-        Return _XPressEntryAPIClient.GetDataObjectAsyncCount(tName, sField, sFilters, operationID, sFilterValue)
+        Return _XPressEntryAPIInstance(False).GetDataObjectAsyncCount(tName, sField, sFilters, operationID, sFilterValue)
     End Function
 
     Public Function GetDataObjectAndDepedenciesAsync(XPEType As modXPEModelDataTypes.ApplicationDataTypes, bGetDeleted As Boolean, bGetDeletedDependencies As Boolean, iRecordID As Integer, operationID As System.Guid) As System.Threading.Tasks.Task(Of Ralvaria.Models.BaseData) Implements IXPressEntryAPI.GetDataObjectAndDepedenciesAsync
-        Return _XPressEntryAPIClient.GetDataObjectAndDepedenciesAsync(XPEType, bGetDeleted, bGetDeletedDependencies, iRecordID, operationID)
+        Return _XPressEntryAPIInstance(False).GetDataObjectAndDepedenciesAsync(XPEType, bGetDeleted, bGetDeletedDependencies, iRecordID, operationID)
     End Function
 
     Public Function GetDataManagerSyncCountAsync(filter As SyncSummaryFilter, operationID As System.Guid, DMGuid As Guid) As System.Threading.Tasks.Task(Of Integer) Implements IXPressEntryAPI.GetDataManagerSyncCountAsync
-        Return _XPressEntryAPIClient.GetDataManagerSyncCountAsync(filter, operationID, DMGuid)
+        Return _XPressEntryAPIInstance(False).GetDataManagerSyncCountAsync(filter, operationID, DMGuid)
     End Function
 
     Public Function GetDataManagerSyncsAsync(filter As SyncSummaryFilter, iLimit As Integer, iOffset As Integer, sOrderBy As String, operationID As System.Guid, DMGuid As Guid) As System.Threading.Tasks.Task(Of AsyncDataTableResult) Implements IXPressEntryAPI.GetDataManagerSyncsAsync
-        Return _XPressEntryAPIClient.GetDataManagerSyncsAsync(filter, iLimit, iOffset, sOrderBy, operationID, DMGuid)
+        Return _XPressEntryAPIInstance(False).GetDataManagerSyncsAsync(filter, iLimit, iOffset, sOrderBy, operationID, DMGuid)
     End Function
 
     Public Function GetDataManagerSyncLogsAsync(iSyncID As Integer, filter As SyncLogFilter, iLimit As Integer, iOffset As Integer, operationID As System.Guid) As System.Threading.Tasks.Task(Of AsyncDataTableResult) Implements IXPressEntryAPI.GetDataManagerSyncLogsAsync
-        Return _XPressEntryAPIClient.GetDataManagerSyncLogsAsync(iSyncID, filter, iLimit, iOffset, operationID)
+        Return _XPressEntryAPIInstance(False).GetDataManagerSyncLogsAsync(iSyncID, filter, iLimit, iOffset, operationID)
     End Function
 
     Public Function GetDataManagerSyncLogCountAsync(iSyncID As Integer, filter As SyncLogFilter, operationID As System.Guid) As System.Threading.Tasks.Task(Of Integer) Implements IXPressEntryAPI.GetDataManagerSyncLogCountAsync
-        Return _XPressEntryAPIClient.GetDataManagerSyncLogCountAsync(iSyncID, filter, operationID)
+        Return _XPressEntryAPIInstance(False).GetDataManagerSyncLogCountAsync(iSyncID, filter, operationID)
     End Function
 
     Public Function GetLDAPGroups(config As Ralvaria.Models.LDAPConfigData, Optional sFilter As String = "") As System.Collections.Generic.List(Of Ralvaria.Models.LDAPGroup) Implements XPressEntry.IXPressEntryAPI.GetLDAPGroups
-        Return _XPressEntryAPIClient.GetLDAPGroups(config, sFilter)
+        Return _XPressEntryAPIInstance(False).GetLDAPGroups(config, sFilter)
     End Function
 
     Public Function SyncLDAPServer(config As Ralvaria.Models.LDAPConfigData) As Boolean Implements IXPressEntryAPI.SyncLDAPServer
-        Return _XPressEntryAPIClient.SyncLDAPServer(config)
+        Return _XPressEntryAPIInstance(False).SyncLDAPServer(config)
     End Function
 
     Public Function ConnectLDAPServer(config As LDAPConfigData) As Boolean Implements IXPressEntryAPI.ConnectLDAPServer
-        Return _XPressEntryAPIClient.ConnectLDAPServer(config)
+        Return _XPressEntryAPIInstance(False).ConnectLDAPServer(config)
     End Function
 
 #Region "Cancel Method"
@@ -171,30 +171,30 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' comes straight from the client Task.
     ''' </summary>
     Public Function ResetAllFacialTemplatesAsync(operationID As System.Guid) As System.Threading.Tasks.Task(Of ErrorResult) Implements XPressEntry.IXPressEntryAPI.ResetAllFacialTemplatesAsync
-        Return _XPressEntryAPIClient.ResetAllFacialTemplatesAsync(operationID)
+        Return _XPressEntryAPIInstance(False).ResetAllFacialTemplatesAsync(operationID)
     End Function
 
     Public Function RunDataManagerFullTestAsync(operationID As Guid) As Task(Of SyncResult) Implements IXPressEntryAPI.RunDataManagerFullTestAsync
-        Return _XPressEntryAPIClient.RunDataManagerFullTestAsync(operationID)
+        Return _XPressEntryAPIInstance(False).RunDataManagerFullTestAsync(operationID)
     End Function
 
     'Cancel
     Public Sub CancelOperation(operationId As System.Guid) Implements XPressEntry.IXPressEntryAPI.CancelOperation
         ' The Guid is forwarded unchanged. Cancelling an unknown or finished operation is
         ' handled entirely by the client.
-        _XPressEntryAPIClient.CancelOperation(operationId)
+        _XPressEntryAPIInstance(False).CancelOperation(operationId)
     End Sub
 
     Public Sub CancelOperations(lst As List(Of System.Guid)) Implements XPressEntry.IXPressEntryAPI.CancelOperations
         ' The list is passed through as given, with no check here for Nothing, an empty list
         ' or duplicate Guids.
-        _XPressEntryAPIClient.CancelOperations(lst)
+        _XPressEntryAPIInstance(False).CancelOperations(lst)
     End Sub
 
 #End Region
 
     Public Sub ReloadOAuthProviders() Implements IXPressEntryAPI.ReloadOAuthProviders
-        _XPressEntryAPIClient.ReloadOAuthProviders()
+        _XPressEntryAPIInstance(False).ReloadOAuthProviders()
     End Sub
 
     ''' <summary>
@@ -202,11 +202,11 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' empty list or empty string.
     ''' </summary>
     Public Function GetOAuthProviderGroupsAsync(provider As OAuthConfigData, Optional groupIds As List(Of String) = Nothing, Optional searchFilter As String = Nothing) As Task(Of OAuthGroupsResult) Implements IXPressEntryAPI.GetOAuthProviderGroupsAsync
-        Return _XPressEntryAPIClient.GetOAuthProviderGroupsAsync(provider, groupIds, searchFilter)
+        Return _XPressEntryAPIInstance(False).GetOAuthProviderGroupsAsync(provider, groupIds, searchFilter)
     End Function
 
     Public Function SyncOAuthProviderAsync(provider As OAuthConfigData) As Task(Of Boolean) Implements IXPressEntryAPI.SyncOAuthProviderAsync
-        Return _XPressEntryAPIClient.SyncOAuthProviderAsync(provider)
+        Return _XPressEntryAPIInstance(False).SyncOAuthProviderAsync(provider)
     End Function
 
     ''' <summary>

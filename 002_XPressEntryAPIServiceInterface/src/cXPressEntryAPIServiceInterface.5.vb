@@ -43,56 +43,6 @@ Partial Public Class cXPressEntryAPIServiceInterface
         Implements XPressEntry.IXPressEntryAPI          '  Implements our API server contract interface
 
 
-        Public Event OnSyncStatusChange As XPressEntry.IXPressEntryAPI.OnSyncStatusChangeEventHandler Implements XPressEntry.IXPressEntryAPI.OnSyncStatusChange
-        Public Event OnAlarmEvents As XPressEntry.IXPressEntryAPI.OnAlarmEventsEventHandler Implements XPressEntry.IXPressEntryAPI.OnAlarmEvents
-        Public Event OnDataManagerLoggedEvent As XPressEntry.IXPressEntryAPI.OnDataManagerLoggedEventEventHandler Implements XPressEntry.IXPressEntryAPI.OnDataManagerLoggedEvent
-        Public Event OnLetsEncryptLoggedEvent As XPressEntry.IXPressEntryAPI.OnLetsEncryptLoggedEventEventHandler Implements XPressEntry.IXPressEntryAPI.OnLetsEncryptLoggedEvent
-        Public Event OnZoneOccupanciesChanged As XPressEntry.IXPressEntryAPI.OnZoneOccupanciesChangedEventHandler Implements XPressEntry.IXPressEntryAPI.OnZoneOccupanciesChanged
-        Public Event OnUserZoneChanged As XPressEntry.IXPressEntryAPI.OnUserZoneChangedEventHandler Implements XPressEntry.IXPressEntryAPI.OnUserZoneChanged
-        Public Event OnDataUpdatedFromDataManagerOrImport As XPressEntry.IXPressEntryAPI.OnDataUpdatedFromDataManagerOrImportEventHandler Implements XPressEntry.IXPressEntryAPI.OnDataUpdatedFromDataManagerOrImport
-
-        Public Event OnMessageToClients As XPressEntry.IXPressEntryAPI.OnMessageToClientsEventHandler Implements XPressEntry.IXPressEntryAPI.OnMessageToClients
-
-        Public Event OnReaderStatusChanged As XPressEntry.IXPressEntryAPI.OnReaderStatusChangedEventHandler Implements XPressEntry.IXPressEntryAPI.OnReaderStatusChanged
-
-        Public Event OnReaderSetupOccurred As XPressEntry.IXPressEntryAPI.OnReaderSetupOccurredEventHandler Implements XPressEntry.IXPressEntryAPI.OnReaderSetupOccurred
-
-        Public Event OnHandheldSetupNumberDevicesChanged As XPressEntry.IXPressEntryAPI.OnHandheldSetupNumberDevicesChangedEventHandler Implements XPressEntry.IXPressEntryAPI.OnHandheldSetupNumberDevicesChanged
-
-        Public Event OnReaderDoorChanged As XPressEntry.IXPressEntryAPI.OnReaderDoorChangedEventHandler Implements XPressEntry.IXPressEntryAPI.OnReaderDoorChanged
-
-        Public Event OnReaderStreamConnected As XPressEntry.IXPressEntryAPI.OnReaderStreamConnectedEventHandler Implements XPressEntry.IXPressEntryAPI.OnReaderStreamConnected
-
-        Public Event OnReaderStreamDisconnected As XPressEntry.IXPressEntryAPI.OnReaderStreamDisconnectedEventHandler Implements XPressEntry.IXPressEntryAPI.OnReaderStreamDisconnected
-
-        Public Event OnServerLogActivity As XPressEntry.IXPressEntryAPI.OnServerLogActivityEventHandler Implements XPressEntry.IXPressEntryAPI.OnServerLogActivity
-        Public Event OnServiceStatusChanged As XPressEntry.IXPressEntryAPI.OnServiceStatusChangedEventHandler Implements XPressEntry.IXPressEntryAPI.OnServiceStatusChanged
-
-        Public Event OnUpdateUIActuateRelay As XPressEntry.IXPressEntryAPI.OnUpdateUIActuateRelayEventHandler Implements XPressEntry.IXPressEntryAPI.OnUpdateUIActuateRelay
-
-        Public Event OnUpdateUiFromFreedomBoardUpdated As XPressEntry.IXPressEntryAPI.OnUpdateUiFromFreedomBoardUpdatedEventHandler Implements XPressEntry.IXPressEntryAPI.OnUpdateUiFromFreedomBoardUpdated
-
-        Public Event OnUpdateUIFromRFIDReaderChanges As XPressEntry.IXPressEntryAPI.OnUpdateUIFromRFIDReaderChangesEventHandler Implements XPressEntry.IXPressEntryAPI.OnUpdateUIFromRFIDReaderChanges
-
-        Public Event OnEventModified As XPressEntry.IXPressEntryAPI.OnEventModifiedEventHandler Implements XPressEntry.IXPressEntryAPI.OnEventModified
-
-        Public Event OnRFIDMessage As XPressEntry.IXPressEntryAPI.OnRFIDMessageEventHandler Implements XPressEntry.IXPressEntryAPI.OnRFIDMessage
-
-        Public Event OnSettingsSaved As XPressEntry.IXPressEntryAPI.OnSettingsSavedEventHandler Implements XPressEntry.IXPressEntryAPI.OnSettingsSaved
-        Public Event OnUDFsUpdated As XPressEntry.IXPressEntryAPI.OnUDFsUpdatedEventHandler Implements XPressEntry.IXPressEntryAPI.OnUDFsUpdated
-
-        ' The new questionnaire activity event
-        Public Event NewQuestionnaireActivity As XPressEntry.IXPressEntryAPI.NewQuestionnaireActivityEventHandler Implements XPressEntry.IXPressEntryAPI.NewQuestionnaireActivity
-        ''' <summary>
-        ''' Raised by ShowErrorMessage below, which is the one place this proxy raises an event
-        ''' itself.
-        ''' </summary>
-        Public Event OnShowErrorMessage As XPressEntry.IXPressEntryAPI.OnShowErrorMessageEventHandler Implements XPressEntry.IXPressEntryAPI.OnShowErrorMessage
-
-        ' The new Alarm event
-        Public Event OnShowAlarmPopupNotification As XPressEntry.IXPressEntryAPI.OnShowAlarmPopupNotificationEventHandler Implements XPressEntry.IXPressEntryAPI.OnShowAlarmPopupNotification
-
-
         ''' <summary>
         ''' The callback object is what the service calls back into over this duplex channel, so
         ''' it must implement the callback contract that IXPressEntryAPI declares. Every member

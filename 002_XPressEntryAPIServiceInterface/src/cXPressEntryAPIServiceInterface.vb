@@ -28,17 +28,6 @@ Partial Public Class cXPressEntryAPIServiceInterface
     Protected m_iOpenTimeout As Integer = 15
     Private m_bForceClose As Boolean = False 'Set on a close if we are closing the channel to the server in order to flush out an error state.  Just slightly quieter exception handling.
 
-    Public Event ActivityCreated As IXPressEntryAPICallbacks.ActivityCreatedEventHandler Implements IXPressEntryAPICallbacks.ActivityCreated
-    Public Event DataObjectsChanged As IXPressEntryAPICallbacks.DataObjectsChangedEventHandler Implements IXPressEntryAPICallbacks.DataObjectsChanged
-    Public Event DataObjectsDeleted As IXPressEntryAPICallbacks.DataObjectsDeletedEventHandler Implements IXPressEntryAPICallbacks.DataObjectsDeleted
-    Public Event ReaderLocationUpdated As IXPressEntryAPICallbacks.ReaderLocationUpdatedEventHandler Implements IXPressEntryAPICallbacks.ReaderLocationUpdated
-    Public Event AlarmUpdated As IXPressEntryAPICallbacks.AlarmUpdatedEventHandler Implements IXPressEntryAPICallbacks.AlarmUpdated
-    Public Event OnSyncStatusChange As IXPressEntryAPI.OnSyncStatusChangeEventHandler Implements IXPressEntryAPI.OnSyncStatusChange
-    Public Event OnAlarmEvents As IXPressEntryAPI.OnAlarmEventsEventHandler Implements IXPressEntryAPI.OnAlarmEvents
-    Public Event OnDataManagerLoggedEvent As IXPressEntryAPI.OnDataManagerLoggedEventEventHandler Implements IXPressEntryAPI.OnDataManagerLoggedEvent
-    Public Event OnLetsEncryptLoggedEvent As IXPressEntryAPI.OnLetsEncryptLoggedEventEventHandler Implements IXPressEntryAPI.OnLetsEncryptLoggedEvent
-    Public Event OnZoneOccupanciesChanged As IXPressEntryAPI.OnZoneOccupanciesChangedEventHandler Implements IXPressEntryAPI.OnZoneOccupanciesChanged
-    Public Event OnDataUpdatedFromDataManagerOrImport As IXPressEntryAPI.OnDataUpdatedFromDataManagerOrImportEventHandler Implements IXPressEntryAPI.OnDataUpdatedFromDataManagerOrImport
     Public Event OnMessageToClients As IXPressEntryAPI.OnMessageToClientsEventHandler Implements IXPressEntryAPI.OnMessageToClients
     Public Event OnReaderStatusChanged As IXPressEntryAPI.OnReaderStatusChangedEventHandler Implements IXPressEntryAPI.OnReaderStatusChanged
     Public Event OnReaderSetupOccurred As IXPressEntryAPI.OnReaderSetupOccurredEventHandler Implements IXPressEntryAPI.OnReaderSetupOccurred
@@ -53,12 +42,6 @@ Partial Public Class cXPressEntryAPIServiceInterface
     Public Event OnUpdateUIFromRFIDReaderChanges As IXPressEntryAPI.OnUpdateUIFromRFIDReaderChangesEventHandler Implements IXPressEntryAPI.OnUpdateUIFromRFIDReaderChanges
     Public Event OnEventModified As IXPressEntryAPI.OnEventModifiedEventHandler Implements IXPressEntryAPI.OnEventModified
     Public Event OnRFIDMessage As IXPressEntryAPI.OnRFIDMessageEventHandler Implements IXPressEntryAPI.OnRFIDMessage
-    Public Event OnUserZoneChanged As IXPressEntryAPI.OnUserZoneChangedEventHandler Implements IXPressEntryAPI.OnUserZoneChanged
-    Public Event OnSettingsSaved As IXPressEntryAPI.OnSettingsSavedEventHandler Implements IXPressEntryAPI.OnSettingsSaved
-    Public Event OnUDFsUpdated As IXPressEntryAPI.OnUDFsUpdatedEventHandler Implements IXPressEntryAPI.OnUDFsUpdated
-    Public Event OnNewQuestionnaireActivity As IXPressEntryAPI.NewQuestionnaireActivityEventHandler Implements IXPressEntryAPI.OnNewQuestionnaireActivity
-    Public Event OnShowErrorMessage As IXPressEntryAPI.OnShowErrorMessageEventHandler Implements IXPressEntryAPI.OnShowErrorMessage
-    Public Event OnShowAlarmPopupNotification As IXPressEntryAPI.OnShowAlarmPopupNotificationEventHandler Implements IXPressEntryAPI.OnShowAlarmPopupNotification
 
     Public Property OpenTimeout As Integer
         Set(value As Integer)
@@ -83,7 +66,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' <param name="bValidateServiceCert">True to validate the XPress Entry Service Certificate against the NetTCP connection.</param>
     ''' <param name="sCertificateIdentity">Default hostname on the certificate.</param>
     ''' <param name="bUseTimer">Flag designating whether to use the timer to trigger status changed events.</param>
-    Public Sub New(ByVal sHostName As String, ByVal res As LoginResult, ByVal sClientName As String,
+    Public Sub New(ByVal sHostName As String, ByVal res As Ralvaria.Authentication.LoginResult, ByVal sClientName As String,
                    ByVal bValidateServiceCert As Boolean, ByVal sCertificateIdentity As String,
                    Optional bUseTimer As Boolean = True, Optional ByVal iAuthPort As Integer = 30001)
         m_sServiceHostName = sHostName
@@ -172,6 +155,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' <param name="bValidate">True to validate the XPress Entry Service Certificate against the NetTCP connection.</param>
     ''' <param name="sCertID">Default hostname on the certificate.</param>
     Public Sub SetServiceConnectionDetails(ByVal sHostName As String, jwt As String, ByVal bValidate As Boolean, ByVal sCertID As String)
+        If _tokenManager IsNot Nothing AndAlso Not String.IsNullOrEmpty(jwt) Then _tokenManager.UpdateTokens(New Ralvaria.Authentication.LoginResult With {.Success = True, .AccessToken = jwt})
         If m_sServiceHostName <> sHostName OrElse bValidate <> _validateCertificate OrElse sCertID <> _certificateIdentitiy Then
             _certificateIdentitiy = sCertID
             _validateCertificate = bValidate
@@ -202,7 +186,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
         Return _tokenManager.IsAuthExpired
     End Function
 
-    Public Sub UpdateTokens(res As LoginResult)
+    Public Sub UpdateTokens(res As Ralvaria.Authentication.LoginResult)
         If _tokenManager Is Nothing OrElse res Is Nothing Then Return
         _tokenManager.UpdateTokens(res)
     End Sub
@@ -266,10 +250,13 @@ Partial Public Class cXPressEntryAPIServiceInterface
             'Removing reliable session causes the session keep alive to fail on some customer servers (probably behind SSL proxies).
             'I'm still looking for why, but it's probably a firewall/proxy that closes connections quickly or a network setting with long timeouts...
             'Require network connections to be continuous otherwise Windows power management will time them out.
-            binding.ReliableSession.Enabled = True
-            binding.ReliableSession.Ordered = True
-            'Make this really long so that it doesn't timeout if someone clicks a button on the client but doesn't get through to the server for a minute on the client
-            binding.ReliableSession.InactivityTimeout = New System.TimeSpan(0, 0, 25)
+            'Mono's NetTcpBinding has no reliable session (ReliableSession is Nothing there).
+            If binding.ReliableSession IsNot Nothing Then
+                binding.ReliableSession.Enabled = True
+                binding.ReliableSession.Ordered = True
+                'Make this really long so that it doesn't timeout if someone clicks a button on the client but doesn't get through to the server for a minute on the client
+                binding.ReliableSession.InactivityTimeout = New System.TimeSpan(0, 0, 25)
+            End If
 
             Dim _addr As EndpointAddress = Nothing
             If Not _validateCertificate Then
@@ -346,7 +333,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
     ''' <summary>Register the service client and XPress Entry Service Event Client if both are listening.  Need this to be able to introduce to automate testing scripts.</summary>
     ''' <param name="sName">Name of the connecting service client.</param>
     ''' <remarks></remarks>
-    Public Sub SubscribeClient(ByVal sName As String)
+    Public Sub SubscribeClient(ByVal sName As String) Implements IXPressEntryCommonAPI.SubscribeClient
         _XPressEntryAPIClient.SubscribeClient(sName)
         m_bSubscribed = True
         SetTimerAndStatusChanged("Service Connected", modXPEDataTypes.CONNECTION_STATUS.SERVICE_CONNECTED, True)
@@ -363,7 +350,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
 
     ''' <summary>Raises the status changed event to make it be a public event between namespaces.</summary>
     ''' <remarks></remarks>
-    Public Sub RaiseOnServiceStatusChanged(ByVal bConnected As Boolean, ByVal iConnectedStatus As modXPEDataTypes.CONNECTION_STATUS, ByVal sMsg As String) Implements IXPressEntryAPICallbacks.RaiseOnServiceStatusChanged
+    Public Sub RaiseOnServiceStatusChanged(ByVal bConnected As Boolean, ByVal iConnectedStatus As modXPEDataTypes.CONNECTION_STATUS, ByVal sMsg As String)
         Static s_ConnectedStatus As modXPEDataTypes.CONNECTION_STATUS = modXPEDataTypes.CONNECTION_STATUS.SERVICE_NOT_RUNNING
 
         'Raise an event to the API parent in case it is on re-connect request.
@@ -377,7 +364,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
     End Sub
     ''' <summary>Unsubscribe from the service.</summary>
     ''' <remarks></remarks>
-    Public Sub UnsubscribeClient()
+    Public Sub UnsubscribeClient() Implements IXPressEntryCommonAPI.UnsubscribeClient
         Try
             'Only unsubscribe if a subscribe is fired and it works.
             If m_bSubscribed Then
@@ -423,15 +410,15 @@ Partial Public Class cXPressEntryAPIServiceInterface
         RaiseEvent OnAlarmEvents(lstAlarms, iQueueCount)
     End Sub
 
-    Public Sub UpdateUIFromRFIDReaderChanges(iConnectionStatus As Integer, localId As Integer) Implements IRalvariaRFIDCallbacks.UpdateUIFromRFIDReaderChanges
+    Public Sub UpdateUIFromRFIDReaderChanges(iConnectionStatus As Integer, localId As Integer) Implements IRalvariaRFIDCallbacks.UpdateUIFromRFIDReaderChanges, IXPressEntryAPICallbacks.UpdateUIFromRFIDReaderChanges
         RaiseEvent OnUpdateUIFromRFIDReaderChanges(iConnectionStatus, localId)
     End Sub
 
-    Public Sub UpdateUIActuateRelay(iRFIDReaderID As Integer, bSuccess As Boolean, bOn As Boolean, iPort As Integer, sErr As String) Implements IRalvariaRFIDCallbacks.UpdateUIActuateRelay
+    Public Sub UpdateUIActuateRelay(iRFIDReaderID As Integer, bSuccess As Boolean, bOn As Boolean, iPort As Integer, sErr As String) Implements IRalvariaRFIDCallbacks.UpdateUIActuateRelay, IXPressEntryAPICallbacks.UpdateUIActuateRelay
         RaiseEvent OnUpdateUIActuateRelay(iRFIDReaderID, bSuccess, bOn, iPort, sErr)
     End Sub
 
-    Public Sub UpdateUiFromFreedomBoardUpdated(iRFID As Integer, iBadges As Integer, iBadgelength As Integer, iCurrentIndex As Integer) Implements IRalvariaRFIDCallbacks.UpdateUiFromFreedomBoardUpdated
+    Public Sub UpdateUiFromFreedomBoardUpdated(iRFID As Integer, iBadges As Integer, iBadgelength As Integer, iCurrentIndex As Integer) Implements IRalvariaRFIDCallbacks.UpdateUiFromFreedomBoardUpdated, IXPressEntryAPICallbacks.UpdateUiFromFreedomBoardUpdated
         RaiseEvent OnUpdateUiFromFreedomBoardUpdated(iRFID, iBadges, iBadgelength, iCurrentIndex)
     End Sub
     Public Sub DataManagerLoggedEvent(ByVal sender As Object, DMGuid As Guid, ByVal sEvent As String, lvl As LOG_TYPE) Implements IXPressEntryAPICallbacks.DataManagerLoggedEvent
@@ -480,26 +467,26 @@ Partial Public Class cXPressEntryAPIServiceInterface
         RaiseEvent OnReaderStatusChanged(lst)
     End Sub
 
-    Public Sub ReaderSetupOccurred(rdr As ReaderData) Implements IXPressEntryEventsCallbacks.ReaderSetupOccurred
+    Public Sub ReaderSetupOccurred(rdr As ReaderData) Implements IXPressEntryAPICallbacks.ReaderSetupOccurred
         RaiseEvent OnReaderSetupOccurred(rdr)
 
     End Sub
 
-    Public Sub HandheldSetupNumberDevicesChanged(iCount As Integer) Implements IXPressEntryEventsCallbacks.HandheldSetupNumberDevicesChanged
+    Public Sub HandheldSetupNumberDevicesChanged(iCount As Integer) Implements IXPressEntryAPICallbacks.HandheldSetupNumberDevicesChanged
         RaiseEvent OnHandheldSetupNumberDevicesChanged(iCount)
     End Sub
 
-    Public Sub ReaderDoorChanged(rdr As ReaderData) Implements IXPressEntryEventsCallbacks.ReaderDoorChanged
+    Public Sub ReaderDoorChanged(rdr As ReaderData) Implements IXPressEntryAPICallbacks.ReaderDoorChanged
         RaiseEvent OnReaderDoorChanged(rdr)
 
     End Sub
 
-    Public Sub DataUpdatedFromDataManagerOrImport(ht As Hashtable) Implements IXPressEntryEventsCallbacks.DataUpdatedFromDataManagerOrImport
+    Public Sub DataUpdatedFromDataManagerOrImport(ht As Hashtable) Implements IXPressEntryAPICallbacks.DataUpdatedFromDataManagerOrImport
         RaiseEvent OnDataUpdatedFromDataManagerOrImport(ht)
 
     End Sub
 
-    Public Sub RFIDMessage(ByVal logLevel As LOG_TYPE, ByVal sMsg As String, ByVal sIPAndPort As String, ByVal iRFIDType As Integer, ByVal iReaderID As Integer) Implements IRalvariaRFIDCallbacks.RFIDMessage
+    Public Sub RFIDMessage(ByVal logLevel As LOG_TYPE, ByVal sMsg As String, ByVal sIPAndPort As String, ByVal iRFIDType As Integer, ByVal iReaderID As Integer) Implements IRalvariaRFIDCallbacks.RFIDMessage, IXPressEntryAPICallbacks.RFIDMessage
         RaiseEvent OnRFIDMessage(logLevel, sMsg, sIPAndPort, iRFIDType, iReaderID)
     End Sub
 #Region " IDisposable Support "

@@ -1,0 +1,110 @@
+''' <summary>The service jobs the guard client runs through 002, each a round trip with what it sent coming back.</summary>
+<Collection("service")>
+Public Class JobTests
+    Private ReadOnly m_svc As ServiceFixture
+
+    Public Sub New(svc As ServiceFixture)
+        m_svc = svc
+    End Sub
+
+    <Fact>
+    Public Sub SavedSettingsReachTheOtherClients()
+        Using api = m_svc.NewClient("settings-editor"), other = m_svc.NewClient("settings-watcher")
+            Dim received As cSettingsVariables = Nothing
+            AddHandler other.OnSettingsSaved, Sub(s) received = s
+            other.GetXPEAPIClient(False)
+            Dim settings = api.GetSettingsData().GetSettingsVariables()
+            settings.SDatabaseName = "xpe_site_7"
+            api.XPESettingsUpdated(settings)
+            ServiceFixture.WaitFor(Function() received IsNot Nothing)
+            Assert.Equal("xpe_site_7", received.SDatabaseName)
+            Assert.Equal("xpe_site_7", other.GetSettingsData().GetSettingsVariables().SDatabaseName)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BadgesAndUsers()
+        Using api = m_svc.NewClient("enroll")
+            Dim sErr As String = "", iBadgeID As Integer = -1
+            Assert.True(api.SaveOrUpdateBadge(New BadgeData With {.badge_no = "40017"}, sErr, False, iBadgeID), sErr)
+            Assert.True(api.IsBadgeNumberInUse("40017", "", sErr))
+            Assert.False(api.IsBadgeNumberInUse("40018", "", sErr))
+            Assert.Equal("40017", Assert.Single(api.GetBadges(10, 0, iBadgeID, sErr)).badge_no)
+            Assert.Equal("40018", api.GetNextBadge())
+            Assert.True(api.DeleteBadge(iBadgeID, sErr))
+            Assert.False(api.IsBadgeNumberInUse("40017", "", sErr))
+
+            Dim u As BaseData = New UserData With {.first_name = "Carla", .last_name = "Visitor"}
+            Assert.True(api.UpdateOrCreateDataObject(u, sErr), sErr)
+            Dim iTotal As Integer = -1
+            Dim lst = api.GetUsers(10, 0, -1, sErr, "Carla", iTotal, False)
+            Assert.Equal(1, iTotal)
+            Assert.Equal("Visitor", Assert.Single(lst).last_name)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReadersDoorsAndHandhelds()
+        Using api = m_svc.NewClient("desk")
+            Dim sName As String = "", sErr As String = ""
+            Dim iReader = api.FindOrCreateClientReader("GUARD-PC", "0f8fad5b-d9cb-469f-a165-70867728950e", sName)
+            Assert.True(iReader > 0)
+            Dim sAgain As String = ""
+            Assert.Equal(iReader, api.FindOrCreateClientReader("OTHER-NAME", "0f8fad5b-d9cb-469f-a165-70867728950e", sAgain))
+            Assert.Equal("GUARD-PC", sAgain)
+            Assert.Contains(api.GetAllReaders(sErr), Function(r) r.id = iReader)
+            Assert.DoesNotContain(api.GetAllHandhelds(sErr), Function(r) r.id = iReader)
+            Dim door = api.FindOrCreateDoor("Main gate", sErr)
+            Assert.Equal(door.id, api.FindOrCreateDoor("Main gate", sErr).id)
+            Assert.Contains(api.GetAllDoors(sErr), Function(d) d.id = door.id)
+            Assert.True(api.SendHandheldControlMessage(New List(Of Integer) From {iReader}, 128, 1, "restart"))
+            Assert.Equal(1, m_svc.Db.GetDataTableBySQL($"SELECT * FROM operations_log WHERE reader_id = {iReader} AND operation = 128").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ActivityZonesAndMuster()
+        Using api = m_svc.NewClient("gate"), other = m_svc.NewClient("dashboard")
+            Dim activity As New List(Of ActivityData), moved As List(Of UserLastZoneData) = Nothing, bOccupancy As Boolean
+            AddHandler other.ActivityCreated, Sub(l) activity.AddRange(l)
+            AddHandler other.OnUserZoneChanged, Sub(l) moved = l
+            AddHandler other.OnZoneOccupanciesChanged, Sub() bOccupancy = True
+            other.GetXPEAPIClient(False)
+            Dim act As BadgeActivityData = Nothing, sErr As String = ""
+            Assert.True(api.EnterExitUser(1, "Alice Admin", 3, "40017", True, 2, 4, Date.Now, True, act, "", 0, "", "", sErr, ""), sErr)
+            ServiceFixture.WaitFor(Function() activity.Any(Function(a) a.id = act.id))
+            Assert.Equal(act.id, api.GetBadgeActivity(1, 0, sErr)(0).id)
+
+            api.UserLastZoneHasChanged(New List(Of UserLastZoneData) From {New UserLastZoneData})
+            ServiceFixture.WaitFor(Function() moved IsNot Nothing AndAlso bOccupancy)
+
+            Dim iScanned, iMissing As Integer
+            Assert.True(api.MusterUser(9, 1, 2, Date.Now.AddMinutes(-1), 1, "Alice Admin", 3, "40017", 2, sErr), sErr)
+            Assert.True(api.GetMusterCounts(9, iScanned, iMissing, sErr))
+            Assert.Equal(1, iScanned)
+            Assert.Single(api.GetMusterActivities(9, Date.Now.AddHours(-1), 10, sErr))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EventsAndAlarms()
+        Using api = m_svc.NewClient("events"), other = m_svc.NewClient("alarm-watch")
+            Dim modified As New List(Of Integer), alarms As New List(Of AlarmActivityData)
+            AddHandler other.OnEventModified, Sub(i) modified.Add(i)
+            AddHandler other.AlarmUpdated, Sub(l) alarms.AddRange(l)
+            other.GetXPEAPIClient(False)
+            Dim ev As New EventData, sErr As String = ""
+            Assert.True(api.SaveEvent(ev, sErr), sErr)
+            Assert.True(ev.id > 0)
+            Assert.Equal(ev.id, api.LoadEvent(ev.id, sErr).id)
+            ServiceFixture.WaitFor(Function() modified.Contains(ev.id))
+            Assert.True(api.DeleteEvent(ev.id, sErr))
+            Assert.DoesNotContain(api.ListEvents("", False, False, sErr), Function(e) e.id = ev.id)
+
+            Dim iOpen = api.GetAlarmsCount(False, "", sErr)
+            Assert.True(api.GenerateAlarm("Door forced open", "Main gate", 3))
+            ServiceFixture.WaitFor(Function() alarms.Any(Function(a) a.description = "Door forced open" AndAlso a.source = "Main gate"))
+            Assert.Equal(iOpen + 1, api.GetAlarmsCount(False, "", sErr))
+        End Using
+    End Sub
+End Class

@@ -1,0 +1,109 @@
+Imports System.Net
+Imports System.Net.Sockets
+
+''' <summary>
+''' The XPressEntry service stand-in (stubs/XPressEntryService) run as its own process on net.tcp 29999 (the port 002
+''' connects to) and its /auth host on a free port, over a SQLite database made from 010's schema with one login, and
+''' a certificate made with openssl that Mono's HttpClient is told to trust for the run.
+''' </summary>
+Public Class ServiceFixture
+    Implements IDisposable
+
+    Public Shared ReadOnly Root As String = FindRoot()
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "xpe-api-tests-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly AuthPort As Integer = FreePort()
+    Public ReadOnly Db As cDb
+    Public ReadOnly Login As Ralvaria.Authentication.LoginResult
+    Private ReadOnly m_service As Process
+    Private ReadOnly m_trustFile As String
+
+    Public Sub New()
+        Directory.CreateDirectory(Dir)
+        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=localhost -addext subjectAltName=DNS:localhost")
+        Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+        Run("cert-sync", "--user cert.pem")
+        m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run("openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
+
+        Db = New cDb("Data Source=" & Path.Combine(Dir, "service.db"), DB_TYPES.Sqlite)
+        For Each stmt In File.ReadAllText(Path.Combine(Root, "010_RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
+            Db.ExecuteNonQuery(stmt, Nothing)
+        Next
+        Db.ExecuteNonQuery("INSERT INTO client_settings(id, startup_page, enabled_pages) VALUES (1, 3, '1,2,3')", Nothing)
+        Db.ExecuteNonQuery("INSERT INTO roles(id, name, client_settings_id, is_admin, can_view_records, can_edit_records) VALUES (1, 'Admin', 1, 1, 1, 1)", Nothing)
+        Db.ExecuteNonQuery("INSERT INTO users(id, first_name, last_name) VALUES (1, 'Alice', 'Admin')", Nothing)
+        Db.ExecuteNonQuery("INSERT INTO logins(username, email, password, salt, encryption_method, role_id, user_id) VALUES ('alice', 'alice@xpe.test', @p, '', 1, 1, 1)",
+                           New List(Of Common.DbParameter) From {Db.NewDbParameter("@p", DbType.String, BCrypt.Net.BCrypt.HashPassword("admin-pw").Replace("$2a$", "$2y$"))})
+
+        Dim exe = Path.Combine(Root, "stubs", "XPressEntryService", "bin", "Debug", "net48", "XPressEntryService.exe")
+        Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --auth-port {AuthPort} --cert ""{Path.Combine(Dir, "cert.pfx")}"" --cert-password test") With {.UseShellExecute = False}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' 002 connects to 29999 only: wait for a service another test run started there to end.
+        WaitFor(Function() Not Listening(29999), 300)
+        m_service = Process.Start(psi)
+        WaitFor(Function() Listening(29999) AndAlso Listening(AuthPort))
+        Login = cInternalJWTAuth.LoginStandardAsync("localhost", "alice", "admin-pw", AuthPort).Result
+        Assert.True(Login.Success, Login.ErrorMessage)
+    End Sub
+
+    ''' <summary>A client of the service as the guard client makes one: 002's proxy with a login's tokens.</summary>
+    Public Function NewClient(sName As String, Optional res As Ralvaria.Authentication.LoginResult = Nothing) As cXPressEntryAPIServiceInterface
+        Return New cXPressEntryAPIServiceInterface("127.0.0.1", If(res, Login), sName, False, "localhost", False, AuthPort)
+    End Function
+
+    Public Shared Sub WaitFor(cond As Func(Of Boolean), Optional iSeconds As Integer = 20)
+        Dim dtUntil = DateTime.Now.AddSeconds(iSeconds)
+        Do Until cond()
+            If DateTime.Now > dtUntil Then Throw New TimeoutException()
+            Thread.Sleep(100)
+        Loop
+    End Sub
+
+    Private Shared Function Listening(iPort As Integer) As Boolean
+        Try
+            Using c As New TcpClient("127.0.0.1", iPort)
+                Return True
+            End Using
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
+
+    Private Function Run(sFile As String, sArgs As String) As String
+        Using p = Process.Start(New ProcessStartInfo(sFile, sArgs) With {.WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+            Dim out = p.StandardOutput.ReadToEndAsync()
+            Dim err = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New Exception($"{sFile} {sArgs}: {err}")
+            Return out.Result
+        End Using
+    End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Private Shared Function FindRoot() As String
+        Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until File.Exists(Path.Combine(d.FullName, "XPressEntry.sln"))
+            d = d.Parent
+        Loop
+        Return d.FullName
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            m_service.Kill()
+        Catch
+        End Try
+        If m_trustFile IsNot Nothing Then File.Delete(m_trustFile)
+    End Sub
+End Class
+
+<CollectionDefinition("service")>
+Public Class ServiceCollection
+    Implements ICollectionFixture(Of ServiceFixture)
+End Class
