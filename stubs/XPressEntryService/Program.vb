@@ -1,6 +1,7 @@
 ' Stands in for the XPressEntry service program (not rebuilt). Starts the SQLite store, 010's cAuthService with its token
 ' service, the HTTPS /auth host and the net.tcp service host, then runs until it is stopped.
 '   XPressEntryService.exe [--port 29999] [--auth-port 30001] [--db path.db] [--cert cert.pfx --cert-password pw]
+'                          [--reports-port 29998] [--reports-db reports.db]  (014's reports service host, XPressEntryService.Reports.vb)
 ' Without --cert it makes a certificate (openssl) next to the database.
 Imports System.Security.Cryptography.X509Certificates
 Imports System.ServiceModel

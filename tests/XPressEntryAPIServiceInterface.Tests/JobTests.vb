@@ -108,3 +108,39 @@ Public Class JobTests
         End Using
     End Sub
 End Class
+
+''' <summary>The admin and reader operations that the service hands to 010 and 012.</summary>
+<Collection("service")>
+Public Class HandOnTests
+    Private ReadOnly m_svc As ServiceFixture
+
+    Public Sub New(svc As ServiceFixture)
+        m_svc = svc
+    End Sub
+
+    Private Function ClientLogin() As Boolean
+        Using http As New Net.Http.HttpClient()
+            Dim body = $"{{""grant_type"":""client_credentials"",""client_id"":""{ServiceFixture.TranslatorClient}"",""client_secret"":""client-secret""}}"
+            Return http.PostAsync($"https://localhost:{m_svc.AuthPort}/auth/initiate", New Net.Http.StringContent(body, Text.Encoding.UTF8, "application/json")).Result.IsSuccessStatusCode
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub RevokedTranslatorClientCanNoLongerLogIn()
+        Using api = m_svc.NewClient("admin")
+            Assert.True(ClientLogin())
+            api.RevokeTranslatorClient(ServiceFixture.TranslatorClient)
+            Assert.False(ClientLogin())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReaderStateComesFromTheRFIDManager()
+        Using api = m_svc.NewClient("rfid")
+            Dim sIP As String = "unchanged"
+            ' No reader thread runs for this reader, so the manager answers -1 and leaves the address as it was.
+            Assert.Equal(-1, api.RFID_GetReaderState(4711, sIP))
+            Assert.Equal("unchanged", sIP)
+        End Using
+    End Sub
+End Class

@@ -14,6 +14,7 @@ Public Class ServiceFixture
     Public ReadOnly AuthPort As Integer = FreePort()
     Public ReadOnly Db As cDb
     Public ReadOnly Login As Ralvaria.Authentication.LoginResult
+    Public Shared ReadOnly TranslatorClient As New Guid("3c9e8d2a-5b4f-4e61-9a7d-2f1e0c3b4a59")
     Private ReadOnly m_service As Process
     Private ReadOnly m_trustFile As String
 
@@ -33,6 +34,9 @@ Public Class ServiceFixture
         Db.ExecuteNonQuery("INSERT INTO users(id, first_name, last_name) VALUES (1, 'Alice', 'Admin')", Nothing)
         Db.ExecuteNonQuery("INSERT INTO logins(username, email, password, salt, encryption_method, role_id, user_id) VALUES ('alice', 'alice@xpe.test', @p, '', 1, 1, 1)",
                            New List(Of Common.DbParameter) From {Db.NewDbParameter("@p", DbType.String, BCrypt.Net.BCrypt.HashPassword("admin-pw").Replace("$2a$", "$2y$"))})
+
+        Db.ExecuteNonQuery("INSERT INTO oauth_clients(id, name, secret, revoked, user_id) VALUES (@id, 'translator', @s, 0, 1)",
+                           New List(Of Common.DbParameter) From {Db.NewDbParameter("@id", DbType.Guid, TranslatorClient), Db.NewDbParameter("@s", DbType.String, BCrypt.Net.BCrypt.HashPassword("client-secret").Replace("$2a$", "$2y$"))})
 
         Dim exe = Path.Combine(Root, "stubs", "XPressEntryService", "bin", "Debug", "net48", "XPressEntryService.exe")
         Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --auth-port {AuthPort} --cert ""{Path.Combine(Dir, "cert.pfx")}"" --cert-password test") With {.UseShellExecute = False}
