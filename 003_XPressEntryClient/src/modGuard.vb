@@ -322,7 +322,7 @@ Public Module modGuard
         Dim sClientID As String = ""
 
         sUsername = My.Computer.Name & "- " & si.Name
-        sClientID = Ralvaria.Encryption.DeviceManagement.GetDeviceId() & "_" & si.User.Value
+        ' sClientID is not sent: the reader is found by GetDeviceId alone (WindowsIdentity.User, once read here, throws on Mono).
 
 
         Try
@@ -931,7 +931,8 @@ Public Module modGuard
             bShowAlerts = False
         Next
 
-        g_frmMDIHost.DockPanel1.AllowEndUserDocking = Not LoggedInUser.IsLayoutLocked
+        ' DockPanelSuite allows no end-user docking under Mono (setting it True throws there).
+        g_frmMDIHost.DockPanel1.AllowEndUserDocking = Not LoggedInUser.IsLayoutLocked AndAlso Type.GetType("Mono.Runtime") Is Nothing
 
         If Not g_frmMDIHost.Visible Then g_frmMDIHost.Show()
 
