@@ -4,7 +4,9 @@ Imports System.Net.Sockets
 ''' <summary>
 ''' The XPressEntry service stand-in (stubs/XPressEntryService) run as its own process on net.tcp 29999 (the port 002
 ''' connects to) and its /auth host on a free port, over a SQLite database made from 010's schema with one login, and
-''' a certificate made with openssl that Mono's HttpClient is told to trust for the run.
+''' a certificate made with openssl that Mono's HttpClient is told to trust for the run (a subject of its own, so that its
+''' entry in Mono's trust store is not another project's). 29999 is one port for every test project: the lock file that
+''' tests/XPressEntryClient.Tests also takes holds it for this run.
 ''' </summary>
 Public Class ServiceFixture
     Implements IDisposable
@@ -16,11 +18,12 @@ Public Class ServiceFixture
     Public ReadOnly Login As Ralvaria.Authentication.LoginResult
     Public Shared ReadOnly TranslatorClient As New Guid("3c9e8d2a-5b4f-4e61-9a7d-2f1e0c3b4a59")
     Private ReadOnly m_service As Process
+    Private ReadOnly m_lock As FileStream
     Private ReadOnly m_trustFile As String
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=localhost -addext subjectAltName=DNS:localhost")
+        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /O=XPressEntryAPIServiceInterface.Tests/CN=localhost -addext subjectAltName=DNS:localhost")
         Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
         Run("cert-sync", "--user cert.pem")
         m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run("openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
@@ -41,7 +44,14 @@ Public Class ServiceFixture
         Dim exe = Path.Combine(Root, "stubs", "XPressEntryService", "bin", "Debug", "net48", "XPressEntryService.exe")
         Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --auth-port {AuthPort} --cert ""{Path.Combine(Dir, "cert.pfx")}"" --cert-password test") With {.UseShellExecute = False}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        ' 002 connects to 29999 only: wait for a service another test run started there to end.
+        Dim dtUntil = DateTime.Now.AddMinutes(5)
+        Do
+            Try
+                m_lock = New FileStream(Path.Combine(Path.GetTempPath(), "xpressentry-service-29999.lock"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+            Catch ex As IOException When DateTime.Now < dtUntil
+                Thread.Sleep(500)
+            End Try
+        Loop While m_lock Is Nothing
         WaitFor(Function() Not Listening(29999), 300)
         m_service = Process.Start(psi)
         WaitFor(Function() Listening(29999) AndAlso Listening(AuthPort))
@@ -101,8 +111,10 @@ Public Class ServiceFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             m_service.Kill()
+            m_service.WaitForExit(5000)
         Catch
         End Try
+        m_lock?.Dispose()
         If m_trustFile IsNot Nothing Then File.Delete(m_trustFile)
     End Sub
 End Class
