@@ -84,7 +84,7 @@ Public Class cXPressReportsServiceHost
         throttle.MaxConcurrentCalls = 150
         throttle.MaxConcurrentInstances = 2000
         throttle.MaxConcurrentSessions = 2000
-        XPressReportsServiceHost.Description.Behaviors.Add(throttle)
+        If XPressReportsServiceHost.Description.Behaviors.Find(Of ServiceThrottlingBehavior)() Is Nothing Then XPressReportsServiceHost.Description.Behaviors.Add(throttle)
 
         If True Then
 
