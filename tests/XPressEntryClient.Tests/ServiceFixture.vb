@@ -4,7 +4,8 @@ Imports System.Net.Sockets
 ''' <summary>
 ''' The XPressEntry service stand-in (stubs/XPressEntryService) as its own process on net.tcp 29999 (the port the service
 ''' client connects to) and its /auth host on a free port, over a SQLite database with two logins, a handheld and a door.
-''' 29999 is one port for every test project: a lock file in the temp folder holds it for this run. The certificate has a
+''' 29999 is one port for every test project: a lock file in the temp folder holds it for this run, and a start that
+''' finds it taken waits for it. The certificate has a
 ''' subject of its own, so that its entry in Mono's trust store is not another project's.
 ''' </summary>
 Public Class ServiceFixture
@@ -15,7 +16,7 @@ Public Class ServiceFixture
     Public ReadOnly Db As cDb
     Public ReadOnly HandheldID As Integer
     Private ReadOnly m_lock As FileStream
-    Private ReadOnly m_service As Process
+    Private m_service As Process
     Private ReadOnly m_trustFile As String
 
     Public Sub New()
@@ -53,13 +54,17 @@ Public Class ServiceFixture
                 Thread.Sleep(500)
             End Try
         Loop While m_lock Is Nothing
-        WaitFor(Function() Not Listening(29999), 300)
 
         Dim exe = Path.Combine(sRoot.FullName, "stubs", "XPressEntryService", "bin", "Debug", "net48", "XPressEntryService.exe")
         Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --auth-port {AuthPort} --cert ""{Path.Combine(Dir, "cert.pfx")}"" --cert-password test") With {.UseShellExecute = False}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        m_service = Process.Start(psi)
-        WaitFor(Function() Listening(29999) AndAlso Listening(AuthPort))
+        ' A service of another test project that took 29999 meanwhile ends this one at its start: wait and start again.
+        Do
+            WaitFor(Function() Not Listening(29999), 300)
+            m_service = Process.Start(psi)
+            WaitFor(Function() m_service.HasExited OrElse (Listening(29999) AndAlso Listening(AuthPort)))
+            Thread.Sleep(1000)
+        Loop While m_service.HasExited
 
         XPressEntryClient.My.Settings.ServiceHostName = "localhost"
         XPressEntryClient.My.Settings.AuthenticationPort = AuthPort
