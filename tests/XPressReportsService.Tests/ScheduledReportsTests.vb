@@ -12,8 +12,6 @@ Public Class ScheduledReportsTests
     ''' <summary>A row of xpr_scheduled_reports for report 1 (User List, PDF) or 2 (Activity by Date, CSV); returns its id.</summary>
     Private Function AddScheduled(iReport As Integer, sInterval As String, range As DATE_RANGES, alert As REPORTALERTTYPE, sData As String, Optional bSendEmpty As Boolean = False) As Integer
         Dim db As New cDb(f.ReportsConn, DB_TYPES.Sqlite)
-        Dim p As New List(Of Common.DbParameter) From {db.NewDbParameter("@r", DbType.Int32, iReport), db.NewDbParameter("@i", DbType.String, If(sInterval, DBNull.Value)),
-            db.NewDbParameter("@d", DbType.Int32, CInt(range)), db.NewDbParameter("@a", DbType.Int32, CInt(alert)), db.NewDbParameter("@ad", DbType.String, sData), db.NewDbParameter("@e", DbType.Int32, If(bSendEmpty, 1, 0))}
         Dim iId As Integer = -1
         Assert.True(db.InsertRecord(New List(Of String) From {"name", "report_id", "interval", "date_range", "report_alert_type", "report_alert_data", "report_alert_filename", "send_empty_report"},
                                     New List(Of Object) From {"sched " & sData, iReport, If(sInterval, DBNull.Value), CInt(range), CInt(alert), sData, "rep_{0:yyyyMMdd}_" & Guid.NewGuid.ToString("N"), If(bSendEmpty, 1, 0)},
