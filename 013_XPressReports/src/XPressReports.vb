@@ -44,7 +44,7 @@ Public Class XPressReports
         Dim address As New EndpointAddress(New Uri(BuildEndpointURL(sHost, iPort)), EndpointIdentity.CreateDnsIdentity(sCertIdentity))
         Dim factory As New ChannelFactory(Of IXPressReports)(BuildBinding(bUseWindowsAuth), address)
         If Not bValidateCert Then factory.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = System.ServiceModel.Security.X509CertificateValidationMode.None
-        factory.Endpoint.Behaviors.Add(New JwtClientBehavior(AddressOf GetToken))
+        factory.Endpoint.Behaviors.Add(New JwtEndpointBehavior(AddressOf GetToken))
         m_remote = factory.CreateChannel()
     End Sub
 
@@ -84,24 +84,6 @@ Public Class XPressReports
         End If
         Return m_sToken
     End Function
-
-    ''' <summary>Adds the JWT of every call through 010's JwtMessageInspector.</summary>
-    Private Class JwtClientBehavior
-        Implements IEndpointBehavior
-        Private ReadOnly m_tokenProvider As Func(Of String)
-        Public Sub New(tokenProvider As Func(Of String))
-            m_tokenProvider = tokenProvider
-        End Sub
-        Public Sub ApplyClientBehavior(endpoint As ServiceEndpoint, clientRuntime As ClientRuntime) Implements IEndpointBehavior.ApplyClientBehavior
-            clientRuntime.MessageInspectors.Add(New JwtMessageInspector(m_tokenProvider))
-        End Sub
-        Public Sub AddBindingParameters(endpoint As ServiceEndpoint, bindingParameters As BindingParameterCollection) Implements IEndpointBehavior.AddBindingParameters
-        End Sub
-        Public Sub ApplyDispatchBehavior(endpoint As ServiceEndpoint, endpointDispatcher As EndpointDispatcher) Implements IEndpointBehavior.ApplyDispatchBehavior
-        End Sub
-        Public Sub Validate(endpoint As ServiceEndpoint) Implements IEndpointBehavior.Validate
-        End Sub
-    End Class
 
     Public Function InitializeXPressReports(ByVal sConn As String, ByVal sConnType As String, ByVal sAppConn As String, ByVal sAppConnType As String,
                                             ByVal bCreate As Boolean, ByRef create_new_db As Boolean, ByVal sReportsSQL As String, ByVal sReportsFileSQL As String,

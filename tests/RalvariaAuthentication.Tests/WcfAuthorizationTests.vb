@@ -22,21 +22,6 @@ Public Class ProbeService
     End Function
 End Class
 
-''' <summary>The guard client's way of sending its token: JwtMessageInspector on the endpoint.</summary>
-Public Class JwtBehavior
-    Implements IEndpointBehavior
-    Public Token As String
-    Public Sub ApplyClientBehavior(endpoint As ServiceEndpoint, clientRuntime As ClientRuntime) Implements IEndpointBehavior.ApplyClientBehavior
-        clientRuntime.MessageInspectors.Add(New JwtMessageInspector(Function() Token))
-    End Sub
-    Public Sub AddBindingParameters(endpoint As ServiceEndpoint, bindingParameters As BindingParameterCollection) Implements IEndpointBehavior.AddBindingParameters
-    End Sub
-    Public Sub ApplyDispatchBehavior(endpoint As ServiceEndpoint, endpointDispatcher As EndpointDispatcher) Implements IEndpointBehavior.ApplyDispatchBehavior
-    End Sub
-    Public Sub Validate(endpoint As ServiceEndpoint) Implements IEndpointBehavior.Validate
-    End Sub
-End Class
-
 <Collection("auth")>
 Public Class WcfAuthorizationTests
     Private ReadOnly m_env As AuthEnvironment
@@ -61,16 +46,16 @@ Public Class WcfAuthorizationTests
             host.Authorization.ServiceAuthorizationManager = New JwtServiceAuthorizationManager(cAuthService.JwtService)
             svc.Manager = host.Authorization.ServiceAuthorizationManager
             host.Open()
-            Dim behavior As New JwtBehavior
+            Dim token As String = Nothing
             Dim factory As New ChannelFactory(Of IProbe)(New NetTcpBinding(SecurityMode.None), address)
-            factory.Endpoint.Behaviors.Add(behavior)
+            factory.Endpoint.Behaviors.Add(New JwtEndpointBehavior(Function() token))
             Dim channel = factory.CreateChannel()
 
-            behavior.Token = cAuthService.InitiateOAuthSession(New OAuthInitiateRequest With {.grant_type = "password", .username = "alice", .password = "admin-pw"}).AccessToken
+            token = cAuthService.InitiateOAuthSession(New OAuthInitiateRequest With {.grant_type = "password", .username = "alice", .password = "admin-pw"}).AccessToken
             Assert.Equal("granted alice", channel.Probe())
-            behavior.Token = behavior.Token.Substring(0, behavior.Token.Length - 4) & "AAAA"
+            token = token.Substring(0, token.Length - 4) & "AAAA"
             Assert.Equal("denied", channel.Probe())
-            behavior.Token = Nothing
+            token = Nothing
             ' Mono's WCF never calls the host's manager itself, so this call still reaches the service.
             Assert.Equal("denied", channel.Probe())
             factory.Close()
