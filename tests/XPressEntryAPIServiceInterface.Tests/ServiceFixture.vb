@@ -5,8 +5,8 @@ Imports System.Net.Sockets
 ''' The XPressEntry service stand-in (stubs/XPressEntryService) run as its own process on net.tcp 29999 (the port 002
 ''' connects to) and its /auth host on a free port, over a SQLite database made from 010's schema with one login, and
 ''' a certificate made with openssl that Mono's HttpClient is told to trust for the run (a subject of its own, so that its
-''' entry in Mono's trust store is not another project's). 29999 is one port for every test project: the lock file that
-''' tests/XPressEntryClient.Tests also takes holds it for this run.
+''' entry in Mono's trust store is not another project's). 29999 is one port for every test project: the listener on
+''' 127.0.0.1:29989 that tests/XPressEntryClient.Tests also takes holds it for this run (Mono keeps no file locks between processes).
 ''' </summary>
 Public Class ServiceFixture
     Implements IDisposable
@@ -18,7 +18,7 @@ Public Class ServiceFixture
     Public ReadOnly Login As Ralvaria.Authentication.LoginResult
     Public Shared ReadOnly TranslatorClient As New Guid("3c9e8d2a-5b4f-4e61-9a7d-2f1e0c3b4a59")
     Private ReadOnly m_service As Process
-    Private ReadOnly m_lock As FileStream
+    Private ReadOnly m_lock As TcpListener
     Private ReadOnly m_trustFile As String
 
     Public Sub New()
@@ -47,8 +47,10 @@ Public Class ServiceFixture
         Dim dtUntil = DateTime.Now.AddMinutes(5)
         Do
             Try
-                m_lock = New FileStream(Path.Combine(Path.GetTempPath(), "xpressentry-service-29999.lock"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
-            Catch ex As IOException When DateTime.Now < dtUntil
+                Dim l As New TcpListener(IPAddress.Loopback, 29989)
+                l.Start()
+                m_lock = l
+            Catch ex As SocketException When DateTime.Now < dtUntil
                 Thread.Sleep(500)
             End Try
         Loop While m_lock Is Nothing
@@ -114,7 +116,7 @@ Public Class ServiceFixture
             m_service.WaitForExit(5000)
         Catch
         End Try
-        m_lock?.Dispose()
+        m_lock?.Stop()
         If m_trustFile IsNot Nothing Then File.Delete(m_trustFile)
     End Sub
 End Class

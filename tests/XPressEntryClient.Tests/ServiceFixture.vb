@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 ''' <summary>
 ''' The XPressEntry service stand-in (stubs/XPressEntryService) as its own process on net.tcp 29999 (the port the service
 ''' client connects to) and its /auth host on a free port, over a SQLite database with two logins, a handheld and a door.
-''' 29999 is one port for every test project: a lock file in the temp folder holds it for this run, and a start that
+''' 29999 is one port for every test project: a listener on 127.0.0.1:29989 holds it for this run (Mono keeps no file locks between processes), and a start that
 ''' finds it taken waits for it. The certificate has a
 ''' subject of its own, so that its entry in Mono's trust store is not another project's.
 ''' </summary>
@@ -15,7 +15,7 @@ Public Class ServiceFixture
     Public ReadOnly AuthPort As Integer = FreePort()
     Public ReadOnly Db As cDb
     Public ReadOnly HandheldID As Integer
-    Private ReadOnly m_lock As FileStream
+    Private ReadOnly m_lock As TcpListener
     Private m_service As Process
     Private ReadOnly m_trustFile As String
 
@@ -49,8 +49,10 @@ Public Class ServiceFixture
         Dim dtUntil = DateTime.Now.AddMinutes(5)
         Do
             Try
-                m_lock = New FileStream(Path.Combine(Path.GetTempPath(), "xpressentry-service-29999.lock"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
-            Catch ex As IOException When DateTime.Now < dtUntil
+                Dim l As New TcpListener(IPAddress.Loopback, 29989)
+                l.Start()
+                m_lock = l
+            Catch ex As SocketException When DateTime.Now < dtUntil
                 Thread.Sleep(500)
             End Try
         Loop While m_lock Is Nothing
@@ -113,7 +115,11 @@ Public Class ServiceFixture
             m_service.WaitForExit(5000)
         Catch
         End Try
-        m_lock?.Dispose()
+        m_lock?.Stop()
         If m_trustFile IsNot Nothing Then File.Delete(m_trustFile)
+        Try
+            Directory.Delete(Dir, True)
+        Catch ex As IOException
+        End Try
     End Sub
 End Class
