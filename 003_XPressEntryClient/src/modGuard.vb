@@ -322,7 +322,8 @@ Public Module modGuard
         Dim sClientID As String = ""
 
         sUsername = My.Computer.Name & "- " & si.Name
-        ' sClientID is not sent: the reader is found by GetDeviceId alone (WindowsIdentity.User, once read here, throws on Mono).
+        ' WindowsIdentity.User throws on Mono: the name stands in for the SID there.
+        sClientID = Ralvaria.Encryption.DeviceManagement.GetDeviceId() & "_" & If(Type.GetType("Mono.Runtime") Is Nothing, si.User.Value, si.Name)
 
 
         Try
