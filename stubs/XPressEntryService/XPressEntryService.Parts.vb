@@ -1,9 +1,11 @@
 ' Stands in for the XPressEntry service (not rebuilt): the operations it hands to the project's libraries, the RFID
 ' reader operations to 012's cRFIDManager and the alarms to 007's AlarmQueue, cAlarmNotificationsProcessor and
 ' cTwilioListener; what those raise goes to the subscribed clients.
+Imports Ralvaria.RFID
 Imports Ralvaria.RFID.modRFIDManager
 Imports XPressEntry
 Imports Ralvaria.Alarms
+Imports System.Data.Common
 
 Partial Public Class XPressEntryService
     Public Shared m_rfid As cRFIDManager
@@ -61,4 +63,32 @@ Partial Public Class XPressEntryService
     Public Sub RFID_NotifyReaderActuateRelay(bOpenGate As Boolean, iReaderID As Integer, iAntennaId As Integer, iSeconds As Integer) Implements IRalvariaRFIDReaders.RFID_NotifyReaderActuateRelay
         m_rfid.NotifyReaderToActuateRelay(bOpenGate, iReaderID, iAntennaId, iSeconds)
     End Sub
+
+    ''' <summary>Loads the RFID readers of the store's live readers (all, or the one of iReaderID) with their antennas
+    ''' into the manager; loading all also closes the reader threads that are no longer among them.</summary>
+    Public Sub RFID_UpdateOrCreateReaderThreadsFromDatabase(Optional iReaderID As Integer = -1) Implements IRalvariaRFIDReaders.RFID_UpdateOrCreateReaderThreadsFromDatabase
+        Dim db = m_store.Db
+        Dim dt = db.GetDataTableBySQL("SELECT rf.*, r.name AS sReaderName FROM rfid_readers rf INNER JOIN readers r ON r.rfid_reader_id = rf.id WHERE rf.deleted_at IS NULL AND r.deleted_at IS NULL" & If(iReaderID > 0, " AND rf.id = @id", ""),
+                                      New List(Of DbParameter) From {db.NewDbParameter("@id", DbType.Int32, iReaderID)})
+        Dim antennas = db.GetDataTableBySQL("SELECT * FROM rfid_antennas WHERE deleted_at IS NULL").Rows.Cast(Of DataRow)
+        Dim lst As New List(Of RFIDReaderInfo)
+        For Each r As DataRow In dt.Rows
+            Dim info = Fill(New RFIDReaderInfo With {.iRFIDReaderID = NullToInteger(r("id")), .lAntennaInfo = New List(Of RFIDAntennaInfo)}, r)
+            For Each a In antennas.Where(Function(x) NullToInteger(x("ReaderID")) = info.iRFIDReaderID)
+                Dim ai = Fill(New RFIDAntennaInfo With {.ReaderType = info.iTypeId}, a)
+                If Not a.IsNull("mode") Then ai.liModes.Add(NullToInteger(a("mode")))
+                info.lAntennaInfo.Add(ai)
+            Next
+            lst.Add(info)
+        Next
+        m_rfid.UpdateOrCreateReaderThreadsFromDatabase(lst, iReaderID > 0)
+    End Sub
+
+    ''' <summary>Sets each field of o that the row has a (non-null) column of that name for.</summary>
+    Private Shared Function Fill(Of T)(o As T, r As DataRow) As T
+        For Each f In GetType(T).GetFields().Where(Function(x) r.Table.Columns.Contains(x.Name) AndAlso Not r.IsNull(x.Name))
+            f.SetValue(o, If(f.FieldType.IsEnum, [Enum].ToObject(f.FieldType, r(f.Name)), Convert.ChangeType(r(f.Name), f.FieldType)))
+        Next
+        Return o
+    End Function
 End Class

@@ -210,7 +210,5 @@ Partial Public Class XPressEntryService
     Public Function GetActivityFormFields(bRetrieveDeletedAtForms As Boolean, ByRef sErr As String) As DataTable Implements IXPressEntryQuestionnaire.GetActivityFormFields
         Return New DataTable("result")
     End Function
-    Public Sub RFID_UpdateOrCreateReaderThreadsFromDatabase(Optional iReaderID As Integer = -1) Implements IRalvariaRFIDReaders.RFID_UpdateOrCreateReaderThreadsFromDatabase
-    End Sub
 
 End Class

@@ -143,4 +143,24 @@ Public Class HandOnTests
             Assert.Equal("unchanged", sIP)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ReaderReloadedFromTheDatabaseBecomesAReaderThread()
+        Using api = m_svc.NewClient("rfid-setup"), dev As New ProtracDevice("127.0.0.1")
+            Dim iReader As Integer = -1, sErr As String = "", sIP As String = ""
+            Assert.True(api.CreateReader(New ReaderData, True, iReader, sErr), sErr)
+            ' Its RFID reader (a Protrac at 127.0.0.1) and antenna, kept beside it in the service's database (written by sqlite3:
+            ' this process's own SQLite writes to the file were lost once the service had written to it).
+            Using p = Process.Start(New ProcessStartInfo("sqlite3", $"-cmd "".timeout 5000"" ""{Path.Combine(m_svc.Dir, "service.db")}"" ""INSERT INTO rfid_readers (id, iTypeId, sIPAddress, iTagCollectionInterval, iWaitToSendAlarmMS) VALUES (90, 1, '127.0.0.1', 300, 300); INSERT INTO rfid_antennas (ReaderID, AntennaPort, LocationType, LocationID, mode) VALUES (90, 1, 1, 1, 1); UPDATE readers SET rfid_reader_id = 90 WHERE id = {iReader}""") With {.UseShellExecute = False})
+                p.WaitForExit()
+                Assert.Equal(0, p.ExitCode)
+            End Using
+            Assert.Equal(-1, api.RFID_GetReaderState(90, sIP))
+            api.RFID_UpdateOrCreateReaderThreadsFromDatabase(90)
+            ServiceFixture.WaitFor(Function() api.RFID_GetReaderState(90, sIP) = 1 AndAlso dev.Connected)
+            Assert.True(api.DeleteDataObject(ApplicationDataTypes.ReaderData, iReader, sErr), sErr)
+            api.RFID_UpdateOrCreateReaderThreadsFromDatabase()
+            Assert.Equal(-1, api.RFID_GetReaderState(90, sIP))
+        End Using
+    End Sub
 End Class
