@@ -410,15 +410,15 @@ Partial Public Class cXPressEntryAPIServiceInterface
         RaiseEvent OnAlarmEvents(lstAlarms, iQueueCount)
     End Sub
 
-    Public Sub UpdateUIFromRFIDReaderChanges(iConnectionStatus As Integer, localId As Integer) Implements IRalvariaRFIDCallbacks.UpdateUIFromRFIDReaderChanges, IXPressEntryAPICallbacks.UpdateUIFromRFIDReaderChanges
+    Public Sub UpdateUIFromRFIDReaderChanges(iConnectionStatus As Integer, localId As Integer) Implements IRalvariaRFIDCallbacks.UpdateUIFromRFIDReaderChanges
         RaiseEvent OnUpdateUIFromRFIDReaderChanges(iConnectionStatus, localId)
     End Sub
 
-    Public Sub UpdateUIActuateRelay(iRFIDReaderID As Integer, bSuccess As Boolean, bOn As Boolean, iPort As Integer, sErr As String) Implements IRalvariaRFIDCallbacks.UpdateUIActuateRelay, IXPressEntryAPICallbacks.UpdateUIActuateRelay
+    Public Sub UpdateUIActuateRelay(iRFIDReaderID As Integer, bSuccess As Boolean, bOn As Boolean, iPort As Integer, sErr As String) Implements IRalvariaRFIDCallbacks.UpdateUIActuateRelay
         RaiseEvent OnUpdateUIActuateRelay(iRFIDReaderID, bSuccess, bOn, iPort, sErr)
     End Sub
 
-    Public Sub UpdateUiFromFreedomBoardUpdated(iRFID As Integer, iBadges As Integer, iBadgelength As Integer, iCurrentIndex As Integer) Implements IRalvariaRFIDCallbacks.UpdateUiFromFreedomBoardUpdated, IXPressEntryAPICallbacks.UpdateUiFromFreedomBoardUpdated
+    Public Sub UpdateUiFromFreedomBoardUpdated(iRFID As Integer, iBadges As Integer, iBadgelength As Integer, iCurrentIndex As Integer) Implements IRalvariaRFIDCallbacks.UpdateUiFromFreedomBoardUpdated
         RaiseEvent OnUpdateUiFromFreedomBoardUpdated(iRFID, iBadges, iBadgelength, iCurrentIndex)
     End Sub
     Public Sub DataManagerLoggedEvent(ByVal sender As Object, DMGuid As Guid, ByVal sEvent As String, lvl As LOG_TYPE) Implements IXPressEntryAPICallbacks.DataManagerLoggedEvent
@@ -486,7 +486,7 @@ Partial Public Class cXPressEntryAPIServiceInterface
 
     End Sub
 
-    Public Sub RFIDMessage(ByVal logLevel As LOG_TYPE, ByVal sMsg As String, ByVal sIPAndPort As String, ByVal iRFIDType As Integer, ByVal iReaderID As Integer) Implements IRalvariaRFIDCallbacks.RFIDMessage, IXPressEntryAPICallbacks.RFIDMessage
+    Public Sub RFIDMessage(ByVal logLevel As LOG_TYPE, ByVal sMsg As String, ByVal sIPAndPort As String, ByVal iRFIDType As Integer, ByVal iReaderID As Integer) Implements IRalvariaRFIDCallbacks.RFIDMessage
         RaiseEvent OnRFIDMessage(logLevel, sMsg, sIPAndPort, iRFIDType, iReaderID)
     End Sub
 #Region " IDisposable Support "

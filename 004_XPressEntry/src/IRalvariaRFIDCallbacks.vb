@@ -2,8 +2,8 @@ Imports System.ServiceModel
 Imports Ralvaria.Utilities.Logging
 
 ''' <summary>
-''' Callbacks of the RFID reader operations (IRalvariaRFIDReaders) to a client. The same four
-''' operations are on IXPressEntryAPICallbacks, the callback contract the service calls.
+''' Callbacks of the RFID reader operations (IRalvariaRFIDReaders) to a client. IXPressEntryAPICallbacks,
+''' the callback contract the service calls, inherits them.
 ''' </summary>
 <ServiceContract(SessionMode:=SessionMode.Required)>
 Public Interface IRalvariaRFIDCallbacks

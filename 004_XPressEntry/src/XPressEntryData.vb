@@ -15,7 +15,7 @@ Imports XPressEntry.modXPEDataTypes
 ''' </summary>
 <ServiceContract(SessionMode:=SessionMode.Required, ProtectionLevel:=ProtectionLevel.EncryptAndSign)>
 Public Interface IXPressEntryAPICallbacks
-    Inherits IXPressEntryEventsCallbacks, IXPressEntryQuestionnaireCallbacks
+    Inherits IXPressEntryEventsCallbacks, IXPressEntryQuestionnaireCallbacks, IRalvariaRFIDCallbacks
 
     ''' <summary>
     ''' sender is typed Object, so its runtime type must be known to the data contract
@@ -69,18 +69,6 @@ Public Interface IXPressEntryAPICallbacks
     ''' </summary>
     <OperationContract(IsOneWay:=True)>
     Sub DataUpdatedFromDataManagerOrImport(ht As Hashtable)
-
-    <OperationContract(IsOneWay:=True)>
-    Sub UpdateUIFromRFIDReaderChanges(iConnectionStatus As Integer, localId As Integer)
-
-    <OperationContract(IsOneWay:=True)>
-    Sub UpdateUIActuateRelay(iRFIDReaderID As Integer, bSuccess As Boolean, bOn As Boolean, iPort As Integer, sErr As String)
-
-    <OperationContract(IsOneWay:=True)>
-    Sub UpdateUiFromFreedomBoardUpdated(iRFID As Integer, iBadges As Integer, iBadgeLength As Integer, iCurrentIndex As Integer)
-
-    <OperationContract(IsOneWay:=True)>
-    Sub RFIDMessage(lvl As LOG_TYPE, sMsg As String, sIPAndPort As String, iRFIDType As Integer, iReaderID As Integer)
 
     <OperationContract(IsOneWay:=True)>
     Sub AlarmUpdatedCallback(lst As List(Of AlarmActivityData))
