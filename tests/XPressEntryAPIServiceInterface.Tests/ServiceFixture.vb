@@ -4,8 +4,8 @@ Imports System.Net.Sockets
 ''' <summary>
 ''' The XPressEntry service stand-in (stubs/XPressEntryService) run as its own process on net.tcp 29999 (the port 002
 ''' connects to) and its /auth host on a free port, over a SQLite database made from 010's schema with one login, and
-''' a certificate made with openssl that Mono's HttpClient is told to trust for the run (a subject of its own, so that its
-''' entry in Mono's trust store is not another project's). 29999 is one port for every test project: the listener on
+''' a certificate made with openssl that Mono's HttpClient is told to trust for the run (a subject of its own each run, as
+''' cert-sync drops a new certificate whose subject one already in Mono's trust store has). 29999 is one port for every test project: the listener on
 ''' 127.0.0.1:29989 that tests/XPressEntryClient.Tests also takes holds it for this run (Mono keeps no file locks between processes).
 ''' </summary>
 Public Class ServiceFixture
@@ -23,7 +23,7 @@ Public Class ServiceFixture
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /O=XPressEntryAPIServiceInterface.Tests/CN=localhost -addext subjectAltName=DNS:localhost")
+        Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /OU=XPressEntryAPIServiceInterface.Tests/O={Guid.NewGuid():N}/CN=localhost -addext subjectAltName=DNS:localhost")
         Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
         Run("cert-sync", "--user cert.pem")
         m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run("openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
@@ -61,8 +61,10 @@ Public Class ServiceFixture
         Assert.True(Login.Success, Login.ErrorMessage)
     End Sub
 
-    ''' <summary>A client of the service as the guard client makes one: 002's proxy with a login's tokens.</summary>
+    ''' <summary>A client of the service as the guard client makes one: 002's proxy with a login's tokens. It connects half a
+    ''' second on, so that the sessions the last test closed are gone (Mono's listener loses a connection that comes in as one closes: README).</summary>
     Public Function NewClient(sName As String, Optional res As Ralvaria.Authentication.LoginResult = Nothing) As cXPressEntryAPIServiceInterface
+        Thread.Sleep(500)
         Return New cXPressEntryAPIServiceInterface("127.0.0.1", If(res, Login), sName, False, "localhost", False, AuthPort)
     End Function
 

@@ -6,7 +6,7 @@ Imports System.Net.Sockets
 ''' client connects to) and its /auth host on a free port, over a SQLite database with two logins, a handheld and a door.
 ''' 29999 is one port for every test project: a listener on 127.0.0.1:29989 holds it for this run (Mono keeps no file locks between processes), and a start that
 ''' finds it taken waits for it. The certificate has a
-''' subject of its own, so that its entry in Mono's trust store is not another project's.
+''' subject of its own each run, as cert-sync drops a new certificate whose subject one already in Mono's trust store has.
 ''' </summary>
 Public Class ServiceFixture
     Implements IDisposable
@@ -21,7 +21,7 @@ Public Class ServiceFixture
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /O=XPressEntryClient.Tests/CN=localhost -addext subjectAltName=DNS:localhost")
+        Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /OU=XPressEntryClient.Tests/O={Guid.NewGuid():N}/CN=localhost -addext subjectAltName=DNS:localhost")
         Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
         Run("cert-sync", "--user cert.pem")
         m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run("openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
