@@ -135,7 +135,7 @@ public class ConsoleTests
         using var server = new ServerFactory();
         using var admin = await server.AdminAsync();
         await admin.PutAsJsonAsync("/api/console/aliases/COMPRAS", new { });
-        const string ini = "[GROUPS]\nCOMPRAS=Buyers\nTODOS=\n[USERS]\nADMIN=x\nLUIS=Q1W2\nMARIA=\n[USERGROUPSLUIS]\nCOMPRAS=\n"
+        const string ini = "[GROUPS]\nCOMPRAS=Buyers\nTODOS=\n[USERS]\nADMIN=x\nLUIS=Luis-Old-Pass9\nMARIA=\n[USERGROUPSLUIS]\nCOMPRAS=\n"
             + "[ALIASES]\nINFORMES=/a\nCOMPRAS=/b\nOTRO=/c\n[GROUPALLOWCOMPRAS]\nCOMPRAS=\n";
         var result = await Json(await admin.PostAsJsonAsync("/api/console/import/repwebexe", new { ini }));
         Assert.Equal(["LUIS", "MARIA"], result.GetProperty("users").EnumerateArray().Select(u => u.GetString()));
@@ -144,7 +144,9 @@ public class ConsoleTests
         var permissions = (await Json(await admin.GetAsync("/api/console/permissions"))).EnumerateArray()
             .ToDictionary(p => p.GetProperty("alias").GetString()!, p => string.Join(",", p.GetProperty("run").EnumerateArray()) + "/" + string.Join(",", p.GetProperty("design").EnumerateArray()));
         Assert.Equal(new Dictionary<string, string> { ["COMPRAS"] = "COMPRAS/TODOS", ["INFORMES"] = "TODOS/TODOS" }, permissions);
-        Assert.Equal(HttpStatusCode.Unauthorized, (await server.CreateClient().PostAsJsonAsync("/api/session/login", new { userName = "LUIS", password = "Q1W2" })).StatusCode);
+        // The ini's password is hashed like any other: the user logs in with it, and no plain text is stored.
+        await server.LoginAsync("LUIS", "Luis-Old-Pass9");
+        Assert.DoesNotContain("Luis-Old-Pass9", File.ReadAllText(Path.Combine(server.DataPath, "access.json")));
         Assert.Equal(HttpStatusCode.BadRequest, (await admin.PostAsJsonAsync("/api/console/import/repwebexe", new { ini = " " })).StatusCode);
     }
 }

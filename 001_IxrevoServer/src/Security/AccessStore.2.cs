@@ -66,8 +66,7 @@ public sealed class AccessStore
         name = (name ?? "").Trim();
         if (!ValidName.IsMatch(name))
             throw new ArgumentException("A user name has letters, digits and . _ @ - (up to 64).");
-        // An encoded password is already a stored hash: kept as given, with no policy to check.
-        if (enforcePolicy && !encodedPassword)
+        if (enforcePolicy)
         {
             var policyProblem = PasswordHasher.Problem(password);
             if (policyProblem != null) throw new ArgumentException(policyProblem);
@@ -82,7 +81,7 @@ public sealed class AccessStore
             {
                 Name = name,
                 DisplayName = (displayName ?? "").Trim(),
-                PasswordHash = encodedPassword ? password : PasswordHasher.Hash(password),
+                PasswordHash = PasswordHasher.Hash(password),
                 MustChangePassword = forceChange || requireRepair,
                 Admin = admin,
                 Groups = KnownGroups(config, groups),

@@ -92,8 +92,7 @@ public static class RepwebexeImporter
 
             try
             {
-                // The random password is 16 bytes written as 32 hex characters; an .ini password is
-                // the old encoded one and is stored as given, not as a password. requireRepair is
+                // The random password is 16 bytes written as 32 hex characters; requireRepair is
                 // set only when the .ini had no password for this user.
                 store.CreateUser(
                     name: name,
@@ -104,7 +103,7 @@ public static class RepwebexeImporter
                     admin: false,
                     groups: userGroups,
                     createdBy: importedBy,
-                    encodedPassword: !noPassword,
+                    encodedPassword: false,
                     requireRepair: noPassword);
                 result.Users.Add(name);
                 if (noPassword)
