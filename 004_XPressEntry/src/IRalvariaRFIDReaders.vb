@@ -6,7 +6,7 @@ Imports Ralvaria.Utilities
 ''' Connects to the RFID and deals with actuating relays
 ''' </summary>
 ''' <remarks></remarks>
-<ServiceContract(SessionMode:=SessionMode.Required, ProtectionLevel:=Net.Security.ProtectionLevel.EncryptAndSign)>
+<ServiceContract(SessionMode:=SessionMode.Required, ProtectionLevel:=Net.Security.ProtectionLevel.EncryptAndSign, CallbackContract:=GetType(IRalvariaRFIDCallbacks))>
 Public Interface IRalvariaRFIDReaders
 
     ''' <summary>

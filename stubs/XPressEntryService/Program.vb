@@ -2,6 +2,7 @@
 ' service, the HTTPS /auth host and the net.tcp service host, then runs until it is stopped.
 '   XPressEntryService.exe [--port 29999] [--auth-port 30001] [--db path.db] [--cert cert.pfx --cert-password pw]
 '                          [--reports-port 29998] [--reports-db reports.db]  (014's reports service host, XPressEntryService.Reports.vb)
+'                          [--twilio http://127.0.0.1:5055]  (the Twilio stand-in that DownloadSMSDataNow's Twilio calls go to)
 ' Without --cert it makes a certificate (openssl) next to the database.
 Imports System.Security.Cryptography.X509Certificates
 Imports System.ServiceModel
@@ -19,6 +20,7 @@ Module Program
         Dim schemas = {"010_RalvariaAuthentication/db/auth_schema.sqlite.sql", "004_XPressEntry/db/xpressentry_schema.sqlite.sql", "007_RalvariaAlarms/db/alarms_schema.sqlite.sql"}
         XPressEntryService.m_store = New cDataStore(sConn, schemas.Select(Function(s) Path.Combine(sRoot, s)).Where(AddressOf File.Exists))
         XPressEntryService.LoadSettings()
+        If opts.ContainsKey("twilio") Then XPressEntryService.m_sTwilioUrl = opts("twilio")
 
         If opts("cert") = "" Then
             Dim sDir = Path.GetDirectoryName(Path.GetFullPath(opts("db")))

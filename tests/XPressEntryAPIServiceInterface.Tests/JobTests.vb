@@ -144,23 +144,74 @@ Public Class HandOnTests
         End Using
     End Sub
 
+    ''' <summary>Stores an RFID reader and its antenna 1 beside a new reader of the service (written by sqlite3: this process's
+    ''' own SQLite writes to the file were lost once the service had written to it).</summary>
+    Private Function StoreRFIDReader(api As cXPressEntryAPIServiceInterface, iRFID As Integer, sColumns As String, sValues As String) As Integer
+        Dim iReader As Integer = -1, sErr As String = ""
+        Assert.True(api.CreateReader(New ReaderData, True, iReader, sErr), sErr)
+        Dim sSql As String = $"INSERT INTO rfid_readers (id, iTagCollectionInterval, iWaitToSendAlarmMS, {sColumns}) VALUES ({iRFID}, 300, 300, {sValues}); " &
+            $"INSERT INTO rfid_antennas (ReaderID, AntennaPort, LocationType, LocationID, mode) VALUES ({iRFID}, 1, 1, 1, 1); UPDATE readers SET rfid_reader_id = {iRFID} WHERE id = {iReader}"
+        Using p = Process.Start(New ProcessStartInfo("sqlite3", $"-cmd "".timeout 5000"" ""{Path.Combine(m_svc.Dir, "service.db")}"" ""{sSql}""") With {.UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+        Return iReader
+    End Function
+
     <Fact>
-    Public Sub ReaderReloadedFromTheDatabaseBecomesAReaderThread()
-        Using api = m_svc.NewClient("rfid-setup"), dev As New ProtracDevice("127.0.0.1")
-            Dim iReader As Integer = -1, sErr As String = "", sIP As String = ""
-            Assert.True(api.CreateReader(New ReaderData, True, iReader, sErr), sErr)
-            ' Its RFID reader (a Protrac at 127.0.0.1) and antenna, kept beside it in the service's database (written by sqlite3:
-            ' this process's own SQLite writes to the file were lost once the service had written to it).
-            Using p = Process.Start(New ProcessStartInfo("sqlite3", $"-cmd "".timeout 5000"" ""{Path.Combine(m_svc.Dir, "service.db")}"" ""INSERT INTO rfid_readers (id, iTypeId, sIPAddress, iTagCollectionInterval, iWaitToSendAlarmMS) VALUES (90, 1, '127.0.0.1', 300, 300); INSERT INTO rfid_antennas (ReaderID, AntennaPort, LocationType, LocationID, mode) VALUES (90, 1, 1, 1, 1); UPDATE readers SET rfid_reader_id = 90 WHERE id = {iReader}""") With {.UseShellExecute = False})
-                p.WaitForExit()
-                Assert.Equal(0, p.ExitCode)
-            End Using
+    Public Sub ReaderReloadedFromTheDatabaseBecomesAReaderThreadAndItsTagsReachTheClients()
+        Using api = m_svc.NewClient("rfid-setup"), watcher = m_svc.NewClient("rfid-watch"), dev As New ProtracDevice("127.0.0.1")
+            Dim messages As New List(Of String), sErr As String = "", sIP As String = ""
+            AddHandler watcher.OnRFIDMessage, Sub(lvl, sMsg, sIPAndPort, iType, iID) If iID = 90 Then messages.Add(sMsg)
+            watcher.GetXPEAPIClient(False)
+            ' A Protrac reader (type 1) at 127.0.0.1.
+            Dim iReader = StoreRFIDReader(api, 90, "iTypeId, sIPAddress", "1, '127.0.0.1'")
             Assert.Equal(-1, api.RFID_GetReaderState(90, sIP))
             api.RFID_UpdateOrCreateReaderThreadsFromDatabase(90)
             ServiceFixture.WaitFor(Function() api.RFID_GetReaderState(90, sIP) = 1 AndAlso dev.Connected)
+            dev.PresentTag(&H12345, 77, 9)
+            ServiceFixture.WaitFor(Function() messages.Contains("Tag 74565 scanned on antenna 1"))
             Assert.True(api.DeleteDataObject(ApplicationDataTypes.ReaderData, iReader, sErr), sErr)
             api.RFID_UpdateOrCreateReaderThreadsFromDatabase()
             Assert.Equal(-1, api.RFID_GetReaderState(90, sIP))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub FreedomReaderWithNoStoredMemoryLoadsAndTakesRelayAndActivityCommands()
+        Using api = m_svc.NewClient("freedom-setup"), watcher = m_svc.NewClient("freedom-watch"), board As New FreedomBoard("b0ard-key")
+            Dim relays As New List(Of String), messages As New List(Of String), sIP As String = ""
+            AddHandler watcher.OnUpdateUIActuateRelay, Sub(iID, bSuccess, bOn, iPort, sErr) relays.Add($"{iID}:{bSuccess}:{iPort}")
+            AddHandler watcher.OnRFIDMessage, Sub(lvl, sMsg, sIPAndPort, iType, iID) messages.Add(sMsg)
+            watcher.GetXPEAPIClient(False)
+            ' A Freedom board (type 4) whose row holds no memory image yet.
+            StoreRFIDReader(api, 91, "iTypeId, sIPAddress, iTCPPort, sPassword, iBadgeAllocation", $"4, '127.0.0.1', {board.Port}, 'b0ard-key', 100")
+            api.RFID_UpdateOrCreateReaderThreadsFromDatabase(91)
+            ServiceFixture.WaitFor(Function() api.RFID_GetReaderState(91, sIP) = 1)
+            Assert.Equal(131072, CType(m_svc.Db.ExecuteScalarQuery("SELECT FreedomMemory FROM rfid_readers WHERE id = 91", "", Nothing, Nothing, ""), Byte()).Length)
+            api.RFID_NotifyReaderActuateRelay(True, 91, 2, -1)
+            ServiceFixture.WaitFor(Function() relays.Contains("91:True:2"))
+            Assert.Equal({"on=2"}, board.RelayCommands.ToArray())
+            api.RFID_NotifyReadersToDeleteActivities(91)
+            ServiceFixture.WaitFor(Function() messages.Any(Function(m) m.Contains("Successfully deleted activities")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SMSRepliesAreStoredAfterDownloadSMSDataNow()
+        Dim twilio As New TwilioStandIn.TwilioServer("ACxpe", "twilio-token", m_svc.TwilioPort)
+        twilio.Start()
+        Try
+            Using api = m_svc.NewClient("sms")
+                Dim settings = api.GetSettingsData().GetSettingsVariables()
+                settings.STwilioAccountId = "ACxpe" : settings.STwilioAuthentication = "twilio-token" : settings.STwilioPhoneNumber = "+15550001111"
+                api.XPESettingsUpdated(settings)
+                twilio.AddMessage("+15559990000", "+15550001111", "On my way", "inbound", "received")
+                api.DownloadSMSDataNow()
+                Assert.Equal("+15559990000", m_svc.Db.ExecuteScalarQuery("SELECT FromPhone FROM twilio_messages_recieved WHERE Body = 'On my way'", "", Nothing, Nothing, ""))
+            End Using
+        Finally
+            twilio.Stop()
+        End Try
     End Sub
 End Class

@@ -14,6 +14,7 @@ Public Class ServiceFixture
     Public Shared ReadOnly Root As String = FindRoot()
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "xpe-api-tests-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly AuthPort As Integer = FreePort()
+    Public ReadOnly TwilioPort As Integer = FreePort()
     Public ReadOnly Db As cDb
     Public ReadOnly Login As Ralvaria.Authentication.LoginResult
     Public Shared ReadOnly TranslatorClient As New Guid("3c9e8d2a-5b4f-4e61-9a7d-2f1e0c3b4a59")
@@ -42,7 +43,7 @@ Public Class ServiceFixture
                            New List(Of Common.DbParameter) From {Db.NewDbParameter("@id", DbType.Guid, TranslatorClient), Db.NewDbParameter("@s", DbType.String, BCrypt.Net.BCrypt.HashPassword("client-secret").Replace("$2a$", "$2y$"))})
 
         Dim exe = Path.Combine(Root, "stubs", "XPressEntryService", "bin", "Debug", "net48", "XPressEntryService.exe")
-        Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --auth-port {AuthPort} --cert ""{Path.Combine(Dir, "cert.pfx")}"" --cert-password test") With {.UseShellExecute = False}
+        Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --auth-port {AuthPort} --cert ""{Path.Combine(Dir, "cert.pfx")}"" --cert-password test --twilio http://127.0.0.1:{TwilioPort}") With {.UseShellExecute = False}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim dtUntil = DateTime.Now.AddMinutes(5)
         Do
