@@ -138,8 +138,10 @@ Partial Public Class cXPressEntryAPIServiceInterface
         Catch ex As TimeoutException
             sErr = "The Connection to the Server Timed Out.  Error: " + ex.Message() + vbNewLine + vbNewLine + modGeneral.GetExceptionText(ex, 20)
             iRet = modXPEDataTypes.CONNECTION_STATUS.TIMEOUT
+            If _XPressEntryAPIClient IsNot Nothing AndAlso _XPressEntryAPIClient.State = CommunicationState.Opened Then _XPressEntryAPIClient.Abort()
         Catch ex As Exception
             sErr = "Error Connecting to the server: " + ex.Message() + vbNewLine + vbNewLine + modGeneral.GetExceptionText(ex, 20)
+            If _XPressEntryAPIClient IsNot Nothing AndAlso _XPressEntryAPIClient.State = CommunicationState.Opened Then _XPressEntryAPIClient.Abort()
         End Try
         If iRet = modXPEDataTypes.CONNECTION_STATUS.SERVICE_CONNECTED Then
             sErr = "Success:  Service Connected"

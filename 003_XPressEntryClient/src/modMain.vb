@@ -24,7 +24,7 @@ Public Module modMain
         If frm.InvokeRequired Then
             frm.BeginInvoke(Sub() UpdateServiceStatus(bConnected, iStatus, sErr))
         Else
-            frm.lblServiceStatus.Text = If(bConnected, "Service: connected", "Service: " & iStatus.ToString() & " " & sErr)
+            frm.lblServiceStatus.Text = If(bConnected, "Service: connected", "Service: " & iStatus.ToString() & " " & sErr.Split(ControlChars.Cr, ControlChars.Lf)(0))
         End If
     End Sub
 

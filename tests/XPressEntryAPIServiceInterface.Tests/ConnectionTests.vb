@@ -24,6 +24,19 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub ReconnectsAfterTheServiceRestarts()
+        Using api = m_svc.NewClient("guard-restart")
+            Dim sErr As String = ""
+            Assert.Equal(XPressEntry.modXPEDataTypes.CONNECTION_STATUS.SERVICE_CONNECTED, api.CheckServiceConnection(True, sErr))
+            m_svc.RestartService()
+            ' Under Mono the dead channel stays Opened (its first ping waits out the 30 s send timeout): the failed check drops it,
+            ' the next one connects and subscribes.
+            ServiceFixture.WaitFor(Function() api.CheckServiceConnection(True, sErr) = XPressEntry.modXPEDataTypes.CONNECTION_STATUS.SERVICE_CONNECTED, 60)
+            Assert.True(api.Subscribed)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WrongTokenIsNotTakenAsALogin()
         Dim forged As New Ralvaria.Authentication.LoginResult With {.Success = True, .AccessToken = m_svc.Login.AccessToken.Substring(0, m_svc.Login.AccessToken.Length - 4) & "AAAA"}
         Using api = m_svc.NewClient("forged", forged)

@@ -17,7 +17,8 @@ Public Class ServiceFixture
     Public ReadOnly Db As cDb
     Public ReadOnly Login As Ralvaria.Authentication.LoginResult
     Public Shared ReadOnly TranslatorClient As New Guid("3c9e8d2a-5b4f-4e61-9a7d-2f1e0c3b4a59")
-    Private ReadOnly m_service As Process
+    Private m_service As Process
+    Private ReadOnly m_psi As ProcessStartInfo
     Private ReadOnly m_lock As TcpListener
     Private ReadOnly m_trustFile As String
 
@@ -44,6 +45,7 @@ Public Class ServiceFixture
         Dim exe = Path.Combine(Root, "stubs", "XPressEntryService", "bin", "Debug", "net48", "XPressEntryService.exe")
         Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --auth-port {AuthPort} --cert ""{Path.Combine(Dir, "cert.pfx")}"" --cert-password test") With {.UseShellExecute = False}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        m_psi = psi
         Dim dtUntil = DateTime.Now.AddMinutes(5)
         Do
             Try
@@ -59,6 +61,15 @@ Public Class ServiceFixture
         WaitFor(Function() Listening(29999) AndAlso Listening(AuthPort))
         Login = cInternalJWTAuth.LoginStandardAsync("localhost", "alice", "admin-pw", AuthPort).Result
         Assert.True(Login.Success, Login.ErrorMessage)
+    End Sub
+
+    ''' <summary>Stops the service and starts it again on the same database, as a service restart does.</summary>
+    Public Sub RestartService()
+        m_service.Kill()
+        m_service.WaitForExit(5000)
+        WaitFor(Function() Not Listening(29999))
+        m_service = Process.Start(m_psi)
+        WaitFor(Function() Listening(29999) AndAlso Listening(AuthPort))
     End Sub
 
     ''' <summary>A client of the service as the guard client makes one: 002's proxy with a login's tokens. It connects half a
