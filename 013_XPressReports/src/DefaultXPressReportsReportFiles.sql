@@ -10,4 +10,4 @@ VALUES ('User List', 'Every user with first and last name', 1, 1,
  'SELECT id, first_name, last_name FROM users ORDER BY last_name, first_name', 0);
 INSERT INTO xpr_reports (name, description, section_id, report_file_id, report_sql, report_file_type)
 VALUES ('Activity by Date', 'Badge activities in the date range', 2, 2,
- 'SELECT a.activity_time, u.first_name, u.last_name, a.description FROM activities a LEFT JOIN users u ON u.id = a.user_id WHERE a.activity_time >= @start_date AND a.activity_time < @end_date ORDER BY a.activity_time', 1);
+ 'SELECT a.timestamp AS activity_time, u.first_name, u.last_name, a.message AS description FROM badge_activities a LEFT JOIN users u ON u.id = a.user_id WHERE a.timestamp >= @start_date AND a.timestamp < @end_date ORDER BY a.timestamp', 1);

@@ -24,6 +24,9 @@ Public Interface IXPressReports
     ''' <summary>Nothing when no scheduled report has the id.</summary>
     <OperationContract()>
     Function LoadScheduledReport(ByVal iID As Integer) As ScheduledReport
+    ''' <summary>Inserts the report when its id is -1, else updates it.</summary>
+    <OperationContract()>
+    Function SaveReport(ByVal report As XPRReport, ByRef sErr As String) As Boolean
     ''' <summary>
     ''' Runs the report's query on the application database and returns the file in bReport;
     ''' with no rows bReport is empty unless bSendEmpty.

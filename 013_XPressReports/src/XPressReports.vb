@@ -164,6 +164,20 @@ Public Class XPressReports
         Return sr
     End Function
 
+    Public Function SaveReport(ByVal report As XPRReport, ByRef sErr As String) As Boolean Implements IXPressReports.SaveReport
+        If m_remote IsNot Nothing Then Return m_remote.SaveReport(report, sErr)
+        Dim plist As New List(Of DbParameter)
+        plist.Add(m_db.NewDbParameter("@name", DbType.String, report.name))
+        plist.Add(m_db.NewDbParameter("@description", DbType.String, report.description))
+        plist.Add(m_db.NewDbParameter("@report_sql", DbType.String, report.report_sql))
+        plist.Add(m_db.NewDbParameter("@report_file_type", DbType.Int32, CInt(report.report_file_type)))
+        plist.Add(m_db.NewDbParameter("@id", DbType.Int32, report.id))
+        If report.id = -1 Then
+            Return m_db.ExecuteNonQuery("INSERT INTO xpr_reports (name, description, report_sql, report_file_type) VALUES (@name, @description, @report_sql, @report_file_type)", plist, sErr) > 0
+        End If
+        Return m_db.ExecuteNonQuery("UPDATE xpr_reports SET name = @name, description = @description, report_sql = @report_sql, report_file_type = @report_file_type WHERE id = @id", plist, sErr) > 0
+    End Function
+
     Public Function GenerateReport(ByVal report As XPRReport, ByVal rv As XPRReportValues, ByVal iMode As GenerationModes, ByRef bReport As Byte(),
                                    ByVal sAlertData As String, ByVal bSendEmpty As Boolean, ByRef sErr As String) As Boolean Implements IXPressReports.GenerateReport
         If m_remote IsNot Nothing Then Return m_remote.GenerateReport(report, rv, iMode, bReport, sAlertData, bSendEmpty, sErr)

@@ -55,38 +55,23 @@ Public Class frmReportSections
 End Class
 
 ''' <summary>
-''' Lists the scheduled reports; LoadNewScheduledReport shows one and Run Now runs it at once.
+''' Lists the scheduled reports; LoadNewScheduledReport shows the one it is given.
 ''' </summary>
 Public Class frmScheduledReports
     Inherits frmTableView
 
-    Private m_sr As ScheduledReport = Nothing
     Private lblReport As New Label With {.Dock = DockStyle.Top, .Height = 60}
 
     Public Sub New()
         MyBase.New("Scheduled Reports", "SELECT id, name, report_id, interval, report_alert_type, report_alert_data, last_run_at, last_status, last_message FROM xpr_scheduled_reports WHERE deleted_at IS NULL ORDER BY name")
-        Dim btnRun As New Button With {.Text = "Run Now", .Dock = DockStyle.Bottom}
-        AddHandler btnRun.Click, AddressOf RunNowClicked
-        AddHandler grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then LoadNewScheduledReport(g_xpr.LoadScheduledReport(CInt(grid.Rows(e.RowIndex).Cells("id").Value)))
-        Controls.Add(lblReport) : Controls.Add(btnRun)
+        Controls.Add(lblReport)
     End Sub
 
     Public Sub LoadNewScheduledReport(ByVal sr As ScheduledReport)
-        m_sr = sr
         If sr Is Nothing Then
-            lblReport.Text = "Double-click a scheduled report to select it."
+            lblReport.Text = ""
         Else
             lblReport.Text = sr.name & " (" & sr.id & "): report " & sr.report_id & ", interval " & sr.interval & ", " & sr.report_alert_type.ToString & " " & sr.report_alert_data
-        End If
-    End Sub
-
-    Private Sub RunNowClicked(sender As Object, e As EventArgs)
-        If m_sr Is Nothing Then Exit Sub
-        Dim sErr As String = ""
-        If cScheduledReportProcessor.RunScheduledReportByRep(m_sr, g_xpr, sErr) Then
-            MsgBox("Scheduled report " & m_sr.name & " ran.")
-        Else
-            MsgBox("Scheduled report " & m_sr.name & " did not run: " & sErr)
         End If
     End Sub
 

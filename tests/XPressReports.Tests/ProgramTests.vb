@@ -65,6 +65,21 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub ANewReportSavedByItsFormIsListedByTheWizard()
+        Dim sErr As String = ""
+        Assert.True(ShowXPressReports(f.Xpr, "", "", sErr), sErr)
+        Try
+            ShowFormCustomReports(-1)
+            g_frmCustomReports.Controls.OfType(Of TextBox).Last.Text = "Saved Report"
+            g_frmCustomReports.Controls.OfType(Of Button).First.PerformClick()
+            Dim lst As ListBox = g_frmReportWiz.Controls.OfType(Of ListBox).First
+            Assert.Contains("Saved Report", lst.Items.Cast(Of ItemWithID).Select(Function(i) i.Text))
+        Finally
+            g_frmReportWiz.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SettingsToStringHoldsTheConnectionSettings()
         Global.XPressReports.My.MySettings.Default.ConnectionString = "Data Source=reports.db"
         Global.XPressReports.My.MySettings.Default.ConnectionType = "Sqlite"

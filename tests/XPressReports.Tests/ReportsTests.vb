@@ -4,7 +4,7 @@ Imports Ralvaria.Forms
 Imports Ralvaria.Utilities
 
 ''' <summary>
-''' An application database (users, activities) and a reports database in a new folder; the
+''' An application database (users, and badge_activities of 004's schema) and a reports database in a new folder; the
 ''' reports database is made by InitializeXPressReports from the default scripts.
 ''' </summary>
 Public Class ReportsFixture
@@ -21,9 +21,11 @@ Public Class ReportsFixture
         ReportsConn = "Data Source=" & Path.Combine(Dir, "reports.db")
         Dim db As New cDb(AppConn, DB_TYPES.Sqlite)
         db.ExecuteNonQuery("CREATE TABLE users (id INTEGER PRIMARY KEY, first_name TEXT, last_name TEXT)", Nothing)
-        db.ExecuteNonQuery("CREATE TABLE activities (id INTEGER PRIMARY KEY, user_id INTEGER, activity_time DATETIME, description TEXT)", Nothing)
+        For Each stmt In File.ReadAllText(GetApplicationExecutablePath() & "xpressentry_schema.sqlite.sql").Split(";"c).Where(Function(q) q.Trim() <> "")
+            db.ExecuteNonQuery(stmt, Nothing)
+        Next
         db.ExecuteNonQuery("INSERT INTO users (first_name, last_name) VALUES ('Ada', 'Lovelace'), ('Alan', 'Turing')", Nothing)
-        db.ExecuteNonQuery("INSERT INTO activities (user_id, activity_time, description) VALUES (1, datetime('now', 'localtime'), 'Entry, Gate A'), (2, datetime('now', 'localtime', '-400 days'), 'Exit')", Nothing)
+        db.ExecuteNonQuery("INSERT INTO badge_activities (user_id, timestamp, message) VALUES (1, datetime('now', 'localtime'), 'Entry, Gate A'), (2, datetime('now', 'localtime', '-400 days'), 'Exit')", Nothing)
         Assert.True(Xpr.InitializeXPressReports(ReportsConn, "Sqlite", AppConn, "Sqlite", True, CreatedNew, ScriptPath("DefaultXPressReports.sql"), ScriptPath("DefaultXPressReportsReportFiles.sql"), "", ""))
     End Sub
 

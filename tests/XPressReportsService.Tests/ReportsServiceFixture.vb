@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography.X509Certificates
 
 ''' <summary>
-''' An application database (users, activities) and a reports database made by InitializeXPressReports from the
+''' An application database (users, and badge_activities of 004's schema) and a reports database made by InitializeXPressReports from the
 ''' default scripts, served by one cXPressReportsServiceHost; a test certificate made with openssl and the SMTP sink.
 ''' </summary>
 Public Class ReportsServiceFixture
@@ -22,9 +22,11 @@ Public Class ReportsServiceFixture
         ReportsConn = "Data Source=" & Path.Combine(Dir, "reports.db")
         Dim db As New cDb(AppConn, DB_TYPES.Sqlite)
         db.ExecuteNonQuery("CREATE TABLE users (id INTEGER PRIMARY KEY, first_name TEXT, last_name TEXT)", Nothing)
-        db.ExecuteNonQuery("CREATE TABLE activities (id INTEGER PRIMARY KEY, user_id INTEGER, activity_time DATETIME, description TEXT)", Nothing)
+        For Each stmt In File.ReadAllText(GetApplicationExecutablePath() & "xpressentry_schema.sqlite.sql").Split(";"c).Where(Function(q) q.Trim() <> "")
+            db.ExecuteNonQuery(stmt, Nothing)
+        Next
         db.ExecuteNonQuery("INSERT INTO users (first_name, last_name) VALUES ('Ada', 'Lovelace'), ('Alan', 'Turing')", Nothing)
-        db.ExecuteNonQuery("INSERT INTO activities (user_id, activity_time, description) VALUES (1, datetime('now', 'localtime'), 'Entry Gate A')", Nothing)
+        db.ExecuteNonQuery("INSERT INTO badge_activities (user_id, timestamp, message) VALUES (1, datetime('now', 'localtime'), 'Entry Gate A')", Nothing)
         Host = New cXPressReportsServiceHost(Sub(sMsg, t, s)
                                                  SyncLock Log
                                                      Log.Add(t.ToString & ": " & sMsg)

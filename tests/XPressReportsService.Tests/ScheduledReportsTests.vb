@@ -60,7 +60,7 @@ Public Class ScheduledReportsTests
         Assert.Empty(MailsTo("empty@xpe.test"))
     End Sub
 
-    ''' <summary>"Run Now" of the desktop in remote mode: the given report runs through the service.</summary>
+    ''' <summary>A given report runs through the service, by the remote client.</summary>
     <Fact>
     Public Sub RunScheduledReportByRepRunsAGivenReportThroughTheServiceUnlessExcluded()
         Dim iPort As Integer = ReportsServiceFixture.FreePort()
