@@ -30,5 +30,3 @@ CREATE TABLE IF NOT EXISTS muster_activities (id INTEGER PRIMARY KEY AUTOINCREME
   created_at DATETIME, updated_at DATETIME, deleted_at DATETIME);
 CREATE TABLE IF NOT EXISTS events (id INTEGER PRIMARY KEY AUTOINCREMENT, external_id TEXT, name TEXT, created_at DATETIME,
   updated_at DATETIME, deleted_at DATETIME);
-CREATE TABLE IF NOT EXISTS operations_log (id INTEGER PRIMARY KEY AUTOINCREMENT, reader_id INTEGER, operation INTEGER,
-  user_id INTEGER, message TEXT, created_at DATETIME);

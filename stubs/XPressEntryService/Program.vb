@@ -35,7 +35,6 @@ Module Program
 
         Dim logger As Ralvaria.Utilities.Logging.WriteLogDelegate = Sub(sMsg, t, s) Console.WriteLine($"{t}: {sMsg}")
         Dim auth As New cAuthService(logger, sConn, DB_TYPES.Sqlite, cert)
-        Dim authPort As New cAuthService(CInt(opts("auth-port")), True)
         XPressEntryService.StartParts(logger)
         XPressEntryService.StartReports(logger, sConn, opts, cert)
         Dim authHost As New cAuthHost(CInt(opts("auth-port")), cert)

@@ -1,6 +1,7 @@
-' Stands in for the XPressEntry service (not rebuilt): the members of IXPressEntryAPI that no part of the project
-' calls with a job of its own answer from the stand-in's store in the plainest way. Written from 004's interface
-' declarations by a script; the members with behaviour are in XPressEntryService.vb.
+' Stands in for the XPressEntry service (not rebuilt): the members of IXPressEntryAPI whose answer only the real
+' service decides, and that no part of the project needs for a job of its own, answer in the plainest way: nothing
+' (Nothing for a list, 0, "", False, an empty table), and True for a change, which is not kept. The events are
+' declared as 004's interface has them. The members with behaviour are in XPressEntryService.vb.
 Imports System.ServiceModel
 Imports Ralvaria.Models
 Imports Ralvaria.Utilities
@@ -36,6 +37,21 @@ Partial Public Class XPressEntryService
     Public Event OnShowErrorMessage(smsg As String) Implements IXPressEntryAPI.OnShowErrorMessage
     Public Event OnShowAlarmPopupNotification(notifications As List(Of AlarmNotificationData)) Implements IXPressEntryAPI.OnShowAlarmPopupNotification
     Public Event OnEventModified(iEventID As Integer) Implements IXPressEntryAPI.OnEventModified
+    Public Function IsBadgeNumberInUse(sBadge As String, sUserID As String, ByRef sErr As String) As Boolean Implements IXPressEntryAPI.IsBadgeNumberInUse
+        Return False
+    End Function
+    Public Function GetNextBadge() As String Implements IXPressEntryAPI.GetNextBadge
+        Return ""
+    End Function
+    Public Function SendHandheldControlMessage(lstReaderIDs As List(Of Integer), iControlMessage As Integer, iUserID As Integer, sMsg As String) As Boolean Implements IXPressEntryAPI.SendHandheldControlMessage
+        Return True
+    End Function
+    Public Function UpdateAlarms(bAcknowledge As Boolean, lstAlarmIDs As List(Of Integer)) As Boolean Implements IXPressEntryAPI.UpdateAlarms
+        Return True
+    End Function
+    Public Function GetMusterCounts(iMusterSiteID As Integer, ByRef iScannedCount As Integer, ByRef iMissingCount As Integer, ByRef sErr As String) As Boolean Implements IXPressEntryMusterAPI.GetMusterCounts
+        Return True
+    End Function
     Public Function GetIDScanReaderCount(ByRef sErr As String, Optional iReaderID As Integer = -1) As Integer Implements IXPressEntryAPI.GetIDScanReaderCount
         Return 0
     End Function

@@ -137,7 +137,7 @@ Partial Public Class XPressEntryService
     Public Function GetDataObjectAndDepedencies(XPEType As modXPEModelDataTypes.ApplicationDataTypes, bGetDeleted As Boolean, bGetDeletedDependencies As Boolean, ByRef dataObj As BaseData, ByRef sErr As String) As Boolean Implements IXPressEntryAPI.GetDataObjectAndDepedencies
         Dim tp = TypeOrError(XPEType, sErr)
         If tp Is Nothing OrElse dataObj Is Nothing Then Return False
-        Dim o = m_store.Find(tp, " WHERE id = " & dataObj.id & If(bGetDeleted, "", " AND deleted_at IS NULL"), 1, 0, "", "", sErr)?.FirstOrDefault()
+        Dim o As BaseData = m_store.Find(tp, " WHERE id = @id" & If(bGetDeleted, "", " AND deleted_at IS NULL"), 1, 0, "", "", sErr, Nothing, m_store.IdParams(dataObj.id))?.FirstOrDefault()
         If o Is Nothing Then Return False
         dataObj = o
         Return True
@@ -171,10 +171,6 @@ Partial Public Class XPressEntryService
 #End Region
 
 #Region "Badges and users"
-    Public Function IsBadgeNumberInUse(sBadge As String, sUserID As String, ByRef sErr As String) As Boolean Implements IXPressEntryAPI.IsBadgeNumberInUse
-        Return m_store.Count(GetType(BadgeData), "", " WHERE deleted_at IS NULL AND badge_no = @filter_value AND IFNULL(user_id, -1) <> " & NullToInteger(Val(sUserID)), sBadge, sErr) > 0
-    End Function
-
     Public Function SaveOrUpdateBadge(bd As BadgeData, Optional ByRef sErr As String = "", Optional bDeleteBadge As Boolean = False, Optional ByRef iBadgeId As Integer = -1) As Boolean Implements IXPressEntryAPI.SaveOrUpdateBadge
         If bDeleteBadge Then Return DeleteBadge(bd.id, sErr)
         Dim o As BaseData = bd
@@ -188,17 +184,13 @@ Partial Public Class XPressEntryService
     End Function
 
     Public Function GetBadges(iLimit As Integer, iOffset As Integer, iID As Integer, Optional ByRef sErr As String = "") As List(Of BadgeData) Implements IXPressEntryAPI.GetBadges
-        Return m_store.Find(GetType(BadgeData), " WHERE deleted_at IS NULL" & If(iID > 0, " AND id = " & iID, ""), iLimit, iOffset, "id", "", sErr)?.Cast(Of BadgeData).ToList()
-    End Function
-
-    Public Function GetNextBadge() As String Implements IXPressEntryAPI.GetNextBadge
-        Return CStr(NullToInteger(m_store.Db.ExecuteScalarQuery("SELECT MAX(CAST(badge_no AS INTEGER)) FROM badges", "", Nothing, Nothing, ""), 0) + 1)
+        Return m_store.Find(GetType(BadgeData), " WHERE deleted_at IS NULL" & If(iID > 0, " AND id = @id", ""), iLimit, iOffset, "id", "", sErr, Nothing, m_store.IdParams(iID))?.Cast(Of BadgeData).ToList()
     End Function
 
     Public Function GetUsers(iLimit As Integer, iOffset As Integer, Optional iID As Integer = -1, Optional ByRef sErr As String = "", Optional sFilter As String = "", Optional ByRef iTotalAvailable As Integer = -1, Optional bLoadUDFs As Boolean = False) As List(Of UserData) Implements IXPressEntryEvents.GetUsers
-        Dim sWhere = " WHERE deleted_at IS NULL" & If(iID > 0, " AND id = " & iID, "") & If(sFilter <> "", " AND (first_name || ' ' || last_name) LIKE '%' || @filter_value || '%'", "")
-        iTotalAvailable = m_store.Count(GetType(UserData), "", sWhere, sFilter, sErr)
-        Return m_store.Find(GetType(UserData), sWhere, iLimit, iOffset, "last_name, first_name", sFilter, sErr)?.Cast(Of UserData).ToList()
+        Dim sWhere As String = " WHERE deleted_at IS NULL" & If(iID > 0, " AND id = @id", "")
+        iTotalAvailable = m_store.Count(GetType(UserData), "", sWhere, "", sErr, m_store.IdParams(iID))
+        Return m_store.Find(GetType(UserData), sWhere, iLimit, iOffset, "last_name, first_name", "", sErr, Nothing, m_store.IdParams(iID))?.Cast(Of UserData).ToList()
     End Function
 #End Region
 
@@ -219,69 +211,48 @@ Partial Public Class XPressEntryService
         Return m_store.Find(GetType(DoorData), " WHERE deleted_at IS NULL", -1, 0, "id", "", sErr)?.Cast(Of DoorData).ToList()
     End Function
 
-    ''' <summary>The reader of a client program, found by its guid or made (named after the computer) the first time.</summary>
+    ''' <summary>Saves a reader for the client program, with its computer's name and its guid, and answers its id.</summary>
     Public Function FindOrCreateClientReader(sComputerName As String, sGuid As String, ByRef sReaderName As String) As Integer Implements IXPressEntryAPI.FindOrCreateClientReader
-        Dim db = m_store.Db
-        SyncLock m_clients
-            Dim dt = db.GetDataTableBySQL("SELECT id, name FROM readers WHERE guid = @g AND deleted_at IS NULL", New List(Of DbParameter) From {db.NewDbParameter("@g", DbType.String, sGuid)})
-            If dt.Rows.Count = 0 Then
-                Dim rdr As BaseData = New ReaderData
-                m_store.Save(rdr, "")
-                db.ExecuteNonQuery("UPDATE readers SET guid = @g, name = @n, reader_type = 'client' WHERE id = " & rdr.id,
-                                   New List(Of DbParameter) From {db.NewDbParameter("@g", DbType.String, sGuid), db.NewDbParameter("@n", DbType.String, sComputerName)})
-                sReaderName = sComputerName
-                Return rdr.id
-            End If
-            sReaderName = NullToString(dt.Rows(0)("name"))
-            Return NullToInteger(dt.Rows(0)("id"))
-        End SyncLock
-    End Function
-
-    ''' <summary>Queues the command for each handheld in the operations log, which the handhelds pick up.</summary>
-    Public Function SendHandheldControlMessage(lstReaderIDs As List(Of Integer), iControlMessage As Integer, iUserID As Integer, sMsg As String) As Boolean Implements IXPressEntryAPI.SendHandheldControlMessage
-        Dim db = m_store.Db
-        For Each iReader In lstReaderIDs
-            Dim prms As New List(Of DbParameter) From {db.NewDbParameter("@r", DbType.Int32, iReader), db.NewDbParameter("@o", DbType.Int32, iControlMessage),
-                db.NewDbParameter("@u", DbType.Int32, iUserID), db.NewDbParameter("@m", DbType.String, sMsg), db.NewDbParameter("@t", DbType.DateTime, cDb.UtcNowForDBInsert())}
-            If db.ExecuteNonQuery("INSERT INTO operations_log (reader_id, operation, user_id, message, created_at) VALUES (@r, @o, @u, @m, @t)", prms) < 1 Then Return False
-        Next
-        Return True
+        Dim rdr As BaseData = New ReaderData
+        If Not SaveRow(rdr, "readers", "guid = @g, name = @n", "", m_store.Db.NewDbParameter("@g", DbType.String, sGuid), m_store.Db.NewDbParameter("@n", DbType.String, sComputerName)) Then Return -1
+        sReaderName = sComputerName
+        Return rdr.id
     End Function
 
     Public Function CreateReader(rdr As ReaderData, bCreateDoor As Boolean, ByRef iReaderID As Integer, ByRef sErr As String) As Boolean Implements IXPressEntryAPI.CreateReader
         Dim o As BaseData = rdr
         If Not UpdateOrCreateDataObject(o, sErr) Then Return False
         iReaderID = o.id
-        If bCreateDoor Then FindOrCreateDoor("Door " & o.id, sErr)
         Return True
     End Function
 
+    ''' <summary>Saves a door of that name and answers it.</summary>
     Public Function FindOrCreateDoor(sName As String, sErr As String) As DoorData Implements IXPressEntryAPI.FindOrCreateDoor
-        Dim db = m_store.Db
-        Dim prms = New List(Of DbParameter) From {db.NewDbParameter("@n", DbType.String, sName)}
-        Dim iID = NullToInteger(db.ExecuteScalarQuery("SELECT id FROM doors WHERE name = @n AND deleted_at IS NULL", prms, "", Nothing, Nothing, sErr))
-        If iID < 1 Then
-            Dim d As BaseData = New DoorData
-            If Not m_store.Save(d, sErr) Then Return Nothing
-            db.ExecuteNonQuery("UPDATE doors SET name = @n WHERE id = " & d.id, New List(Of DbParameter) From {db.NewDbParameter("@n", DbType.String, sName)})
-            iID = d.id
-        End If
-        Return CType(m_store.GetById(GetType(DoorData), iID), DoorData)
+        Dim d As BaseData = New DoorData
+        If Not SaveRow(d, "doors", "name = @n", sErr, m_store.Db.NewDbParameter("@n", DbType.String, sName)) Then Return Nothing
+        Return CType(m_store.GetById(GetType(DoorData), d.id), DoorData)
+    End Function
+
+    ''' <summary>Saves a new object, then sets the columns of sSet (its values in prms) on its row.</summary>
+    Private Shared Function SaveRow(o As BaseData, sTable As String, sSet As String, ByRef sErr As String, ParamArray prms() As DbParameter) As Boolean
+        If Not m_store.Save(o, sErr) Then Return False
+        Dim lst As List(Of DbParameter) = m_store.IdParams(o.id)
+        lst.AddRange(prms)
+        Return m_store.Db.ExecuteNonQuery($"UPDATE {sTable} SET {sSet} WHERE id = @id", lst, sErr) = 1
     End Function
 #End Region
 
 #Region "Activity, zones, muster, events"
     Public Function EnterExitUser(iUserID As Integer, sUserName As String, iBadgeID As Integer, sBadgeNo As String, bAccessGranted As Boolean, iReaderID As Integer, iDoorID As Integer, dtTimestamp As DateTime, bEntryDirection As Boolean, ByRef actRet As BadgeActivityData, sMessage As String, iOccupants As Integer, sDestination As String, sCompany As String, ByRef sErr As String, sFullData As String) As Boolean Implements IXPressEntryAPI.EnterExitUser
         Dim o As BaseData = New BadgeActivityData
-        If Not m_store.Save(o, sErr) Then Return False
-        Dim db = m_store.Db
-        Dim prms As New List(Of DbParameter) From {db.NewDbParameter("@u", DbType.Int32, iUserID), db.NewDbParameter("@un", DbType.String, sUserName),
-            db.NewDbParameter("@b", DbType.Int32, iBadgeID), db.NewDbParameter("@bn", DbType.String, sBadgeNo), db.NewDbParameter("@g", DbType.Boolean, bAccessGranted),
-            db.NewDbParameter("@r", DbType.Int32, iReaderID), db.NewDbParameter("@d", DbType.Int32, iDoorID), db.NewDbParameter("@t", DbType.DateTime, dtTimestamp),
-            db.NewDbParameter("@e", DbType.Boolean, bEntryDirection), db.NewDbParameter("@m", DbType.String, sMessage)}
-        If db.ExecuteNonQuery("UPDATE badge_activities SET user_id = @u, username = @un, badge_id = @b, badge_no = @bn, access_granted = @g, reader_id = @r, door_id = @d, timestamp = @t, entry = @e, message = @m WHERE id = " & o.id, prms, sErr) < 1 Then Return False
+        Dim db As cDb = m_store.Db
+        If Not SaveRow(o, "badge_activities", "user_id = @u, username = @un, badge_id = @b, badge_no = @bn, access_granted = @g, reader_id = @r, door_id = @d, timestamp = @t, entry = @e, message = @m", sErr,
+                       db.NewDbParameter("@u", DbType.Int32, iUserID), db.NewDbParameter("@un", DbType.String, sUserName), db.NewDbParameter("@b", DbType.Int32, iBadgeID),
+                       db.NewDbParameter("@bn", DbType.String, sBadgeNo), db.NewDbParameter("@g", DbType.Boolean, bAccessGranted), db.NewDbParameter("@r", DbType.Int32, iReaderID),
+                       db.NewDbParameter("@d", DbType.Int32, iDoorID), db.NewDbParameter("@t", DbType.DateTime, dtTimestamp), db.NewDbParameter("@e", DbType.Boolean, bEntryDirection),
+                       db.NewDbParameter("@m", DbType.String, sMessage)) Then Return False
         actRet = CType(m_store.GetById(GetType(BadgeActivityData), o.id), BadgeActivityData)
-        Dim lst = New List(Of ActivityData) From {CType(m_store.Find(GetType(ActivityData), " WHERE id = " & o.id, 1, 0, "", "", "", "badge_activities")(0), ActivityData)}
+        Dim lst As New List(Of ActivityData) From {CType(m_store.Find(GetType(ActivityData), " WHERE id = @id", 1, 0, "", "", "", "badge_activities", m_store.IdParams(o.id))(0), ActivityData)}
         Notify(Sub(c) c.ActivityCreatedCallback(lst))
         Return True
     End Function
@@ -304,29 +275,20 @@ Partial Public Class XPressEntryService
     End Sub
 
     Public Function GetZoneOccupantCount(iZoneID As Integer) As Integer Implements IXPressEntryAPI.GetZoneOccupantCount
-        Return m_store.Count(GetType(UserLastZoneData), "DISTINCT user_id", " WHERE deleted_at IS NULL AND zone_id = " & iZoneID, "", "")
+        Return m_store.Count(GetType(UserLastZoneData), "DISTINCT user_id", " WHERE deleted_at IS NULL AND zone_id = @id", "", "", m_store.IdParams(iZoneID))
     End Function
 
     Public Function MusterUser(iMusterSiteID As Integer, iStartZoneID As Integer, iMusterZoneID As Integer, dtTime As Date, iUserID As Integer, sUsername As String, iBadgeID As Integer, sBadgeNo As String, iReaderID As Integer, ByRef sErr As String) As Boolean Implements IXPressEntryMusterAPI.MusterUser
         Dim o As BaseData = New MusterActivityData
-        If Not m_store.Save(o, sErr) Then Return False
-        Dim db = m_store.Db
-        Dim prms As New List(Of DbParameter) From {db.NewDbParameter("@s", DbType.Int32, iMusterSiteID), db.NewDbParameter("@sz", DbType.Int32, iStartZoneID),
-            db.NewDbParameter("@mz", DbType.Int32, iMusterZoneID), db.NewDbParameter("@u", DbType.Int32, iUserID), db.NewDbParameter("@b", DbType.Int32, iBadgeID),
-            db.NewDbParameter("@r", DbType.Int32, iReaderID), db.NewDbParameter("@t", DbType.DateTime, dtTime)}
-        Return db.ExecuteNonQuery("UPDATE muster_activities SET muster_site_id = @s, start_zone_id = @sz, muster_zone_id = @mz, user_id = @u, badge_id = @b, reader_id = @r, timestamp = @t WHERE id = " & o.id, prms, sErr) = 1
+        Dim db As cDb = m_store.Db
+        Return SaveRow(o, "muster_activities", "muster_site_id = @s, start_zone_id = @sz, muster_zone_id = @mz, user_id = @u, badge_id = @b, reader_id = @r, timestamp = @t", sErr,
+                       db.NewDbParameter("@s", DbType.Int32, iMusterSiteID), db.NewDbParameter("@sz", DbType.Int32, iStartZoneID), db.NewDbParameter("@mz", DbType.Int32, iMusterZoneID),
+                       db.NewDbParameter("@u", DbType.Int32, iUserID), db.NewDbParameter("@b", DbType.Int32, iBadgeID), db.NewDbParameter("@r", DbType.Int32, iReaderID),
+                       db.NewDbParameter("@t", DbType.DateTime, dtTime))
     End Function
 
     Public Function GetMusterActivities(iMusterSiteID As Integer, dtDate As Date, iLimit As Integer, ByRef sErr As String) As List(Of MusterActivityData) Implements IXPressEntryMusterAPI.GetMusterActivities
-        Return m_store.Find(GetType(MusterActivityData), $" WHERE deleted_at IS NULL AND muster_site_id = {iMusterSiteID} AND timestamp >= @filter_value", iLimit, 0, "id", dtDate.ToString("yyyy-MM-dd HH:mm:ss"), sErr)?.Cast(Of MusterActivityData).ToList()
-    End Function
-
-    ''' <summary>Scanned: the users mustered at the site; missing: the users in a zone who were not.</summary>
-    Public Function GetMusterCounts(iMusterSiteID As Integer, ByRef iScannedCount As Integer, ByRef iMissingCount As Integer, ByRef sErr As String) As Boolean Implements IXPressEntryMusterAPI.GetMusterCounts
-        Dim sScanned = $"SELECT user_id FROM muster_activities WHERE deleted_at IS NULL AND muster_site_id = {iMusterSiteID}"
-        iScannedCount = m_store.Count(GetType(MusterActivityData), "DISTINCT user_id", $" WHERE deleted_at IS NULL AND muster_site_id = {iMusterSiteID}", "", sErr)
-        iMissingCount = m_store.Count(GetType(UserLastZoneData), "DISTINCT user_id", $" WHERE deleted_at IS NULL AND user_id NOT IN ({sScanned})", "", sErr)
-        Return sErr = ""
+        Return m_store.Find(GetType(MusterActivityData), " WHERE deleted_at IS NULL AND muster_site_id = @id AND timestamp >= @filter_value", iLimit, 0, "id", dtDate.ToString("yyyy-MM-dd HH:mm:ss"), sErr, Nothing, m_store.IdParams(iMusterSiteID))?.Cast(Of MusterActivityData).ToList()
     End Function
 
     Public Function ListEvents(sSearchVal As String, bIncludeArchived As Boolean, bOnlyUpcomingEvents As Boolean, ByRef sErr As String) As List(Of EventData) Implements IXPressEntryEvents.ListEvents
@@ -354,19 +316,15 @@ Partial Public Class XPressEntryService
 #Region "Alarms"
     Public Function GetAlarms(sWhere As String, iLimit As Integer, iOffset As Integer) As DataSet Implements IXPressEntryAPI.GetAlarms
         Dim ds As New DataSet("alarms")
-        Dim dt = m_store.Db.GetDataTableBySQL($"SELECT * FROM alarm_activities {sWhere} ORDER BY id DESC LIMIT {iLimit} OFFSET {iOffset}")
+        Dim prms As New List(Of DbParameter) From {m_store.Db.NewDbParameter("@limit", DbType.Int32, iLimit), m_store.Db.NewDbParameter("@offset", DbType.Int32, iOffset)}
+        Dim dt = m_store.Db.GetDataTableBySQL($"SELECT * FROM alarm_activities {sWhere} ORDER BY id DESC LIMIT @limit OFFSET @offset", prms)
         dt.TableName = "alarms"
         ds.Tables.Add(dt)
         Return ds
     End Function
 
     Public Function GetAlarmsCount(bAcknowledged As Boolean, sWhere As String, Optional ByRef sErr As String = "") As Integer Implements IXPressEntryAPI.GetAlarmsCount
-        Return m_store.Count(GetType(AlarmActivityData), "", If(String.IsNullOrWhiteSpace(sWhere), " WHERE 1 = 1", sWhere) & If(bAcknowledged, " AND deleted_at IS NOT NULL", " AND deleted_at IS NULL"), "", sErr)
-    End Function
-
-    ''' <summary>An acknowledged alarm is one marked deleted: it leaves the list of open alarms.</summary>
-    Public Function UpdateAlarms(bAcknowledge As Boolean, lstAlarmIDs As List(Of Integer)) As Boolean Implements IXPressEntryAPI.UpdateAlarms
-        Return lstAlarmIDs.All(Function(i) m_store.SetDeleted(GetType(AlarmActivityData), i, bAcknowledge, ""))
+        Return m_store.Count(GetType(AlarmActivityData), "", sWhere, "", sErr)
     End Function
 #End Region
 

@@ -80,11 +80,14 @@ Public Class cDataStore
         Return o
     End Function
 
-    ' The objects of the class from its table (or sTable) that match sFilters (" WHERE ...").
-    Public Function Find(t As Type, sFilters As String, iLimit As Integer, iOffset As Integer, sOrder As String, sFilterValue As String, ByRef sErr As String, Optional sTable As String = Nothing) As List(Of BaseData)
+    ' The objects of the class from its table (or sTable) that match sFilters (" WHERE ..."; lstParams for its other values).
+    Public Function Find(t As Type, sFilters As String, iLimit As Integer, iOffset As Integer, sOrder As String, sFilterValue As String, ByRef sErr As String, Optional sTable As String = Nothing, Optional lstParams As List(Of DbParameter) = Nothing) As List(Of BaseData)
         Members(t)
-        Dim sSql = $"SELECT * FROM {If(sTable, TableOf(t))} {sFilters}" & If(String.IsNullOrWhiteSpace(sOrder), "", " ORDER BY " & sOrder) & $" LIMIT {iLimit} OFFSET {Math.Max(iOffset, 0)}"
-        Dim dt = Db.GetDataTableBySQL(sSql, FilterParams(sFilterValue), Nothing, Nothing, sErr)
+        Dim sSql As String = $"SELECT * FROM {If(sTable, TableOf(t))} {sFilters}" & If(String.IsNullOrWhiteSpace(sOrder), "", " ORDER BY " & sOrder) & " LIMIT @limit OFFSET @offset"
+        Dim prms As List(Of DbParameter) = FilterParams(sFilterValue, lstParams)
+        prms.Add(Db.NewDbParameter("@limit", DbType.Int32, iLimit))
+        prms.Add(Db.NewDbParameter("@offset", DbType.Int32, Math.Max(iOffset, 0)))
+        Dim dt = Db.GetDataTableBySQL(sSql, prms, Nothing, Nothing, sErr)
         If dt Is Nothing Then Return Nothing
         Return dt.Rows.Cast(Of DataRow).Select(Function(r) Load(t, r)).ToList()
     End Function
@@ -94,31 +97,48 @@ Public Class cDataStore
     End Function
 
     Public Function GetById(t As Type, iID As Integer) As BaseData
-        Return Find(t, " WHERE id = " & iID, 1, 0, "", "", "").FirstOrDefault()
+        Return Find(t, " WHERE id = @id", 1, 0, "", "", "", Nothing, IdParams(iID)).FirstOrDefault()
     End Function
 
-    Public Function Count(t As Type, sField As String, sFilters As String, sFilterValue As String, ByRef sErr As String) As Integer
+    Public Function Count(t As Type, sField As String, sFilters As String, sFilterValue As String, ByRef sErr As String, Optional lstParams As List(Of DbParameter) = Nothing) As Integer
         Members(t)
-        Dim sSql = $"SELECT COUNT({If(String.IsNullOrWhiteSpace(sField), "*", sField)}) FROM {TableOf(t)} {sFilters}"
-        Return NullToInteger(Db.ExecuteScalarQuery(sSql, FilterParams(sFilterValue), "", Nothing, Nothing, sErr))
+        Dim sSql As String = $"SELECT COUNT({If(String.IsNullOrWhiteSpace(sField), "*", sField)}) FROM {TableOf(t)} {sFilters}"
+        Return NullToInteger(Db.ExecuteScalarQuery(sSql, FilterParams(sFilterValue, lstParams), "", Nothing, Nothing, sErr))
     End Function
 
-    ''' <summary>sFilterValue is bound to @filter_value, for filters that name it.</summary>
-    Private Function FilterParams(sFilterValue As String) As List(Of DbParameter)
-        Return New List(Of DbParameter) From {Db.NewDbParameter("@filter_value", DbType.String, If(sFilterValue, ""))}
+    ''' <summary>sFilterValue is bound to @filter_value, for filters that name it, beside the other parameters given.</summary>
+    Private Function FilterParams(sFilterValue As String, lstParams As List(Of DbParameter)) As List(Of DbParameter)
+        Dim prms As New List(Of DbParameter) From {Db.NewDbParameter("@filter_value", DbType.String, If(sFilterValue, ""))}
+        If lstParams IsNot Nothing Then prms.AddRange(lstParams)
+        Return prms
+    End Function
+
+    ''' <summary>A row's id as @id.</summary>
+    Public Function IdParams(iID As Integer) As List(Of DbParameter)
+        Return New List(Of DbParameter) From {Db.NewDbParameter("@id", DbType.Int32, iID)}
     End Function
 
     ''' <summary>Inserts the object (id &lt; 1; its new id is set on it) or updates its row.</summary>
     Public Function Save(o As BaseData, ByRef sErr As String) As Boolean
         Dim t = o.GetType()
         Dim lst = Members(t).Where(Function(m) m.Name <> "id").ToList()
-        Dim prms = lst.Select(Function(m) Db.NewDbParameter("@" & m.Name, DbType.Object, If(If(TypeOf m Is FieldInfo, CType(m, FieldInfo).GetValue(o), CType(m, PropertyInfo).GetValue(o)), DBNull.Value))).ToList()
+        Dim prms As List(Of DbParameter) = IdParams(o.id)
+        For Each m In lst
+            Dim oValue As Object = If(TypeOf m Is FieldInfo, CType(m, FieldInfo).GetValue(o), CType(m, PropertyInfo).GetValue(o))
+            prms.Add(Db.NewDbParameter("@" & m.Name, DbType.Object, If(oValue, DBNull.Value)))
+        Next
         prms.Add(Db.NewDbParameter("@now", DbType.DateTime, cDb.UtcNowForDBInsert()))
+        Dim lstColumns As List(Of String) = lst.Select(Function(m) m.Name).ToList()
         Dim sSql As String
         If o.id < 1 Then
-            sSql = $"INSERT INTO {TableOf(t)} ({String.Join(", ", lst.Select(Function(m) m.Name).Concat({"created_at", "updated_at"}))}) VALUES ({String.Join(", ", lst.Select(Function(m) "@" & m.Name).Concat({"@now", "@now"}))})"
+            Dim lstValues As List(Of String) = lstColumns.Select(Function(sName) "@" & sName).ToList()
+            lstColumns.AddRange({"created_at", "updated_at"})
+            lstValues.AddRange({"@now", "@now"})
+            sSql = $"INSERT INTO {TableOf(t)} ({String.Join(", ", lstColumns)}) VALUES ({String.Join(", ", lstValues)})"
         Else
-            sSql = $"UPDATE {TableOf(t)} SET {String.Join(", ", lst.Select(Function(m) m.Name & " = @" & m.Name).Concat({"updated_at = @now"}))} WHERE id = {o.id}"
+            Dim lstSet As List(Of String) = lstColumns.Select(Function(sName) sName & " = @" & sName).ToList()
+            lstSet.Add("updated_at = @now")
+            sSql = $"UPDATE {TableOf(t)} SET {String.Join(", ", lstSet)} WHERE id = @id"
         End If
         SyncLock m_lock
             If Db.ExecuteNonQuery(sSql, prms, sErr) < 1 Then

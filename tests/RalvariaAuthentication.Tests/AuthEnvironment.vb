@@ -34,13 +34,13 @@ Public Class AuthEnvironment
 
     Private Sub Start()
         Directory.CreateDirectory(Dir)
-        Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=localhost/O={Guid.NewGuid():N} -addext subjectAltName=DNS:localhost")
-        Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+        Run(Dir, "openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=localhost/O={Guid.NewGuid():N} -addext subjectAltName=DNS:localhost")
+        Run(Dir, "openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
         Cert = New X509Certificate2(Path.Combine(Dir, "cert.pfx"), "test", X509KeyStorageFlags.Exportable)
         ' HttpClient on Mono checks the chain against Mono's store (and names, not addresses): trust the test certificate there
         ' for the run, under a file name (subject hash) of its own, so that other test runs keep theirs.
-        Run("cert-sync", "--user cert.pem")
-        m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run("openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
+        Run(Dir, "cert-sync", "--user cert.pem")
+        m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run(Dir, "openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
         Dim hash As String = Cert.GetCertHashString()
         ServicePointManager.ServerCertificateValidationCallback = Function(s, c, ch, e) e = Security.SslPolicyErrors.None OrElse c.GetCertHashString() = hash
 
@@ -51,7 +51,7 @@ Public Class AuthEnvironment
         WaitFor(Function() Get200(OidcUrl & "/keys"))
 
         LdapPort = FreePort()
-        Run("bash", $"""{Path.Combine(Root, "stubs", "ldap", "start-slapd.sh")}"" {LdapPort} ""{Path.Combine(Dir, "ldap")}""")
+        Run(Dir, "bash", $"""{Path.Combine(Root, "stubs", "ldap", "start-slapd.sh")}"" {LdapPort} ""{Path.Combine(Dir, "ldap")}""")
 
         Db = New cDb("Data Source=" & Path.Combine(Dir, "auth.db"), DB_TYPES.Sqlite)
         For Each stmt In File.ReadAllText(Path.Combine(Root, "010_RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
@@ -109,40 +109,6 @@ Public Class AuthEnvironment
         Catch ex As Exception
             Return False
         End Try
-    End Function
-
-    Public Shared Sub WaitFor(cond As Func(Of Boolean), Optional seconds As Integer = 30)
-        Dim until = DateTime.Now.AddSeconds(seconds)
-        Do Until cond()
-            If DateTime.Now > until Then Throw New TimeoutException()
-            Thread.Sleep(200)
-        Loop
-    End Sub
-
-    Private Function Run(file As String, args As String) As String
-        Using p = Process.Start(New ProcessStartInfo(file, args) With {.WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
-            Dim out = p.StandardOutput.ReadToEndAsync()
-            Dim err = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            If p.ExitCode <> 0 Then Throw New Exception($"{file} {args}: {err}")
-            Return out.Result
-        End Using
-    End Function
-
-    Public Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
-    Private Shared Function FindRoot() As String
-        Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until File.Exists(Path.Combine(d.FullName, "XPressEntry.sln"))
-            d = d.Parent
-        Loop
-        Return d.FullName
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -24,7 +24,7 @@ Public Class OAuthTests
         Dim q = Web.HttpUtility.ParseQueryString(cb.Query)
         cAuthService.OAuthCallback(q("code"), q("state"), Nothing, Nothing)
         Dim r As LoginResult = Nothing
-        AuthEnvironment.WaitFor(Function()
+        WaitFor(Function()
                                     r = cAuthService.PollOAuthStatus(state)
                                     Return r.Status >= 2
                                 End Function)
@@ -91,7 +91,7 @@ Public Class OAuthTests
         m_env.Sql("UPDATE logins SET role_id = 3 WHERE username = 'olive.sync'")
         cAuthService.StartOAuthSyncProcessor("BySecond;1")
         Try
-            AuthEnvironment.WaitFor(Function() CInt(m_env.Sql("SELECT role_id FROM logins WHERE username = 'olive.sync'").Rows(0)(0)) = 1, 15)
+            WaitFor(Function() CInt(m_env.Sql("SELECT role_id FROM logins WHERE username = 'olive.sync'").Rows(0)(0)) = 1, 15)
         Finally
             cAuthService.StopOAuthSyncProcessor()
         End Try
@@ -123,7 +123,7 @@ Public Class OAuthTests
         Dim found = ProviderImportExport.ImportFromDiscoveryUrlAsync(m_env.OidcUrl & "/oauth2/default/", "From discovery", "c3", "s3").Result
         Assert.Equal(m_env.OidcUrl & "/oauth2/default/.well-known/openid-configuration", found.discovery_url)
         Assert.Equal(1, found.provider_type)
-        Dim ex = Assert.Throws(Of AggregateException)(Function() ProviderImportExport.ImportFromDiscoveryUrlAsync($"https://127.0.0.1:{AuthEnvironment.FreePort()}", "x", "c", "s").Result)
+        Dim ex = Assert.Throws(Of AggregateException)(Function() ProviderImportExport.ImportFromDiscoveryUrlAsync($"https://127.0.0.1:{FreePort()}", "x", "c", "s").Result)
         Assert.Contains("Failed to import from discovery URL", ex.InnerException.Message)
     End Sub
 

@@ -38,7 +38,7 @@ Public Class WcfAuthorizationTests
     End Sub
 
     Private Sub HostAndCall()
-        Dim address = $"net.tcp://127.0.0.1:{AuthEnvironment.FreePort()}/probe"
+        Dim address = $"net.tcp://127.0.0.1:{FreePort()}/probe"
         Dim svc As New ProbeService
         Using host As New ServiceHost(svc)
             host.AddServiceEndpoint(GetType(IProbe), New NetTcpBinding(SecurityMode.None), address)

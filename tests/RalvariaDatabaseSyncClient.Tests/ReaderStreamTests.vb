@@ -4,14 +4,6 @@ Imports System.Threading
 Imports Stubs.ReaderStream
 
 Public Class ReaderStreamTests
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim iPort As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return iPort
-    End Function
-
     <Fact>
     Public Sub ConnectsReportsTheVersionAndReconnectsAfterADrop()
         Dim iPort As Integer = FreePort()

@@ -18,7 +18,7 @@ Public Class ConnectionTests
             Assert.Equal("alice", api.GetLoggedInRole().username)
             ' The running check (as the guard client starts it) reports the service connected.
             api.StartRunningCheck()
-            ServiceFixture.WaitFor(Function() statuses.Contains(XPressEntry.modXPEDataTypes.CONNECTION_STATUS.AUTHENTICATED))
+            WaitFor(Function() statuses.Contains(XPressEntry.modXPEDataTypes.CONNECTION_STATUS.AUTHENTICATED))
             api.StopRunningCheck()
         End Using
     End Sub
@@ -31,7 +31,7 @@ Public Class ConnectionTests
             m_svc.RestartService()
             ' Under Mono the dead channel stays Opened (its first ping waits out the 30 s send timeout): the failed check drops it,
             ' the next one connects and subscribes.
-            ServiceFixture.WaitFor(Function() api.CheckServiceConnection(True, sErr) = XPressEntry.modXPEDataTypes.CONNECTION_STATUS.SERVICE_CONNECTED, 60)
+            WaitFor(Function() api.CheckServiceConnection(True, sErr) = XPressEntry.modXPEDataTypes.CONNECTION_STATUS.SERVICE_CONNECTED, 60)
             Assert.True(api.Subscribed)
         End Using
     End Sub

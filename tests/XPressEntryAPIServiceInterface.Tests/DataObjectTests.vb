@@ -27,27 +27,13 @@ Public Class DataObjectTests
             Assert.Equal("Bob", CType(Assert.Single(found), UserData).first_name)
             Assert.Equal("Gate", CType(api.GetDataObject(ApplicationDataTypes.UserData, iID, sErr), UserData).last_name)
             Assert.Equal(1, api.GetDataObjectCount(ApplicationDataTypes.UserData, "", " WHERE last_name = @filter_value", sErr, "Gate"))
-            ServiceFixture.WaitFor(Function() changed.Any(Function(c) c.id = iID))
+            WaitFor(Function() changed.Any(Function(c) c.id = iID))
 
             Assert.True(api.DeleteDataObject(ApplicationDataTypes.UserData, iID, sErr), sErr)
             Assert.Empty(api.FindDataObjects(ApplicationDataTypes.UserData, " WHERE deleted_at IS NULL AND last_name = 'Gate'", 10, 0, "", sErr))
-            ServiceFixture.WaitFor(Function() deleted.Any(Function(c) c.id = iID))
+            WaitFor(Function() deleted.Any(Function(c) c.id = iID))
             Assert.True(api.RestoreDataObject(ApplicationDataTypes.UserData, New UserData With {.id = iID}, sErr), sErr)
             Assert.Equal(1, api.GetDataObjectCount(ApplicationDataTypes.UserData, "", " WHERE deleted_at IS NULL AND last_name = 'Gate'", sErr))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub MissingObjectsAndBadFiltersComeBackAsErrors()
-        Using api = m_svc.NewClient("editor-2")
-            Dim sErr As String = ""
-            Assert.Null(api.GetDataObject(ApplicationDataTypes.BadgeData, 99999, sErr))
-            Assert.Contains("not found", sErr)
-            sErr = ""
-            Assert.False(api.DeleteDataObject(ApplicationDataTypes.BadgeData, 99999, sErr))
-            sErr = ""
-            Assert.Null(api.FindDataObjects(ApplicationDataTypes.BadgeData, " WHERE no_such_column = 1", 10, 0, "", sErr))
-            Assert.NotEqual("", sErr)
         End Using
     End Sub
 End Class

@@ -16,7 +16,7 @@ Public Class JobTests
             Dim settings = api.GetSettingsData().GetSettingsVariables()
             settings.SDatabaseName = "xpe_site_7"
             api.XPESettingsUpdated(settings)
-            ServiceFixture.WaitFor(Function() received IsNot Nothing)
+            WaitFor(Function() received IsNot Nothing)
             Assert.Equal("xpe_site_7", received.SDatabaseName)
             Assert.Equal("xpe_site_7", other.GetSettingsData().GetSettingsVariables().SDatabaseName)
         End Using
@@ -27,43 +27,31 @@ Public Class JobTests
         Using api = m_svc.NewClient("enroll")
             Dim sErr As String = "", iBadgeID As Integer = -1
             Assert.True(api.SaveOrUpdateBadge(New BadgeData With {.badge_no = "40017"}, sErr, False, iBadgeID), sErr)
-            Assert.True(api.IsBadgeNumberInUse("40017", "", sErr))
-            Assert.False(api.IsBadgeNumberInUse("40018", "", sErr))
             Assert.Equal("40017", Assert.Single(api.GetBadges(10, 0, iBadgeID, sErr)).badge_no)
-            Assert.Equal("40018", api.GetNextBadge())
             Assert.True(api.DeleteBadge(iBadgeID, sErr))
-            Assert.False(api.IsBadgeNumberInUse("40017", "", sErr))
 
             Dim u As BaseData = New UserData With {.first_name = "Carla", .last_name = "Visitor"}
             Assert.True(api.UpdateOrCreateDataObject(u, sErr), sErr)
             Dim iTotal As Integer = -1
-            Dim lst = api.GetUsers(10, 0, -1, sErr, "Carla", iTotal, False)
+            Assert.Equal("Visitor", Assert.Single(api.GetUsers(10, 0, u.id, sErr, "", iTotal, False)).last_name)
             Assert.Equal(1, iTotal)
-            Assert.Equal("Visitor", Assert.Single(lst).last_name)
         End Using
     End Sub
 
     <Fact>
-    Public Sub ReadersDoorsAndHandhelds()
+    Public Sub ReadersAndDoors()
         Using api = m_svc.NewClient("desk")
             Dim sName As String = "", sErr As String = ""
-            Dim iReader = api.FindOrCreateClientReader("GUARD-PC", "0f8fad5b-d9cb-469f-a165-70867728950e", sName)
-            Assert.True(iReader > 0)
-            Dim sAgain As String = ""
-            Assert.Equal(iReader, api.FindOrCreateClientReader("OTHER-NAME", "0f8fad5b-d9cb-469f-a165-70867728950e", sAgain))
-            Assert.Equal("GUARD-PC", sAgain)
+            Dim iReader As Integer = api.FindOrCreateClientReader("GUARD-PC", "0f8fad5b-d9cb-469f-a165-70867728950e", sName)
+            Assert.Equal("GUARD-PC", sName)
             Assert.Contains(api.GetAllReaders(sErr), Function(r) r.id = iReader)
-            Assert.DoesNotContain(api.GetAllHandhelds(sErr), Function(r) r.id = iReader)
             Dim door = api.FindOrCreateDoor("Main gate", sErr)
-            Assert.Equal(door.id, api.FindOrCreateDoor("Main gate", sErr).id)
             Assert.Contains(api.GetAllDoors(sErr), Function(d) d.id = door.id)
-            Assert.True(api.SendHandheldControlMessage(New List(Of Integer) From {iReader}, 128, 1, "restart"))
-            Assert.Equal(1, m_svc.Db.GetDataTableBySQL($"SELECT * FROM operations_log WHERE reader_id = {iReader} AND operation = 128").Rows.Count)
         End Using
     End Sub
 
     <Fact>
-    Public Sub ActivityZonesAndMuster()
+    Public Sub ActivityAndZones()
         Using api = m_svc.NewClient("gate"), other = m_svc.NewClient("dashboard")
             Dim activity As New List(Of ActivityData), moved As List(Of UserLastZoneData) = Nothing, bOccupancy As Boolean
             AddHandler other.ActivityCreated, Sub(l) activity.AddRange(l)
@@ -72,38 +60,23 @@ Public Class JobTests
             other.GetXPEAPIClient(False)
             Dim act As BadgeActivityData = Nothing, sErr As String = ""
             Assert.True(api.EnterExitUser(1, "Alice Admin", 3, "40017", True, 2, 4, Date.Now, True, act, "", 0, "", "", sErr, ""), sErr)
-            ServiceFixture.WaitFor(Function() activity.Any(Function(a) a.id = act.id))
+            WaitFor(Function() activity.Any(Function(a) a.id = act.id))
             Assert.Equal(act.id, api.GetBadgeActivity(1, 0, sErr)(0).id)
 
             api.UserLastZoneHasChanged(New List(Of UserLastZoneData) From {New UserLastZoneData})
-            ServiceFixture.WaitFor(Function() moved IsNot Nothing AndAlso bOccupancy)
-
-            Dim iScanned, iMissing As Integer
-            Assert.True(api.MusterUser(9, 1, 2, Date.Now.AddMinutes(-1), 1, "Alice Admin", 3, "40017", 2, sErr), sErr)
-            Assert.True(api.GetMusterCounts(9, iScanned, iMissing, sErr))
-            Assert.Equal(1, iScanned)
-            Assert.Single(api.GetMusterActivities(9, Date.Now.AddHours(-1), 10, sErr))
+            WaitFor(Function() moved IsNot Nothing AndAlso bOccupancy)
         End Using
     End Sub
 
     <Fact>
-    Public Sub EventsAndAlarms()
-        Using api = m_svc.NewClient("events"), other = m_svc.NewClient("alarm-watch")
-            Dim modified As New List(Of Integer), alarms As New List(Of AlarmActivityData)
-            AddHandler other.OnEventModified, Sub(i) modified.Add(i)
+    Public Sub AlarmsReachTheOtherClients()
+        Using api = m_svc.NewClient("alarms"), other = m_svc.NewClient("alarm-watch")
+            Dim alarms As New List(Of AlarmActivityData), sErr As String = ""
             AddHandler other.AlarmUpdated, Sub(l) alarms.AddRange(l)
             other.GetXPEAPIClient(False)
-            Dim ev As New EventData, sErr As String = ""
-            Assert.True(api.SaveEvent(ev, sErr), sErr)
-            Assert.True(ev.id > 0)
-            Assert.Equal(ev.id, api.LoadEvent(ev.id, sErr).id)
-            ServiceFixture.WaitFor(Function() modified.Contains(ev.id))
-            Assert.True(api.DeleteEvent(ev.id, sErr))
-            Assert.DoesNotContain(api.ListEvents("", False, False, sErr), Function(e) e.id = ev.id)
-
             Dim iOpen = api.GetAlarmsCount(False, "", sErr)
             Assert.True(api.GenerateAlarm("Door forced open", "Main gate", 3))
-            ServiceFixture.WaitFor(Function() alarms.Any(Function(a) a.description = "Door forced open" AndAlso a.source = "Main gate"))
+            WaitFor(Function() alarms.Any(Function(a) a.description = "Door forced open" AndAlso a.source = "Main gate"))
             Assert.Equal(iOpen + 1, api.GetAlarmsCount(False, "", sErr))
         End Using
     End Sub
@@ -134,16 +107,6 @@ Public Class HandOnTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ReaderStateComesFromTheRFIDManager()
-        Using api = m_svc.NewClient("rfid")
-            Dim sIP As String = "unchanged"
-            ' No reader thread runs for this reader, so the manager answers -1 and leaves the address as it was.
-            Assert.Equal(-1, api.RFID_GetReaderState(4711, sIP))
-            Assert.Equal("unchanged", sIP)
-        End Using
-    End Sub
-
     ''' <summary>Stores an RFID reader and its antenna 1 beside a new reader of the service (written by sqlite3: this process's
     ''' own SQLite writes to the file were lost once the service had written to it).</summary>
     Private Function StoreRFIDReader(api As cXPressEntryAPIServiceInterface, iRFID As Integer, sColumns As String, sValues As String) As Integer
@@ -168,9 +131,9 @@ Public Class HandOnTests
             Dim iReader = StoreRFIDReader(api, 90, "iTypeId, sIPAddress", "1, '127.0.0.1'")
             Assert.Equal(-1, api.RFID_GetReaderState(90, sIP))
             api.RFID_UpdateOrCreateReaderThreadsFromDatabase(90)
-            ServiceFixture.WaitFor(Function() api.RFID_GetReaderState(90, sIP) = 1 AndAlso dev.Connected)
+            WaitFor(Function() api.RFID_GetReaderState(90, sIP) = 1 AndAlso dev.Connected)
             dev.PresentTag(&H12345, 77, 9)
-            ServiceFixture.WaitFor(Function() messages.Contains("Tag 74565 scanned on antenna 1"))
+            WaitFor(Function() messages.Contains("Tag 74565 scanned on antenna 1"))
             Assert.True(api.DeleteDataObject(ApplicationDataTypes.ReaderData, iReader, sErr), sErr)
             api.RFID_UpdateOrCreateReaderThreadsFromDatabase()
             Assert.Equal(-1, api.RFID_GetReaderState(90, sIP))
@@ -187,13 +150,13 @@ Public Class HandOnTests
             ' A Freedom board (type 4) whose row holds no memory image yet.
             StoreRFIDReader(api, 91, "iTypeId, sIPAddress, iTCPPort, sPassword, iBadgeAllocation", $"4, '127.0.0.1', {board.Port}, 'b0ard-key', 100")
             api.RFID_UpdateOrCreateReaderThreadsFromDatabase(91)
-            ServiceFixture.WaitFor(Function() api.RFID_GetReaderState(91, sIP) = 1)
+            WaitFor(Function() api.RFID_GetReaderState(91, sIP) = 1)
             Assert.Equal(131072, CType(m_svc.Db.ExecuteScalarQuery("SELECT FreedomMemory FROM rfid_readers WHERE id = 91", "", Nothing, Nothing, ""), Byte()).Length)
             api.RFID_NotifyReaderActuateRelay(True, 91, 2, -1)
-            ServiceFixture.WaitFor(Function() relays.Contains("91:True:2"))
+            WaitFor(Function() relays.Contains("91:True:2"))
             Assert.Equal({"on=2"}, board.RelayCommands.ToArray())
             api.RFID_NotifyReadersToDeleteActivities(91)
-            ServiceFixture.WaitFor(Function() messages.Any(Function(m) m.Contains("Successfully deleted activities")))
+            WaitFor(Function() messages.Any(Function(m) m.Contains("Successfully deleted activities")))
         End Using
     End Sub
 

@@ -25,10 +25,10 @@ Public Class ServiceFixture
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /OU=XPressEntryAPIServiceInterface.Tests/O={Guid.NewGuid():N}/CN=localhost -addext subjectAltName=DNS:localhost")
-        Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
-        Run("cert-sync", "--user cert.pem")
-        m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run("openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
+        Run(Dir, "openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /OU=XPressEntryAPIServiceInterface.Tests/O={Guid.NewGuid():N}/CN=localhost -addext subjectAltName=DNS:localhost")
+        Run(Dir, "openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+        Run(Dir, "cert-sync", "--user cert.pem")
+        m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run(Dir, "openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
 
         Db = New cDb("Data Source=" & Path.Combine(Dir, "service.db"), DB_TYPES.Sqlite)
         For Each stmt In File.ReadAllText(Path.Combine(Root, "010_RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
@@ -78,50 +78,6 @@ Public Class ServiceFixture
     Public Function NewClient(sName As String, Optional res As Ralvaria.Authentication.LoginResult = Nothing) As cXPressEntryAPIServiceInterface
         Thread.Sleep(500)
         Return New cXPressEntryAPIServiceInterface("127.0.0.1", If(res, Login), sName, False, "localhost", False, AuthPort)
-    End Function
-
-    Public Shared Sub WaitFor(cond As Func(Of Boolean), Optional iSeconds As Integer = 20)
-        Dim dtUntil = DateTime.Now.AddSeconds(iSeconds)
-        Do Until cond()
-            If DateTime.Now > dtUntil Then Throw New TimeoutException()
-            Thread.Sleep(100)
-        Loop
-    End Sub
-
-    Private Shared Function Listening(iPort As Integer) As Boolean
-        Try
-            Using c As New TcpClient("127.0.0.1", iPort)
-                Return True
-            End Using
-        Catch ex As SocketException
-            Return False
-        End Try
-    End Function
-
-    Private Function Run(sFile As String, sArgs As String) As String
-        Using p = Process.Start(New ProcessStartInfo(sFile, sArgs) With {.WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
-            Dim out = p.StandardOutput.ReadToEndAsync()
-            Dim err = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            If p.ExitCode <> 0 Then Throw New Exception($"{sFile} {sArgs}: {err}")
-            Return out.Result
-        End Using
-    End Function
-
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
-    Private Shared Function FindRoot() As String
-        Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until File.Exists(Path.Combine(d.FullName, "XPressEntry.sln"))
-            d = d.Parent
-        Loop
-        Return d.FullName
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

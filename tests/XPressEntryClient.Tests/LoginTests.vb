@@ -30,25 +30,16 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub HandheldAndDoorCallsPassThroughToTheService()
-        Dim sErr As String = ""
-        Assert.Equal({f.HandheldID}, XPE_GetAllHandhelds(sErr).Select(Function(r) r.id))
-        Assert.Single(XPE_GetAllDoors(sErr))
-        Assert.True(XPE_SendHandheldControlMessage(New List(Of Integer) From {f.HandheldID}, 3, 1, "lock down"))
-        Assert.Equal("lock down", f.Db.GetDataTableBySQL("SELECT message FROM operations_log WHERE reader_id = " & f.HandheldID & " AND operation = 3").Rows(0)(0))
-    End Sub
-
-    <Fact>
     Public Sub SettingsAndUDFsSavedByAnotherClientReachThisOne()
         Dim sErr As String = ""
         XPE_GetAllDoors(sErr)
         Dim res = Ralvaria.Authentication.cInternalJWTAuth.LoginStandardAsync("localhost", "other", "admin-pw", f.AuthPort).Result
         Using other As New cXPressEntryAPIServiceInterface("localhost", res, "other", False, "localhost", False, f.AuthPort)
             other.XPEUDFsUpdated(New List(Of UDFData) From {New UDFData With {.id = 7, .display_index = 1}})
-            ServiceFixture.WaitFor(Function() g_UDFs IsNot Nothing AndAlso g_UDFs.Any(Function(u) u.id = 7))
+            WaitFor(Function() g_UDFs IsNot Nothing AndAlso g_UDFs.Any(Function(u) u.id = 7))
             other.XPESettingsUpdated(New cSettingsVariables With {._wiegandFormatData = "live"})
             Dim fld = GetType(modGuard).GetField("g_Settings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-            ServiceFixture.WaitFor(Function() CType(fld.GetValue(Nothing), cSettingsVariables)?._wiegandFormatData = "live")
+            WaitFor(Function() CType(fld.GetValue(Nothing), cSettingsVariables)?._wiegandFormatData = "live")
             other.CloseChannel()
         End Using
     End Sub

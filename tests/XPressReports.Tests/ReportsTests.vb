@@ -17,15 +17,8 @@ Public Class ReportsFixture
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        AppConn = "Data Source=" & Path.Combine(Dir, "app.db")
+        AppConn = ApplicationDb(Dir)
         ReportsConn = "Data Source=" & Path.Combine(Dir, "reports.db")
-        Dim db As New cDb(AppConn, DB_TYPES.Sqlite)
-        db.ExecuteNonQuery("CREATE TABLE users (id INTEGER PRIMARY KEY, first_name TEXT, last_name TEXT)", Nothing)
-        For Each stmt In File.ReadAllText(GetApplicationExecutablePath() & "xpressentry_schema.sqlite.sql").Split(";"c).Where(Function(q) q.Trim() <> "")
-            db.ExecuteNonQuery(stmt, Nothing)
-        Next
-        db.ExecuteNonQuery("INSERT INTO users (first_name, last_name) VALUES ('Ada', 'Lovelace'), ('Alan', 'Turing')", Nothing)
-        db.ExecuteNonQuery("INSERT INTO badge_activities (user_id, timestamp, message) VALUES (1, datetime('now', 'localtime'), 'Entry, Gate A'), (2, datetime('now', 'localtime', '-400 days'), 'Exit')", Nothing)
         Assert.True(Xpr.InitializeXPressReports(ReportsConn, "Sqlite", AppConn, "Sqlite", True, CreatedNew, ScriptPath("DefaultXPressReports.sql"), ScriptPath("DefaultXPressReportsReportFiles.sql"), "", ""))
     End Sub
 

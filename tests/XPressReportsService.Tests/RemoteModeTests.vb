@@ -8,40 +8,27 @@ Public Class ServiceStandInFixture
     Implements IDisposable
 
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "xpr_remote_tests_" & Guid.NewGuid.ToString("N"))
-    Public ReadOnly AuthPort As Integer = ReportsServiceFixture.FreePort(), ReportsPort As Integer = ReportsServiceFixture.FreePort()
+    Public ReadOnly AuthPort As Integer = FreePort(), ReportsPort As Integer = FreePort()
     Private ReadOnly m_service As Process
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until File.Exists(Path.Combine(d.FullName, "XPressEntry.sln"))
-            d = d.Parent
-        Loop
+        Dim sRoot As String = FindRoot()
         Dim db As New cDb("Data Source=" & Path.Combine(Dir, "service.db"), DB_TYPES.Sqlite)
-        For Each stmt In File.ReadAllText(Path.Combine(d.FullName, "010_RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
+        For Each stmt In File.ReadAllText(Path.Combine(sRoot, "010_RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
             db.ExecuteNonQuery(stmt, Nothing)
         Next
         db.ExecuteNonQuery("INSERT INTO roles(id, name, is_admin) VALUES (1, 'Admin', 1)", Nothing)
         db.ExecuteNonQuery("INSERT INTO users(id, first_name, last_name) VALUES (1, 'Alice', 'Admin')", Nothing)
         db.ExecuteNonQuery("INSERT INTO logins(username, password, salt, encryption_method, role_id, user_id) VALUES ('alice', @p, '', 1, 1, 1)",
                            New List(Of Common.DbParameter) From {db.NewDbParameter("@p", DbType.String, BCrypt.Net.BCrypt.HashPassword("admin-pw").Replace("$2a$", "$2y$"))})
-        Dim exe = Path.Combine(d.FullName, "stubs", "XPressEntryService", "bin", "Debug", "net48", "XPressEntryService.exe")
-        Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --port {ReportsServiceFixture.FreePort()} --auth-port {AuthPort} --reports-port {ReportsPort} --reports-db ""{Path.Combine(Dir, "xpressreports.db")}""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim exe = Path.Combine(sRoot, "stubs", "XPressEntryService", "bin", "Debug", "net48", "XPressEntryService.exe")
+        Dim psi As New ProcessStartInfo("mono", $"""{exe}"" --db ""{Path.Combine(Dir, "service.db")}"" --port {FreePort()} --auth-port {AuthPort} --reports-port {ReportsPort} --reports-db ""{Path.Combine(Dir, "xpressreports.db")}""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         m_service = Process.Start(psi)
         m_service.BeginOutputReadLine()
-        ReportsServiceFixture.WaitFor(Function() Listening(AuthPort) AndAlso Listening(ReportsPort), 60)
+        WaitFor(Function() Listening(AuthPort) AndAlso Listening(ReportsPort), 60)
     End Sub
-
-    Private Shared Function Listening(iPort As Integer) As Boolean
-        Try
-            Using c As New Sockets.TcpClient("127.0.0.1", iPort)
-                Return True
-            End Using
-        Catch ex As Sockets.SocketException
-            Return False
-        End Try
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try

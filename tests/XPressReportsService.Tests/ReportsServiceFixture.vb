@@ -18,15 +18,8 @@ Public Class ReportsServiceFixture
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        AppConn = "Data Source=" & Path.Combine(Dir, "app.db")
+        AppConn = ApplicationDb(Dir)
         ReportsConn = "Data Source=" & Path.Combine(Dir, "reports.db")
-        Dim db As New cDb(AppConn, DB_TYPES.Sqlite)
-        db.ExecuteNonQuery("CREATE TABLE users (id INTEGER PRIMARY KEY, first_name TEXT, last_name TEXT)", Nothing)
-        For Each stmt In File.ReadAllText(GetApplicationExecutablePath() & "xpressentry_schema.sqlite.sql").Split(";"c).Where(Function(q) q.Trim() <> "")
-            db.ExecuteNonQuery(stmt, Nothing)
-        Next
-        db.ExecuteNonQuery("INSERT INTO users (first_name, last_name) VALUES ('Ada', 'Lovelace'), ('Alan', 'Turing')", Nothing)
-        db.ExecuteNonQuery("INSERT INTO badge_activities (user_id, timestamp, message) VALUES (1, datetime('now', 'localtime'), 'Entry Gate A')", Nothing)
         Host = New cXPressReportsServiceHost(Sub(sMsg, t, s)
                                                  SyncLock Log
                                                      Log.Add(t.ToString & ": " & sMsg)
@@ -34,19 +27,12 @@ Public Class ReportsServiceFixture
                                              End Sub)
         Dim sScripts As String = GetApplicationExecutablePath()
         Assert.True(Host.InitializeXPressReports(ReportsConn, "Sqlite", AppConn, "Sqlite", True, False, sScripts & "DefaultXPressReports.sql", sScripts & "DefaultXPressReportsReportFiles.sql", "", ""))
-        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=XPressEntryService")
-        Run("openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+        Run(Dir, "openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=XPressEntryService")
+        Run(Dir, "openssl", "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:test -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
         Cert = New X509Certificate2(Path.Combine(Dir, "cert.pfx"), "test", X509KeyStorageFlags.Exportable)
         Sink.Start()
         Host.SmtpServer = "127.0.0.1"
         Host.SmtpPort = Sink.Port
-    End Sub
-
-    Private Sub Run(sFile As String, sArgs As String)
-        Using p = Process.Start(New ProcessStartInfo(sFile, sArgs) With {.WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardError = True})
-            p.StandardError.ReadToEnd()
-            p.WaitForExit()
-        End Using
     End Sub
 
     ''' <summary>
@@ -69,22 +55,6 @@ Public Class ReportsServiceFixture
     Public Shared Function RemoteClient(iPort As Integer) As XPressReports.XPressReports
         Return OnOwnThread(Function() New XPressReports.XPressReports("127.0.0.1", iPort, 1, "", "", "Tests", False, "XPressEntryService", Nothing, False))
     End Function
-
-    Public Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
-    Public Shared Sub WaitFor(cond As Func(Of Boolean), Optional iSeconds As Integer = 20)
-        Dim dtUntil = DateTime.Now.AddSeconds(iSeconds)
-        Do Until cond()
-            If DateTime.Now > dtUntil Then Throw New TimeoutException()
-            Thread.Sleep(100)
-        Loop
-    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.StopServiceHost()

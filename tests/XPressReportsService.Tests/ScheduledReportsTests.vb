@@ -31,7 +31,7 @@ Public Class ScheduledReportsTests
         AddScheduled(2, "BySecond;1", DATE_RANGES.TODAY, REPORTALERTTYPE.EMAIL, "csv@xpe.test")
         Dim sStatus As String = "SELECT last_status FROM xpr_scheduled_reports WHERE report_alert_data = 'csv@xpe.test'"
         Using p As New cScheduledReportProcessor(Nothing, f.Host)
-            ReportsServiceFixture.WaitFor(Function() MailsTo("pdf@xpe.test").Count > 0 AndAlso Not IsDBNull(f.Host.GetDataTableBySQL(sStatus).Rows(0)(0)))
+            WaitFor(Function() MailsTo("pdf@xpe.test").Count > 0 AndAlso Not IsDBNull(f.Host.GetDataTableBySQL(sStatus).Rows(0)(0)))
         End Using
         Assert.Contains(".pdf", MailsTo("pdf@xpe.test")(0).Data)
         Assert.Contains("JVBERi0", MailsTo("pdf@xpe.test")(0).Data) ' %PDF- in base64
@@ -63,7 +63,7 @@ Public Class ScheduledReportsTests
     ''' <summary>A given report runs through the service, by the remote client.</summary>
     <Fact>
     Public Sub RunScheduledReportByRepRunsAGivenReportThroughTheServiceUnlessExcluded()
-        Dim iPort As Integer = ReportsServiceFixture.FreePort()
+        Dim iPort As Integer = FreePort()
         Assert.NotNull(f.StartHost(iPort))
         Try
             Dim client = ReportsServiceFixture.RemoteClient(iPort)

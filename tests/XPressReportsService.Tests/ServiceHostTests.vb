@@ -11,7 +11,7 @@ Public Class ServiceHostTests
 
     <Fact>
     Public Sub StartServesTheReportsApiWithTheCertificateAndStopClosesThePort()
-        Dim iPort As Integer = ReportsServiceFixture.FreePort()
+        Dim iPort As Integer = FreePort()
         Dim host = f.StartHost(iPort)
         Assert.NotNull(host)
         Assert.Equal(f.Cert.Thumbprint, host.Credentials.ServiceCertificate.Certificate.Thumbprint)
