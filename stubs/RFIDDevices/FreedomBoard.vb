@@ -61,7 +61,7 @@ Public Class FreedomBoard
             Dim rec(iSize + 4) As Byte
             rec(0) = If(bKnown, CByte(2), CByte(0))
             Array.Copy(BitConverter.GetBytes(CInt(BoardSeconds())), 0, rec, 1, 4)
-            Dim baBadge = HexBytes(sRawHex.PadLeft(iSize * 2, "0"c))
+            Dim baBadge = HexStringToByteArray(sRawHex.PadLeft(iSize * 2, "0"c))
             Array.Copy(baBadge, baBadge.Length - iSize, rec, 5, iSize)
             m_iActivities += 1
             Array.Copy(rec, 0, m_baMem, TotalBytes - m_iActivities * rec.Length, rec.Length)
@@ -102,7 +102,7 @@ Public Class FreedomBoard
                 Case "wbl"
                     For Each kv In FormPairs(sBody)
                         If kv.Key = "h" Then
-                            Array.Copy(HexBytes(kv.Value), 0, m_baMem, 0, 16)
+                            Array.Copy(HexStringToByteArray(kv.Value), 0, m_baMem, 0, 16)
                         ElseIf kv.Key = "e" Then
                             For i As Integer = CInt(kv.Value) * 128 To Math.Min(TotalBytes, (CInt(kv.Value) + 2) * 128) - 1
                                 m_baMem(i) = &HFF
@@ -111,7 +111,7 @@ Public Class FreedomBoard
                             m_iActivities = 0
                         ElseIf kv.Key.StartsWith("d") OrElse kv.Key.StartsWith("a") Then
                             If kv.Key.StartsWith("d") = (m_sKey <> "") Then Return "Error: page writes must be " & If(m_sKey = "", "plain", "encrypted")
-                            Dim ba = HexBytes(If(kv.Key.StartsWith("a"), Decrypt(kv.Value), kv.Value))
+                            Dim ba = HexStringToByteArray(If(kv.Key.StartsWith("a"), Decrypt(kv.Value), kv.Value))
                             Array.Copy(ba, 0, m_baMem, CInt(kv.Key.Substring(1)) * 128, 128)
                         End If
                     Next
@@ -128,13 +128,5 @@ Public Class FreedomBoard
 
     Private Function Hex(iStart As Integer, iCount As Integer) As String
         Return BitConverter.ToString(m_baMem, iStart, iCount).Replace("-", "")
-    End Function
-
-    Private Shared Function HexBytes(s As String) As Byte()
-        Dim ba(s.Length \ 2 - 1) As Byte
-        For i As Integer = 0 To ba.Length - 1
-            ba(i) = Convert.ToByte(s.Substring(i * 2, 2), 16)
-        Next
-        Return ba
     End Function
 End Class

@@ -10,13 +10,4 @@ Partial Public Class BadgeData
 
     Public Sub New()
     End Sub
-
-    Public Sub New(dr As DataRow)
-        Fill(dr)
-    End Sub
-
-    Public Overrides Sub Fill(dr As DataRow)
-        MyBase.Fill(dr)
-        If dr.Table.Columns.Contains("badge_no") Then badge_no = NullToString(dr("badge_no"))
-    End Sub
 End Class
