@@ -11,6 +11,8 @@ Imports XPressEntry
 
 Module Program
     Sub Main(args As String())
+        ' Mono adds pool threads only slowly while the WCF, /auth and reports hosts hold them; the readers' requests wait for them.
+        Threading.ThreadPool.SetMinThreads(32, 32)
         Dim opts As New Dictionary(Of String, String) From {{"port", "29999"}, {"auth-port", "30001"}, {"db", Path.Combine(Path.GetTempPath(), "xpressentry-service.db")}, {"cert", ""}, {"cert-password", ""}}
         For i = 0 To args.Length - 2 Step 2
             opts(args(i).TrimStart("-"c)) = args(i + 1)

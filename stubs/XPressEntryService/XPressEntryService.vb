@@ -13,6 +13,7 @@ Partial Public Class XPressEntryService
 
     Public Shared m_store As cDataStore
     Private Shared ReadOnly m_clients As New Dictionary(Of String, IXPressEntryAPICallbacks)
+    Private Shared ReadOnly m_sending As New Object
     Private Shared m_settings As New cSettingsVariables
 
 #Region "Subscriptions and callbacks"
@@ -42,7 +43,11 @@ Partial Public Class XPressEntryService
         For Each kv In lst
             Task.Run(Sub()
                          Try
-                             callback(kv.Value)
+                             ' One callback at a time: Mono's net.tcp listener writes every session's messages through one encoder,
+                             ' and callbacks written at once take each other's dictionary strings, so the client can't read and drops them.
+                             SyncLock m_sending
+                                 callback(kv.Value)
+                             End SyncLock
                          Catch ex As Exception
                              SyncLock m_clients
                                  m_clients.Remove(kv.Key)
