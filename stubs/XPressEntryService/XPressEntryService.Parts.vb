@@ -33,7 +33,7 @@ Partial Public Class XPressEntryService
 
     ''' <summary>Keeps a Freedom board's memory image (and its last read byte) in the reader's rfid_readers row.</summary>
     Private Shared Sub SaveFreedomMemory(iRFIDReaderID As Integer, baMemory() As Byte, iLastReadByte As Integer)
-        Dim db As cDb = m_store.Db
+        Dim db = m_store.Db
         db.ExecuteNonQuery("UPDATE rfid_readers SET FreedomMemory = @m, iLastReadByte = @l WHERE id = @id", New List(Of DbParameter) From {
             db.NewDbParameter("@m", DbType.Binary, baMemory), db.NewDbParameter("@l", DbType.Int32, iLastReadByte), db.NewDbParameter("@id", DbType.Int32, iRFIDReaderID)})
     End Sub
@@ -88,15 +88,15 @@ Partial Public Class XPressEntryService
     ''' <summary>Loads the RFID readers of the store's live readers (all, or the one of iReaderID) with their antennas
     ''' into the manager; loading all also closes the reader threads that are no longer among them.</summary>
     Public Sub RFID_UpdateOrCreateReaderThreadsFromDatabase(Optional iReaderID As Integer = -1) Implements IRalvariaRFIDReaders.RFID_UpdateOrCreateReaderThreadsFromDatabase
-        Dim db As cDb = m_store.Db
-        Dim dt As DataTable = db.GetDataTableBySQL("SELECT rf.*, r.name AS sReaderName FROM rfid_readers rf INNER JOIN readers r ON r.rfid_reader_id = rf.id WHERE rf.deleted_at IS NULL AND r.deleted_at IS NULL" & If(iReaderID > 0, " AND rf.id = @id", ""),
+        Dim db = m_store.Db
+        Dim dt = db.GetDataTableBySQL("SELECT rf.*, r.name AS sReaderName FROM rfid_readers rf INNER JOIN readers r ON r.rfid_reader_id = rf.id WHERE rf.deleted_at IS NULL AND r.deleted_at IS NULL" & If(iReaderID > 0, " AND rf.id = @id", ""),
                                       New List(Of DbParameter) From {db.NewDbParameter("@id", DbType.Int32, iReaderID)})
-        Dim lstAntennas As List(Of DataRow) = db.GetDataTableBySQL("SELECT * FROM rfid_antennas WHERE deleted_at IS NULL").Rows.Cast(Of DataRow).ToList()
+        Dim antennas = db.GetDataTableBySQL("SELECT * FROM rfid_antennas WHERE deleted_at IS NULL").Rows.Cast(Of DataRow)
         Dim lst As New List(Of RFIDReaderInfo)
         For Each r As DataRow In dt.Rows
-            Dim info As RFIDReaderInfo = Fill(New RFIDReaderInfo With {.iRFIDReaderID = NullToInteger(r("id")), .lAntennaInfo = New List(Of RFIDAntennaInfo), .FreedomMemory = New Byte(131071) {}}, r)
-            For Each a In lstAntennas.Where(Function(x) NullToInteger(x("ReaderID")) = info.iRFIDReaderID)
-                Dim ai As RFIDAntennaInfo = Fill(New RFIDAntennaInfo With {.ReaderType = info.iTypeId}, a)
+            Dim info = Fill(New RFIDReaderInfo With {.iRFIDReaderID = NullToInteger(r("id")), .lAntennaInfo = New List(Of RFIDAntennaInfo), .FreedomMemory = New Byte(131071) {}}, r)
+            For Each a In antennas.Where(Function(x) NullToInteger(x("ReaderID")) = info.iRFIDReaderID)
+                Dim ai = Fill(New RFIDAntennaInfo With {.ReaderType = info.iTypeId}, a)
                 If Not a.IsNull("mode") Then ai.liModes.Add(NullToInteger(a("mode")))
                 info.lAntennaInfo.Add(ai)
             Next

@@ -142,7 +142,7 @@ Partial Public Class XPressEntryService
     Public Function GetDataObjectAndDepedencies(XPEType As modXPEModelDataTypes.ApplicationDataTypes, bGetDeleted As Boolean, bGetDeletedDependencies As Boolean, ByRef dataObj As BaseData, ByRef sErr As String) As Boolean Implements IXPressEntryAPI.GetDataObjectAndDepedencies
         Dim tp = TypeOrError(XPEType, sErr)
         If tp Is Nothing OrElse dataObj Is Nothing Then Return False
-        Dim o As BaseData = m_store.Find(tp, " WHERE id = @id" & If(bGetDeleted, "", " AND deleted_at IS NULL"), 1, 0, "", "", sErr, Nothing, m_store.IdParams(dataObj.id))?.FirstOrDefault()
+        Dim o = m_store.Find(tp, " WHERE id = @id" & If(bGetDeleted, "", " AND deleted_at IS NULL"), 1, 0, "", "", sErr, Nothing, m_store.IdParams(dataObj.id))?.FirstOrDefault()
         If o Is Nothing Then Return False
         dataObj = o
         Return True
@@ -193,7 +193,7 @@ Partial Public Class XPressEntryService
     End Function
 
     Public Function GetUsers(iLimit As Integer, iOffset As Integer, Optional iID As Integer = -1, Optional ByRef sErr As String = "", Optional sFilter As String = "", Optional ByRef iTotalAvailable As Integer = -1, Optional bLoadUDFs As Boolean = False) As List(Of UserData) Implements IXPressEntryEvents.GetUsers
-        Dim sWhere As String = " WHERE deleted_at IS NULL" & If(iID > 0, " AND id = @id", "")
+        Dim sWhere = " WHERE deleted_at IS NULL" & If(iID > 0, " AND id = @id", "")
         iTotalAvailable = m_store.Count(GetType(UserData), "", sWhere, "", sErr, m_store.IdParams(iID))
         Return m_store.Find(GetType(UserData), sWhere, iLimit, iOffset, "last_name, first_name", "", sErr, Nothing, m_store.IdParams(iID))?.Cast(Of UserData).ToList()
     End Function
@@ -250,14 +250,14 @@ Partial Public Class XPressEntryService
 #Region "Activity, zones, muster, events"
     Public Function EnterExitUser(iUserID As Integer, sUserName As String, iBadgeID As Integer, sBadgeNo As String, bAccessGranted As Boolean, iReaderID As Integer, iDoorID As Integer, dtTimestamp As DateTime, bEntryDirection As Boolean, ByRef actRet As BadgeActivityData, sMessage As String, iOccupants As Integer, sDestination As String, sCompany As String, ByRef sErr As String, sFullData As String) As Boolean Implements IXPressEntryAPI.EnterExitUser
         Dim o As BaseData = New BadgeActivityData
-        Dim db As cDb = m_store.Db
+        Dim db = m_store.Db
         If Not SaveRow(o, "badge_activities", "user_id = @u, username = @un, badge_id = @b, badge_no = @bn, access_granted = @g, reader_id = @r, door_id = @d, timestamp = @t, entry = @e, message = @m", sErr,
                        db.NewDbParameter("@u", DbType.Int32, iUserID), db.NewDbParameter("@un", DbType.String, sUserName), db.NewDbParameter("@b", DbType.Int32, iBadgeID),
                        db.NewDbParameter("@bn", DbType.String, sBadgeNo), db.NewDbParameter("@g", DbType.Boolean, bAccessGranted), db.NewDbParameter("@r", DbType.Int32, iReaderID),
                        db.NewDbParameter("@d", DbType.Int32, iDoorID), db.NewDbParameter("@t", DbType.DateTime, dtTimestamp), db.NewDbParameter("@e", DbType.Boolean, bEntryDirection),
                        db.NewDbParameter("@m", DbType.String, sMessage)) Then Return False
         actRet = CType(m_store.GetById(GetType(BadgeActivityData), o.id), BadgeActivityData)
-        Dim lst As New List(Of ActivityData) From {CType(m_store.Find(GetType(ActivityData), " WHERE id = @id", 1, 0, "", "", "", "badge_activities", m_store.IdParams(o.id))(0), ActivityData)}
+        Dim lst = New List(Of ActivityData) From {CType(m_store.Find(GetType(ActivityData), " WHERE id = @id", 1, 0, "", "", "", "badge_activities", m_store.IdParams(o.id))(0), ActivityData)}
         Notify(Sub(c) c.ActivityCreatedCallback(lst))
         Return True
     End Function
@@ -285,7 +285,7 @@ Partial Public Class XPressEntryService
 
     Public Function MusterUser(iMusterSiteID As Integer, iStartZoneID As Integer, iMusterZoneID As Integer, dtTime As Date, iUserID As Integer, sUsername As String, iBadgeID As Integer, sBadgeNo As String, iReaderID As Integer, ByRef sErr As String) As Boolean Implements IXPressEntryMusterAPI.MusterUser
         Dim o As BaseData = New MusterActivityData
-        Dim db As cDb = m_store.Db
+        Dim db = m_store.Db
         Return SaveRow(o, "muster_activities", "muster_site_id = @s, start_zone_id = @sz, muster_zone_id = @mz, user_id = @u, badge_id = @b, reader_id = @r, timestamp = @t", sErr,
                        db.NewDbParameter("@s", DbType.Int32, iMusterSiteID), db.NewDbParameter("@sz", DbType.Int32, iStartZoneID), db.NewDbParameter("@mz", DbType.Int32, iMusterZoneID),
                        db.NewDbParameter("@u", DbType.Int32, iUserID), db.NewDbParameter("@b", DbType.Int32, iBadgeID), db.NewDbParameter("@r", DbType.Int32, iReaderID),

@@ -83,8 +83,8 @@ Public Class cDataStore
     ' The objects of the class from its table (or sTable) that match sFilters (" WHERE ..."; lstParams for its other values).
     Public Function Find(t As Type, sFilters As String, iLimit As Integer, iOffset As Integer, sOrder As String, sFilterValue As String, ByRef sErr As String, Optional sTable As String = Nothing, Optional lstParams As List(Of DbParameter) = Nothing) As List(Of BaseData)
         Members(t)
-        Dim sSql As String = $"SELECT * FROM {If(sTable, TableOf(t))} {sFilters}" & If(String.IsNullOrWhiteSpace(sOrder), "", " ORDER BY " & sOrder) & " LIMIT @limit OFFSET @offset"
-        Dim prms As List(Of DbParameter) = FilterParams(sFilterValue, lstParams)
+        Dim sSql = $"SELECT * FROM {If(sTable, TableOf(t))} {sFilters}" & If(String.IsNullOrWhiteSpace(sOrder), "", " ORDER BY " & sOrder) & " LIMIT @limit OFFSET @offset"
+        Dim prms = FilterParams(sFilterValue, lstParams)
         prms.Add(Db.NewDbParameter("@limit", DbType.Int32, iLimit))
         prms.Add(Db.NewDbParameter("@offset", DbType.Int32, Math.Max(iOffset, 0)))
         Dim dt = Db.GetDataTableBySQL(sSql, prms, Nothing, Nothing, sErr)
@@ -102,7 +102,7 @@ Public Class cDataStore
 
     Public Function Count(t As Type, sField As String, sFilters As String, sFilterValue As String, ByRef sErr As String, Optional lstParams As List(Of DbParameter) = Nothing) As Integer
         Members(t)
-        Dim sSql As String = $"SELECT COUNT({If(String.IsNullOrWhiteSpace(sField), "*", sField)}) FROM {TableOf(t)} {sFilters}"
+        Dim sSql = $"SELECT COUNT({If(String.IsNullOrWhiteSpace(sField), "*", sField)}) FROM {TableOf(t)} {sFilters}"
         Return NullToInteger(Db.ExecuteScalarQuery(sSql, FilterParams(sFilterValue, lstParams), "", Nothing, Nothing, sErr))
     End Function
 
@@ -122,23 +122,14 @@ Public Class cDataStore
     Public Function Save(o As BaseData, ByRef sErr As String) As Boolean
         Dim t = o.GetType()
         Dim lst = Members(t).Where(Function(m) m.Name <> "id").ToList()
-        Dim prms As List(Of DbParameter) = IdParams(o.id)
-        For Each m In lst
-            Dim oValue As Object = If(TypeOf m Is FieldInfo, CType(m, FieldInfo).GetValue(o), CType(m, PropertyInfo).GetValue(o))
-            prms.Add(Db.NewDbParameter("@" & m.Name, DbType.Object, If(oValue, DBNull.Value)))
-        Next
+        Dim prms = lst.Select(Function(m) Db.NewDbParameter("@" & m.Name, DbType.Object, If(If(TypeOf m Is FieldInfo, CType(m, FieldInfo).GetValue(o), CType(m, PropertyInfo).GetValue(o)), DBNull.Value))).ToList()
         prms.Add(Db.NewDbParameter("@now", DbType.DateTime, cDb.UtcNowForDBInsert()))
-        Dim lstColumns As List(Of String) = lst.Select(Function(m) m.Name).ToList()
         Dim sSql As String
         If o.id < 1 Then
-            Dim lstValues As List(Of String) = lstColumns.Select(Function(sName) "@" & sName).ToList()
-            lstColumns.AddRange({"created_at", "updated_at"})
-            lstValues.AddRange({"@now", "@now"})
-            sSql = $"INSERT INTO {TableOf(t)} ({String.Join(", ", lstColumns)}) VALUES ({String.Join(", ", lstValues)})"
+            sSql = $"INSERT INTO {TableOf(t)} ({String.Join(", ", lst.Select(Function(m) m.Name).Concat({"created_at", "updated_at"}))}) VALUES ({String.Join(", ", lst.Select(Function(m) "@" & m.Name).Concat({"@now", "@now"}))})"
         Else
-            Dim lstSet As List(Of String) = lstColumns.Select(Function(sName) sName & " = @" & sName).ToList()
-            lstSet.Add("updated_at = @now")
-            sSql = $"UPDATE {TableOf(t)} SET {String.Join(", ", lstSet)} WHERE id = @id"
+            prms.AddRange(IdParams(o.id))
+            sSql = $"UPDATE {TableOf(t)} SET {String.Join(", ", lst.Select(Function(m) m.Name & " = @" & m.Name).Concat({"updated_at = @now"}))} WHERE id = @id"
         End If
         SyncLock m_lock
             If Db.ExecuteNonQuery(sSql, prms, sErr) < 1 Then
