@@ -45,7 +45,7 @@ Public Class cCheckIfServiceIsAvailable
                 m_Instance.RaiseOnServiceStatusChanged(False, modXPEDataTypes.CONNECTION_STATUS.AUTHENTICATION_REQUIRED, "Session expired. Please log in again.")
                 ' An expired session skips the connection check and retries after 5 seconds
                 ' instead of 2.
-                If tmrCheck IsNot Nothing Then tmrCheck.Change(5000, System.Threading.Timeout.Infinite)
+                Reschedule(5000)
                 Return
             End If
             rc = m_Instance.CheckServiceConnection(True, sErr)
@@ -60,13 +60,23 @@ Public Class cCheckIfServiceIsAvailable
                 End If
             End If
             ' Both outcomes poll again after 2 seconds. Only StopRunning ends the cycle.
-            If tmrCheck IsNot Nothing Then tmrCheck.Change(2000, System.Threading.Timeout.Infinite)
+            Reschedule(2000)
         Else
             If m_Instance IsNot Nothing Then
                 m_Instance.RaiseOnServiceStatusChanged(False, rc, sErr)
             End If
-            If tmrCheck IsNot Nothing Then tmrCheck.Change(2000, System.Threading.Timeout.Infinite)
+            Reschedule(2000)
         End If
+    End Sub
+
+    Private Sub Reschedule(iDueTime As Integer)
+        Dim t As System.Threading.Timer = tmrCheck
+        If t Is Nothing Then Return
+        Try
+            t.Change(iDueTime, System.Threading.Timeout.Infinite)
+        Catch ex As ObjectDisposedException
+            ' StopRunning disposed the timer meanwhile; no further run is wanted.
+        End Try
     End Sub
 
 End Class
