@@ -430,10 +430,10 @@ Public Class cAlarmNotificationsProcessor
             'Mark processed notifications as sent and increase the retry count of failed notifications
             Dim iRows As Integer = -1
             If Not String.IsNullOrEmpty(sEmailListIds) Then
-                iRows = m_db.ExecuteNonQuery("UPDATE alarm_notifications set updated_at=NOW(), sent_at=NOW() where id in (" & sEmailListIds & ")", sErr, dbConn, tran)
+                iRows = m_db.ExecuteNonQuery("UPDATE alarm_notifications set updated_at=GETUTCDATE(), sent_at=GETUTCDATE() where id in (" & sEmailListIds & ")", sErr, dbConn, tran)
             End If
             If Not String.IsNullOrEmpty(sSMSListIds) Then
-                iRows = m_db.ExecuteNonQuery("UPDATE alarm_notifications set updated_at=NOW(), retry_count = ISNULL(retry_count, 0) + 1 where id in (" & sSMSListIds & ")", sErr, dbConn, tran)
+                iRows = m_db.ExecuteNonQuery("UPDATE alarm_notifications set updated_at=GETUTCDATE(), retry_count = ISNULL(retry_count, 0) + 1 where id in (" & sSMSListIds & ")", sErr, dbConn, tran)
             End If
             ' iRows holds the result of whichever UPDATE ran last.
             If iRows < 0 Then
@@ -637,10 +637,8 @@ Public Class cAlarmNotificationsProcessor
                         End If
                     Next
 
-                    ' Commits only when the last insert and at least one insert succeeded. A
-                    ' failure on the last row rolls back the rows inserted before it as well;
-                    ' a failure on an earlier row alone does not.
-                    If bSuccess AndAlso intInserted > 0 Then
+                    ' Commits when at least one insert succeeded, whichever rows failed.
+                    If intInserted > 0 Then
                         tran.Commit()
                     Else
                         tran.Rollback()
