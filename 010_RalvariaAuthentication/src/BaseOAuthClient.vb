@@ -73,7 +73,7 @@ Public Class BaseOAuthClient
             ' Check if the operation completed or timed out
             If completedTask Is loginTask Then
                 ' If the login task itself ended by cancellation, awaiting it rethrows and the
-                ' catch below reports a failure with IsCancelled left False.
+                ' catch below reports it as cancelled.
                 Return Await loginTask
             Else
                 ' A Canceled delay means the caller's token fired. A delay that ran to
@@ -84,6 +84,8 @@ Public Class BaseOAuthClient
                     Return New LoginResult() With {.Success = False, .ErrorMessage = "OAuth login timed out after " & iTimeoutInSeconds & " seconds"}
                 End If
             End If
+        Catch ex As OperationCanceledException
+            Return New LoginResult() With {.Success = False, .IsCancelled = True, .ErrorMessage = "OAuth login cancelled."}
         Catch ex As Exception
             Return New LoginResult() With {.Success = False, .ErrorMessage = "OAuth login failed with error: " & GetExceptionText(ex, 25)}
         End Try
