@@ -47,6 +47,7 @@ Public Class JwtMessageInspector
 
             hrp.Headers("Authorization") = $"Bearer {token}"
         Catch ex As Exception
+            Throw
         End Try
 
         ' No correlation state is passed, and AfterReceiveReply does nothing with it.

@@ -58,5 +58,8 @@ Public Class RemoteModeTests
         Dim sToken = CStr(GetType(XPressReports.XPressReports).GetField("m_sToken", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(client))
         Assert.Equal(3, sToken.Split("."c).Length)
         Assert.Equal(2, client.GetDataTableBySQL("SELECT id FROM xpr_reports").Rows.Count)
+        ' A wrong password stops the call with the error of the login (401), and nothing is read.
+        Dim refused = ReportsServiceFixture.OnOwnThread(Function() New XPressReports.XPressReports("localhost", f.ReportsPort, f.AuthPort, "alice", "wrong-pw", "XPressReports.exe", False, "XPressEntryService", Nothing, False))
+        Assert.Throws(Of Net.WebException)(Function() refused.ConnectionString())
     End Sub
 End Class
