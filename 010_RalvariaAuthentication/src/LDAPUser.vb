@@ -69,8 +69,12 @@ Public Class LDAPUser
         End If
 
         ' SearchResult.Path is the ADsPath, so it may carry a provider and server prefix
-        ' before the name.
-        Me.DistinguishedName = result.Path
+        ' before the name. The distinguishedName attribute is used when it was loaded.
+        If result.Properties.Contains("distinguishedName") AndAlso result.Properties("distinguishedName").Count > 0 Then
+            Me.DistinguishedName = result.Properties("distinguishedName")(0).ToString()
+        Else
+            Me.DistinguishedName = result.Path
+        End If
 
         Me.DirectGroups = New List(Of String)
         If result.Properties.Contains("memberOf") Then
@@ -90,13 +94,15 @@ Public Class LDAPUser
             Dim primaryGroupSidString As String = domainSidString & "-" & primaryGroupId
             Dim primaryGroupSid As New SecurityIdentifier(primaryGroupSidString)
 
-            Using ds As New DirectorySearcher(cLDAPService.GetDirectory(config, "", ""))
+            Using rootEntry As DirectoryEntry = cLDAPService.GetDirectory(config, "", "")
+            Using ds As New DirectorySearcher(rootEntry)
                 ds.Filter = $"(objectSid={primaryGroupSid.Value})"
                 ds.PropertiesToLoad.Add("distinguishedName")
                 Dim groupResult As SearchResult = ds.FindOne()
                 If groupResult IsNot Nothing AndAlso groupResult.Properties.Contains("distinguishedName") Then
                     Me.DirectGroups.Add(groupResult.Properties("distinguishedName")(0).ToString())
                 End If
+            End Using
             End Using
         End If
         ' Runs last so the primary group found above is also walked for nested groups.

@@ -599,6 +599,7 @@ Public Class cLDAPService
                 searcher.PropertiesToLoad.Add("objectGUID")
                 searcher.PropertiesToLoad.Add("objectSid")
                 searcher.PropertiesToLoad.Add("primaryGroupID")
+                searcher.PropertiesToLoad.Add("distinguishedName")
                 Dim result As SearchResult = searcher.FindOne()
                 If Not result Is Nothing Then
                     luser = New LDAPUser(result, config, password)
@@ -683,6 +684,7 @@ Public Class cLDAPService
                         searcher.PropertiesToLoad.Add("objectGUID")
                         searcher.PropertiesToLoad.Add("objectSid")
                         searcher.PropertiesToLoad.Add("primaryGroupID")
+                        searcher.PropertiesToLoad.Add("distinguishedName")
                         Dim result As SearchResult = searcher.FindOne()
                         If Not result Is Nothing Then
                             user = New LDAPUser(result, config)
