@@ -129,7 +129,6 @@ Public Class OAuthProviderClient
         Dim loginResult As New LoginResult()
         Try
 
-            Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) True
             Using apiClient = New HttpClient
                 Dim input As String = JsonConvert.SerializeObject(New With {.state = state, .provider_id = providerId, .code_verifier = codeVerifier, .redirect_uri = _backendUrl & "/callback"})
                 Dim content = New StringContent(input, Encoding.UTF8, "application/json")
@@ -144,6 +143,8 @@ Public Class OAuthProviderClient
                     loginResult.ErrorMessage = errorString
                 End If
             End Using
+        Catch ex As OperationCanceledException When cancellationToken.IsCancellationRequested
+            Throw
         Catch ex As Exception
             loginResult.Success = False
             loginResult.ErrorMessage = GetExceptionText(ex, 25)
@@ -156,7 +157,6 @@ Public Class OAuthProviderClient
         Dim loginResult As New LoginResult()
         Try
 
-            Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) True
             Dim iAttempts As Integer = 0
             Dim iMaxAttempts As Integer = 120
             Using apiClient = New HttpClient
