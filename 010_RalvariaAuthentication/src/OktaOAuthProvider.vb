@@ -241,7 +241,7 @@ Public Class OktaOAuthProvider
                 ' Okta uses RFC 5988 Link header with rel="next" for pagination
                 apiUrl = Nothing
                 If response.Headers.Contains("Link") Then
-                    Dim linkHeader As String = response.Headers.GetValues("Link").FirstOrDefault()
+                    Dim linkHeader As String = String.Join(",", response.Headers.GetValues("Link"))
                     If Not String.IsNullOrEmpty(linkHeader) Then
                         apiUrl = ParseLinkHeader(linkHeader, "next")
                     End If
