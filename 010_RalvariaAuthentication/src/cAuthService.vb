@@ -354,8 +354,11 @@ Public Class cAuthService
             End Try
 
             If Not InternalJwtTokenService.IsInitialized Then
-                LogMessage("InternalJwtTokenService not initialized — cannot issue JWT", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
-                Return New LoginResult() With {.Success = False, .ErrorMessage = "Token service not available"}
+                If m_cert Is Nothing Then
+                    LogMessage("InternalJwtTokenService not initialized — cannot issue JWT", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
+                    Return New LoginResult() With {.Success = False, .ErrorMessage = "Token service not available"}
+                End If
+                InternalJwtTokenService.Initialize(m_cert, m_writeLogDelegate, m_db)
             End If
 
             Dim accessToken As String = InternalJwtTokenService.GenerateToken(userRoleData)
@@ -385,6 +388,10 @@ Public Class cAuthService
                 Dim plist As New List(Of DbParameter)
                 plist.Add(m_db.NewDbParameter("client_id", DbType.Guid, clientId))
                 m_db.ExecuteNonQuery("UPDATE oauth_clients SET revoked = 1 WHERE id = @client_id", plist, sErr)
+                If Not String.IsNullOrEmpty(sErr) Then
+                    LogMessage("Error revoking client: " & sErr, LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
+                    Return False
+                End If
             End If
             LogMessage($"Client {clientId} revoked", LOG_TYPE.INFORMATION, LOG_SOURCE.ADM_VB)
             Return True
@@ -634,8 +641,12 @@ Public Class cAuthService
                 Dim sErr As String = ""
                 Dim iErr As Integer = -1
                 Dim userId As Integer = CreateLDAPUserRecord(user)
+                If userId = -1 Then
+                    LogMessage($"Failed to create user record for LDAP user {user.UserPrincipalName}", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
+                    Return New LoginResult With {.Success = False, .ErrorMessage = "Failed to create user record"}
+                End If
                 Dim sSalt = cAuthHelpers.CreateSalt(eXPEEncryptionMethod.bcrypt, "")
-                Dim sPasswordHash = cAuthHelpers.GetCryptedPassword(sSalt, user.Password, eXPEEncryptionMethod.bcrypt)
+                Dim sPasswordHash = cAuthHelpers.GetCryptedPassword(sSalt, Convert.ToBase64String(Guid.NewGuid.ToByteArray), eXPEEncryptionMethod.bcrypt)
                 fields.Add("username") : values.Add(user.UserPrincipalName)
                 fields.Add("password") : values.Add(sPasswordHash)
                 fields.Add("salt") : values.Add(sSalt)
@@ -680,7 +691,10 @@ Public Class cAuthService
             fields.Add("last_name") : values.Add(user.LastName)
             fields.Add("created_at") : values.Add(DateTime.UtcNow)
             fields.Add("updated_at") : values.Add(DateTime.UtcNow)
-            m_db.InsertRecord(fields, values, "users", 0, Nothing, Nothing, sErr, True, iNewUserId)
+            If Not m_db.InsertRecord(fields, values, "users", 0, Nothing, Nothing, sErr, True, iNewUserId) Then
+                LogMessage($"Failed to create user record for LDAP user {user.UserPrincipalName}: {sErr}", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
+                Return -1
+            End If
             Return iNewUserId
         Catch ex As Exception
             LogMessage($"Error creating user record for LDAP user: {GetExceptionText(ex)}", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
@@ -941,6 +955,7 @@ Public Class cAuthService
     Private Delegate Sub SyncDelegate()
 
     Public Shared Sub StartOAuthSyncProcessor(interval As String)
+        StopOAuthSyncProcessor()
         CreateSyncTimer(interval)
     End Sub
 
