@@ -58,6 +58,7 @@ Public Class cInternalJWTAuth
                     Try
                         'ERROR: deserialize error info from response
                         LR = JsonConvert.DeserializeObject(Of LoginResult)(responseText)
+                        If LR Is Nothing Then LR = New LoginResult With {.ErrorMessage = $"HTTP {Response.StatusCode}: {Response.ReasonPhrase}"}
                     Catch ex As Exception
                         LR.ErrorMessage = $"HTTP {Response.StatusCode}: {Response.ReasonPhrase}"
                     End Try
@@ -113,6 +114,7 @@ Public Class cInternalJWTAuth
                 Else
                     Try
                         LR = JsonConvert.DeserializeObject(Of LoginResult)(ResponseText)
+                        If LR Is Nothing Then LR = New LoginResult With {.ErrorMessage = $"HTTP {Response.StatusCode}: {Response.ReasonPhrase}"}
                     Catch ex As Exception
                         LR.ErrorMessage = $"HTTP {Response.StatusCode}: {Response.ReasonPhrase}"
                     End Try
