@@ -71,6 +71,9 @@ Public Class cLDAPService
         Else
             entry = New DirectoryEntry(ldapPath)
         End If
+        If (config.use_tls Or config.use_ssl) Then
+            entry.AuthenticationType = entry.AuthenticationType Or AuthenticationTypes.SecureSocketsLayer
+        End If
 
         Return entry
 
@@ -104,8 +107,7 @@ Public Class cLDAPService
         If (Not user Is Nothing) Then
             bResult = AuthenticateUser(config, user, sErr)
         Else
-            ' This also overwrites the error text from LoadLDAPConfigs when an exception left it
-            ' with an empty list.
+            ' This does not run when LoadLDAPConfigs failed, since that returns Nothing.
             sErr = "No LDAP user found with username: " & sUsername
             bResult = False
         End If
@@ -120,6 +122,11 @@ Public Class cLDAPService
         Dim bResult As Boolean = True
 
         Try
+
+            If (String.IsNullOrEmpty(user.Password)) Then
+                sErr = "Failed to bind to LDAP with provided credentials."
+                Return False
+            End If
 
             Dim dirEntry As DirectoryEntry
             ' The password check is this bind as the user's sAMAccountName.
@@ -162,7 +169,7 @@ Public Class cLDAPService
         Dim ldapPath As String = ""
 
         If (config.use_tls Or config.use_ssl) Then
-            ldapPath = "LDAPS://" & config.host & ":" & config.port & "/" & config.base_dn
+            ldapPath = "LDAP://" & config.host & ":" & config.port & "/" & config.base_dn
         Else
             ldapPath = "LDAP://" & config.host & ":" & config.port & "/" & config.base_dn
         End If
@@ -172,8 +179,8 @@ Public Class cLDAPService
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when no enabled, undeleted config exists. On an exception it returns the
-    ''' list built so far, with sErr set.
+    ''' Returns Nothing when no enabled, undeleted config exists. On an exception it returns
+    ''' Nothing, with sErr set.
     ''' </summary>
     Private Shared Function LoadLDAPConfigs(ByRef sErr As String) As List(Of LDAPConfigData)
 
@@ -193,6 +200,7 @@ Public Class cLDAPService
             Next
         Catch ex As Exception
             sErr = "Exception loading LDAP Configs: " & GetExceptionText(ex, 25)
+            Return Nothing
         End Try
 
         Return lstResults
@@ -405,7 +413,7 @@ Public Class cLDAPService
 
         Try
 
-            Dim rootEntry As DirectoryEntry = GetDirectory(config)
+            Using rootEntry As DirectoryEntry = GetDirectory(config)
             Using searcher As New DirectorySearcher(rootEntry)
                 ' Example: "CN=R&D (EU),OU=G" becomes "CN=R&D \28EU\29,OU=G" inside the filter.
                 searcher.Filter = $"(&(objectClass=group)(distinguishedName={EscapeLdapFilterValue(dn)}))"
@@ -419,6 +427,7 @@ Public Class cLDAPService
                 If Not result Is Nothing Then
                     Return New LDAPGroup(result)
                 End If
+            End Using
             End Using
         Catch ex As Exception
             sErr = GetExceptionText(ex, 25)
@@ -528,7 +537,7 @@ Public Class cLDAPService
                     End With
 
                     ' Perform the search
-                    Dim searchResults As SearchResultCollection = searcher.FindAll()
+                    Using searchResults As SearchResultCollection = searcher.FindAll()
 
                     ' Results without cn are skipped. Filtering and sorting run only after every
                     ' page has been read.
@@ -541,6 +550,7 @@ Public Class cLDAPService
                             End If
                         End If
                     Next
+                    End Using
 
                     results = FilterAndSortGroups(results)
 
@@ -582,7 +592,7 @@ Public Class cLDAPService
 
             Dim ldapPath As String = cLDAPService.BuildLdapPath(config)
 
-            Dim rootEntry As DirectoryEntry = cLDAPService.GetDirectory(config)
+            Using rootEntry As DirectoryEntry = cLDAPService.GetDirectory(config)
 
             Using searcher As New DirectorySearcher(rootEntry)
                 Dim escapedUsername As String = EscapeLdapFilterValue(username)
@@ -604,6 +614,7 @@ Public Class cLDAPService
                 If Not result Is Nothing Then
                     luser = New LDAPUser(result, config, password)
                 End If
+            End Using
             End Using
         Catch ex As Exception
             AddToDatabaseLog("Error finding LDAP user: " & GetExceptionText(ex, 25), LOG_TYPE.ERROR, LOG_SOURCE.SERVER)
@@ -670,7 +681,7 @@ Public Class cLDAPService
                 Try
 
                     ' Attempt to find the user in LDAP by their objectGUID (from the 'ldap_info' field)
-                    Dim rootEntry As DirectoryEntry = GetDirectory(config)
+                    Using rootEntry As DirectoryEntry = GetDirectory(config)
                     Using searcher As New DirectorySearcher(rootEntry)
                         ' Use the objectGUID for the search filter, converted to an escaped octet string
                         searcher.Filter = $"(&(objectClass=user)(objectGUID={ConvertGuidToOctetString(login.ldap_info)}))"
@@ -689,6 +700,7 @@ Public Class cLDAPService
                         If Not result Is Nothing Then
                             user = New LDAPUser(result, config)
                         End If
+                    End Using
                     End Using
                 Catch ex As Exception
                     AddToDatabaseLog("Failed to query LDAP for user with GUID: " & login.ldap_info & " for config: " & config.Name & vbNewLine & GetExceptionText(ex, 25), LOG_TYPE.ERROR, LOG_SOURCE.SERVER)
@@ -725,13 +737,13 @@ Public Class cLDAPService
                     End If
 
                     ' Set the revoked status based on the above condition
-                    newlogin.is_revoked = remove
+                    login.is_revoked = remove
                     ' Keep the current role if the config role is nothing, so users can have role in another config but still be used
-                    If newlogin.role_id = -1 Then newlogin.role_id = login.role_id
+                    If newlogin.role_id <> -1 Then login.role_id = newlogin.role_id
 
                     ' Perform an update if there are changes
                     If (bUpdate) Then
-                        bReturn = api.UpdateOrCreateDataObject(newlogin, sErr)
+                        bReturn = api.UpdateOrCreateDataObject(login, sErr)
                     End If
 
                 End If
