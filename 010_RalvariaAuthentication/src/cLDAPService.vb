@@ -26,8 +26,8 @@ Public Class cLDAPService
             If dt.Rows(0)("username").ToString.ToLower().Contains("@") _
             Then sBindUser &= "@" & sDomain.ToLower
             Dim sBindPass As String = Cryptography.Decrypt(dt.Rows(0)("bindpassword").ToString)
-            Dim dir As New DirectoryEntry("Ldap://" & sDomain, sBindUser, sBindPass, AuthenticationTypes.Secure)
-            Dim Searcher As DirectorySearcher = New DirectorySearcher(dir)
+            Using dir As New DirectoryEntry("LDAP://" & sDomain, sBindUser, sBindPass, AuthenticationTypes.Secure)
+            Using Searcher As DirectorySearcher = New DirectorySearcher(dir)
             Searcher.Filter = "(userprincipalname=" & EscapeLdapFilterValue(sUserName) & ")"
             Searcher.PropertiesToLoad.Add("userprincipalname")
             Searcher.PropertiesToLoad.Add("givenName")
@@ -41,23 +41,30 @@ Public Class cLDAPService
                 Return Nothing
             End If
 
+            If String.IsNullOrEmpty(sPassword) Then Return False
+            Using userDir As New DirectoryEntry("LDAP://" & sDomain, sUserName, sPassword, AuthenticationTypes.Secure)
+                Dim oBound As Object = userDir.NativeObject
+            End Using
+
             config = New LDAPConfigData(dt.Rows(0))
             Dim roleId As Integer
             Int32.TryParse(dt.Rows(0)("role_id").ToString, roleId)
 
-            user = New LDAPUser() With {.email = dir.Properties("mail").Value,
-                     .guid = dir.Properties("objectGUID").Value,
-                     .Firstname = dir.Properties("givenName").Value,
-                     .LastName = dir.Properties("sn").Value,
-                     .user_principal_name = dir.Properties("userprincipalname").Value}
+            user = New LDAPUser() With {.email = GetFirstValue(srchrslt, "mail"),
+                     .guid = GetFirstValue(srchrslt, "objectGUID"),
+                     .Firstname = GetFirstValue(srchrslt, "givenName"),
+                     .LastName = GetFirstValue(srchrslt, "sn"),
+                     .user_principal_name = GetFirstValue(srchrslt, "userprincipalname")}
             user.GroupList = GetGroupsForUser(user, config, sErr)
-            If String.IsNullOrEmpty(sErr) OrElse user.GroupList.Count = 0 Then
+            If Not String.IsNullOrEmpty(sErr) OrElse user.GroupList.Count = 0 Then
                 Return False
             End If
 
             If config.HasRoleGroup(user, roleId) = True Then
                 Return True
             End If
+            End Using
+            End Using
         Catch LdapEx As InvalidCredentialException
             Return False
         Catch ex As Exception
@@ -82,5 +89,12 @@ Public Class cLDAPService
             End Select
         Next
         Return sb.ToString()
+    End Function
+
+    Private Shared Function GetFirstValue(r As SearchResult, sName As String) As Object
+        If r.Properties.Contains(sName) AndAlso r.Properties(sName).Count > 0 Then
+            Return r.Properties(sName)(0)
+        End If
+        Return Nothing
     End Function
 End Class
