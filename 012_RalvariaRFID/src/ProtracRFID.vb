@@ -78,6 +78,10 @@ Public Module ProtracRFID
 
             MoveArrayStart(ba, iStart)
 
+            If ba.Length < 2 Then
+                Exit While
+            End If
+
             ' Total frame size. For example, a length byte of 16 gives 18 bytes.
             Dim iNewStart As Integer = ba(1) + 2
 
@@ -159,7 +163,8 @@ Public Module ProtracRFID
 
         lBytesRead = sp.Read(ba, lCurrentLen, lTotalRead)
 
-        lCurrentLen += lTotalRead
+        lCurrentLen += lBytesRead
+        ReDim Preserve ba(lCurrentLen - 1)
 
         If lBytesRead = 0 Then
             sErr = "Zero bytes received in from serial read."
@@ -382,7 +387,10 @@ Public Module ProtracRFID
 
         ReDim Preserve baRsp(iCnt + iOff - 1)
 
-        sp.Read(baRsp, iOff, iCnt)
+        Dim iRead As Integer = 0
+        While iRead < iCnt
+            iRead += sp.Read(baRsp, iOff + iRead, iCnt - iRead)
+        End While
         sErr = "RECV: " & ByteArrayToHexString(baRsp, True, iCnt, iOff)
     End Sub
 
@@ -407,7 +415,7 @@ Public Module ProtracRFID
         ' Clears earlier input so the next bytes read belong to this command's reply.
         sp.ReadExisting()
 
-        If iTimeoutMS = -1 Then sp.ReadTimeout = 500
+        If iTimeoutMS = -1 Then sp.ReadTimeout = 500 Else sp.ReadTimeout = iTimeoutMS
 
         ' Commands built here carry no control bytes, so the frame is always six bytes.
         sp.Write(baCmd, 0, 6)

@@ -16,6 +16,10 @@ Public Class ReaderTypeTests
             Assert.Equal(9, ra.TagSequence)
             Assert.Equal(3, ra.LocationID)
         End Using
+        ' A start byte alone at the end of what was read stays for the next read.
+        Dim ba As Byte() = {1, 2, 3, 4, 5, ProtracRFID.PROTRAC_BYTE_VAL.RSP_START}
+        ProtracRFID.ProtracProcessBuffer(ba, New List(Of clsRFIDTag))
+        Assert.Equal(New Byte() {ProtracRFID.PROTRAC_BYTE_VAL.RSP_START}, ba)
     End Sub
 
     <Fact>
