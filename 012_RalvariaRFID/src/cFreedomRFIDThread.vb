@@ -202,6 +202,8 @@ Public Class cFreedomRFIDThread
                         If bResult Then
                             iPingCounter = 0
                         End If
+                    Else
+                        bResult = True
                     End If
 
                     If bResult Then
@@ -220,7 +222,7 @@ Public Class cFreedomRFIDThread
                             ' The wait before the next failure is logged widens from 1 to 5 to 12
                             ' hours, then to a day. It is measured from dtLastContact, which is
                             ' reset only when a new connection pass starts.
-                            Select Case tsTimeOutRetryPeriod.Hours
+                            Select Case tsTimeOutRetryPeriod.TotalHours
                                 Case 1
                                     tsTimeOutRetryPeriod = New TimeSpan(0, 5, 0, 0)
                                 Case 5
@@ -319,15 +321,15 @@ Public Class cFreedomRFIDThread
                     ' The badges are copied under the lock so NotifyThreadToUpdatePersonel can
                     ' clear and refill the shared list while the upload runs.
                     SyncLock m_oToUpdate
+                        ' The flag is cleared whether or not the upload worked, so a failed upload is
+                        ' not retried until the next notify.
+                        m_bUpdatePersonel = False
                         For Each BadgeToDelete In m_lsToUpdate
                             lsToUpdate.Add(BadgeToDelete)
                         Next
                     End SyncLock
                     Dim Err As String = ""
                     bResult = UpdatePersonel(lsToUpdate, Err)
-                    ' The flag is cleared whether or not the upload worked, so a failed upload is
-                    ' not retried until the next notify.
-                    m_bUpdatePersonel = False
                 End If
 
                 If (m_bUpdateBadgeAllocation) Then
@@ -393,10 +395,6 @@ Public Class cFreedomRFIDThread
         Dim iNoDataCount As Integer = 0
         Dim sNoData As String = ""
 
-        SyncLock m_oToUpdate
-            m_lsToUpdate.Clear()
-        End SyncLock
-
         Dim iLongestString As Integer = 0
         Dim liPotentialUser As New List(Of String)
         For Each ui As RFIDUserInfo In lRui
@@ -411,6 +409,7 @@ Public Class cFreedomRFIDThread
         ' Badges with blank raw data are skipped and listed for the error below. They do not count
         ' toward the allocation. Filling stops once the allocation is reached.
         SyncLock m_oToUpdate
+            m_lsToUpdate.Clear()
             For Each ui As RFIDUserInfo In lRui
                 If ui.sRawBadgeData.Trim = "" Then
                     iNoDataCount += 1
