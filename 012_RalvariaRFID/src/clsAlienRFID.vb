@@ -130,6 +130,7 @@ Public Class clsAlienRFID
                 ' each error is reported once.
                 If m_bLastTCPState <> m_bConnected Then
                     If Not m_bConnected Then
+                        If m_Reader IsNot Nothing Then m_Reader.Dispose()
                         m_Reader = Nothing
                         RaiseConnectionEstablished(0, m_iID, m_sErr)
                     Else
