@@ -253,6 +253,7 @@ Public Class clsImpinjRFID
                     End While
 
                     If lTags.Count > 0 Then RaiseTagsScanned(lTags)
+                    m_dtLastProcessed = Now
                 End If
 
                 If Not m_bAbortThread Then
@@ -309,7 +310,7 @@ Public Class clsImpinjRFID
         authMethods(0) = passwordAuthenticationMethod
         Dim connectionInfo As New Renci.SshNet.ConnectionInfo(m_sIPAddress, _
                                          m_sUserName, authMethods)
-        Dim sshclient As New Renci.SshNet.SshClient(connectionInfo)
+        Using sshclient As New Renci.SshNet.SshClient(connectionInfo)
         sshclient.Connect()
         If sshclient IsNot Nothing Then
             If sshclient IsNot Nothing AndAlso sshclient.IsConnected Then
@@ -320,6 +321,7 @@ Public Class clsImpinjRFID
 
             End If
         End If
+        End Using
     End Sub
 
     Private Sub ApplySettings()
