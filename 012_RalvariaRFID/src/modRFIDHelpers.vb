@@ -239,7 +239,7 @@ Public Module modRFIDHelpers
     ''' caught.
     ''' </summary>
     Function ReaderIsAvailable(sIPAddress As String) As Boolean
-        Dim pingSender As New Net.NetworkInformation.Ping()
+        Using pingSender As New Net.NetworkInformation.Ping()
         Dim options As New Net.NetworkInformation.PingOptions()
 
         options.DontFragment = True
@@ -253,6 +253,7 @@ Public Module modRFIDHelpers
         Else
             Return False
         End If
+        End Using
 
     End Function
 End Module
