@@ -317,6 +317,7 @@ Public Module modXPressReports
                 g_xpr = New XPressReports()
             End If
 
+            If g_frmReportWiz IsNot Nothing Then g_frmReportWiz.Dispose()
             g_frmReportWiz = New frmReportWizard()
 
             If My.Settings.RemoteApplication = False Then
@@ -403,21 +404,22 @@ Public Module modXPressReports
                 Console.ForegroundColor = ConsoleColor.Yellow
             End If
             Console.WriteLine(eType.ToString & " : XPressReports " & sMessage)
-            Console.ForegroundColor = ConsoleColor.Gray
+            Console.ForegroundColor = originalColor
         End If
 
         'Write to actual log
-        Dim log = New EventLog("XPressReports Log")
-        ' WriteEntry registers this source on first use if it does not yet exist, which needs
-        ' administrative rights.
-        log.Source = "XPressReports"
+        Using log As New EventLog("XPressReports Log")
+            ' WriteEntry registers this source on first use if it does not yet exist, which needs
+            ' administrative rights.
+            log.Source = "XPressReports"
 
-        ' Truncating keeps the entry under the event log's per-entry size limit, above which
-        ' WriteEntry throws.
-        If sMessage.Length >= 31000 Then
-            sMessage = sMessage.Substring(0, 31000)
-        End If
-        log.WriteEntry(sMessage, eType)
+            ' Truncating keeps the entry under the event log's per-entry size limit, above which
+            ' WriteEntry throws.
+            If sMessage.Length >= 31000 Then
+                sMessage = sMessage.Substring(0, 31000)
+            End If
+            log.WriteEntry(sMessage, eType)
+        End Using
     End Sub
 
 
