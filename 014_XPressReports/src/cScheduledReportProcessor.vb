@@ -245,7 +245,7 @@ Public Class cScheduledReportProcessor
             Dim bReport As Byte() = Nothing
             bSaved = c_xpr.GenerateReport(sr.report, rv, iMode, bReport, sAlertData, sr.send_empty_report, sErr)
             If bSaved Then
-                If bReport.Length = 0 Then
+                If bReport Is Nothing OrElse bReport.Length = 0 Then
                     ' An empty result with send_empty_report off counts as a failure, and nothing
                     ' is written or sent.
                     If Not sr.send_empty_report Then
