@@ -21,6 +21,13 @@ public class ConsoleTests
         Assert.Equal(["INFORMES", "COMPRAS"], (await Json(await again.GetAsync("/api/console/aliases"))).EnumerateArray().Select(a => a.GetProperty("alias").GetString()));
         Assert.Equal(HttpStatusCode.NoContent, (await again.DeleteAsync("/api/console/aliases/compras")).StatusCode);
         Assert.Equal(HttpStatusCode.BadRequest, (await again.DeleteAsync("/api/console/aliases/informes")).StatusCode);
+
+        // An unreadable server.json gives the default alias for this run and stays on disk as it was.
+        File.WriteAllText(Path.Combine(first.DataPath, "server.json"), "{ \"aliases\": ");
+        using var broken = new ServerFactory(first.DataPath);
+        using var third = await broken.LoginAsync("boss");
+        Assert.Equal(["INFORMES"], (await Json(await third.GetAsync("/api/console/aliases"))).EnumerateArray().Select(a => a.GetProperty("alias").GetString()));
+        Assert.Equal("{ \"aliases\": ", File.ReadAllText(Path.Combine(first.DataPath, "server.json")));
     }
 
     [Fact]

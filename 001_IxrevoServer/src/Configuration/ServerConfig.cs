@@ -54,6 +54,8 @@ public sealed class ServerConfigStore(ServerPaths paths,
                 {
                     _logger.LogError(ex, "server.json could not be read; starting with the default alias");
                     config = new ServerConfig();
+                    // Keep the unreadable file on disk: the default is used in memory only.
+                    config.Aliases["INFORMES"] = ".";
                 }
             }
             else
