@@ -251,6 +251,7 @@ public static class ConnectionParameters
             if (!builder.TryGetValue(key, out var raw) || raw == null) continue;
             var text = Convert.ToString(raw, CultureInfo.InvariantCulture) ?? "";
             if (text.Length == 0) continue;
+            if (blank != null && blank.TryGetValue(key, out var blankRaw) && Equals(raw, blankRaw)) continue;
             var typed = props.Find(key, true);
             // A key that names a typed property was already reported by the first loop, so it is
             // skipped here.
