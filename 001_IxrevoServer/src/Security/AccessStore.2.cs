@@ -107,7 +107,7 @@ public sealed class AccessStore
             var config = Load();
             var user = config.Users.FirstOrDefault(u => Same(u.Name, name))
                 ?? throw new KeyNotFoundException("Unknown user " + name + ".");
-            var losingAdmin = (admin == false && user.Admin) || (disabled == true && user.Admin && !user.Disabled);
+            var losingAdmin = (admin == false && user.Admin && !user.Disabled) || (disabled == true && user.Admin && !user.Disabled);
             if (losingAdmin && ActiveAdmins(config) <= 1)
                 throw new ArgumentException("The server needs at least one active administrator.");
             if (displayName != null) user.DisplayName = displayName.Trim();
