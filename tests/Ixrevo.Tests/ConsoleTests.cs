@@ -72,6 +72,16 @@ public class ConsoleTests
         Assert.Equal(HttpStatusCode.Unauthorized, (await anonymous.GetAsync("/api/reports/INFORMES?apikey=" + rotated)).StatusCode);
         Assert.Equal(HttpStatusCode.NoContent, (await admin.DeleteAsync($"/api/console/keys/{id}")).StatusCode);
         Assert.Equal(HttpStatusCode.NotFound, (await admin.DeleteAsync($"/api/console/keys/{id}")).StatusCode);
+
+        // A keys file that can't be read at start is not replaced by a new key.
+        await admin.PostAsJsonAsync("/api/console/keys", new { name = "kept" });
+        var keysFile = Path.Combine(server.DataPath, "apikeys.json");
+        var unreadable = File.ReadAllText(keysFile)[..^1];
+        File.WriteAllText(keysFile, unreadable);
+        using var restarted = new ServerFactory(server.DataPath);
+        using var again = await restarted.LoginAsync("boss");
+        Assert.Equal(HttpStatusCode.InternalServerError, (await again.PostAsJsonAsync("/api/console/keys", new { name = "new" })).StatusCode);
+        Assert.Equal(unreadable, File.ReadAllText(keysFile));
     }
 
     [Fact]

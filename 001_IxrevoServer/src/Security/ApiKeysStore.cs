@@ -41,6 +41,7 @@ public sealed class ApiKeysStore
     private readonly ILogger<ApiKeysStore> _logger;
     private List<ApiKeyRecord>? _cached;
     private readonly object _gate = new();
+    private bool _loadFailed;
 
     public ApiKeysStore(ServerPaths paths, ILogger<ApiKeysStore> logger)
     {
@@ -148,18 +149,21 @@ public sealed class ApiKeysStore
             _cached = File.Exists(_file)
                 ? JsonSerializer.Deserialize<List<ApiKeyRecord>>(File.ReadAllText(_file), JsonOptions) ?? []
                 : [];
+            _loadFailed = false;
         }
         catch (Exception ex)
         {
             // An unreadable file leaves no key reachable rather than bypassing protection.
             _logger.LogError(ex, "apikeys.json could not be read; no keys are active");
-            _cached = [];
+            _loadFailed = true;
+            return [];
         }
         return _cached;
     }
 
     private void Save(List<ApiKeyRecord> list)
     {
+        if (_loadFailed) throw new InvalidOperationException("apikeys.json could not be read; keys cannot be changed now.");
         var tmp = _file + ".tmp";
         File.WriteAllText(tmp, JsonSerializer.Serialize(list, JsonOptions));
         File.Move(tmp, _file, overwrite: true);
