@@ -149,6 +149,8 @@ public sealed class DesignerController : ControllerBase
         case ReadReportOperation.ExportReport:
           // A report sent in the body is exported when present; otherwise the stored report named
           // by ReportName is used.
+          if (request.Report is null)
+            DesignerAuthorizationChecks.RequireRun(_authorization, DesignerService.SplitName(request.ReportName!).Category);
           response.EvaluateResult = _designer.ExportReport(request.Report ?? _designer.ReadStored(request.ReportName!).Report);
           break;
         case ReadReportOperation.ExportSubReport:
