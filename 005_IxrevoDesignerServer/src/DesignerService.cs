@@ -150,11 +150,13 @@ public sealed class DesignerService
 
         // bind the connections and give the report's parameters their default values
         _documents.BindConnections(report);
-        // Connections are bound only for the span of ApplyDefaults and handed back in finally even
-        // if a default fails. ExecuteToPdf is called after they are returned.
+        // Connections stay bound through ApplyDefaults and ExecuteToPdf and are handed back in
+        // finally even if either fails.
+        byte[] pdf;
         try
         {
             ReportParameters.ApplyDefaults(report);
+            pdf = _execution.ExecuteToPdf(report, null);
         }
         finally
         {
@@ -162,7 +164,6 @@ public sealed class DesignerService
             ReportConnections.DisconnectAll(report);
         }
 
-        byte[] pdf = _execution.ExecuteToPdf(report, null);
         var result = new ReportResult
         {
             Base64Pdf = Convert.ToBase64String(pdf)
