@@ -47,7 +47,17 @@ public sealed class HostOpenedConnections : IAsyncDisposable
         // A connection that is already open is used as it is, and every returned connection is
         // recorded, whether this call opened it or not.
         if (db.State != ConnectionState.Open)
-            db.Open();
+        {
+            try
+            {
+                db.Open();
+            }
+            catch
+            {
+                db.Dispose();
+                throw;
+            }
+        }
         // The lock keeps concurrent Open calls and disposal from racing on the list.
         lock (_opened)
         {
