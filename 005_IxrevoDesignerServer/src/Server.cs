@@ -165,7 +165,11 @@ namespace Ixrevo.Designer.Server
             var target = ResolveFile(alias, newPath, out var newRelative);
             // same per-report lock keys as Save/Delete: a rename must not race a
             // concurrent save or delete and unlink a report still being edited
-            lock (LockFor(file))
+            // The target is locked too, taking the two locks in a fixed order.
+            var first = string.Compare(file, target, StringComparison.OrdinalIgnoreCase) <= 0 ? file : target;
+            var second = ReferenceEquals(first, file) ? target : file;
+            lock (LockFor(first))
+            lock (LockFor(second))
             {
                 if (!File.Exists(file))
                     throw new ReportNotFoundException(relative);
@@ -196,6 +200,7 @@ namespace Ixrevo.Designer.Server
 
                 // prune the oldest, keeping the configured number
                 var old = Directory.GetFiles(dir, name + ".*.rep")
+                    .Where(f => Path.GetFileName(f).Length == name.Length + 1 + stamp.Length + Extension.Length)
                     .OrderByDescending(f => f, StringComparer.Ordinal).Skip(_versionsToKeep);
                 // Copies are sorted newest first and the first _versionsToKeep are skipped. With
                 // 10 kept and 11 copies, only the oldest is deleted.
