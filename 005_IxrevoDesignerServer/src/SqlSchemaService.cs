@@ -1232,6 +1232,7 @@ public sealed class SqlSchemaService
         }
         catch
         {
+            throw;
         }
     }
 
@@ -1242,7 +1243,8 @@ public sealed class SqlSchemaService
         // is tested before DATE, "BIGINT" gives Integer, "NUMERIC(10,2)" Numeric, "BIT" Boolean,
         // "TEXT" TextLong and "VARCHAR(50)" String.
         string upper = declared.ToUpperInvariant();
-        if (upper.Contains("INT") || upper.Contains("SERIAL") || upper.Contains("SMALL") || upper.Contains("BIG"))
+        if (upper.Contains("INT") || upper.Contains("SERIAL") || upper.Contains("BIG")
+            || (upper.Contains("SMALL") && !upper.Contains("DATETIME") && !upper.Contains("MONEY")))
         {
             return "Integer";
         }
