@@ -143,8 +143,10 @@ public sealed class TableReportStore : IReportStore
         var (folders, name, relative) = Parse(library, path);
 
         // The lock spans read, tag check and write, so two saves of the same report in this
-        // process can't both pass the check against the same stored content.
+        // process can't both pass the check against the same stored content. A path with folders
+        // also holds the alias's groups gate until commit, so new group codes don't collide.
         lock (LockFor(alias, name))
+        lock (folders.Length > 0 ? LockFor(alias, "/") : new object())
         {
             using DbConnection connection = Open(library);
             using DbTransaction transaction = connection.BeginTransaction();
@@ -210,7 +212,10 @@ public sealed class TableReportStore : IReportStore
         // Both paths are parsed before the connection opens, so an invalid new path fails without
         // touching the database.
         var (newFolders, newName, newRelative) = Parse(library, newPath);
-        lock (LockFor(alias, oldName))
+        // Both names are locked in ordinal order, then the groups gate when folders may be created.
+        lock (LockFor(alias, string.CompareOrdinal(oldName, newName) <= 0 ? oldName : newName))
+        lock (LockFor(alias, string.CompareOrdinal(oldName, newName) <= 0 ? newName : oldName))
+        lock (newFolders.Length > 0 ? LockFor(alias, "/") : new object())
         {
             using DbConnection connection = Open(library);
             using DbTransaction transaction = connection.BeginTransaction();
