@@ -90,6 +90,7 @@ namespace Ixrevo.Designer.Server.Ai
                         IsPrimaryKey = entry.TryGetProperty("isPrimaryKey", out var pk)
                             && pk.ValueKind == JsonValueKind.True,
                         OrdinalPosition = entry.TryGetProperty("ordinalPosition", out var po)
+                            && po.ValueKind == JsonValueKind.Number
                             && po.TryGetInt32(out var ordinal) ? ordinal : index,
                     });
                     // The index counts every entry, so a fallback position always matches the
