@@ -59,7 +59,7 @@ Public Module TestSupport
         Dim sConn As String = "Data Source=" & Path.Combine(sDir, "app.db")
         Dim db As New Ralvaria.Utilities.cDb(sConn, Ralvaria.Utilities.DB_TYPES.Sqlite)
         db.ExecuteNonQuery("CREATE TABLE users (id INTEGER PRIMARY KEY, first_name TEXT, last_name TEXT)", Nothing)
-        For Each sStmt In File.ReadAllText(Path.Combine(FindRoot(), "004_XPressEntry", "db", "xpressentry_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
+        For Each sStmt In File.ReadAllText(Path.Combine(FindRoot(), "XPressEntry", "db", "xpressentry_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
             db.ExecuteNonQuery(sStmt, Nothing)
         Next
         db.ExecuteNonQuery("INSERT INTO users (first_name, last_name) VALUES ('Ada', 'Lovelace'), ('Alan', 'Turing')", Nothing)

@@ -1,5 +1,5 @@
 ' Stand-in for the Alien reader SDK (nsAlienRFID2), which is not served: only the members that
-' 012_RalvariaRFID's clsAlienRFID calls. Instead of a telnet session to a reader, a clsReader joins the
+' RalvariaRFID's clsAlienRFID calls. Instead of a telnet session to a reader, a clsReader joins the
 ' AlienField kept under "ip:port" or "COMn"; tags put into that field on the antennas of the reader's
 ' AntennaSequence are handed out once by TagList, in the reader's text format.
 Imports System.Globalization

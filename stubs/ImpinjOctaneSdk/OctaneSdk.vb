@@ -1,5 +1,5 @@
 ' Stand-in for the Impinj Octane SDK (Impinj.OctaneSdk), which is not served: only the members that
-' 012_RalvariaRFID's clsImpinjRFID calls. Instead of speaking LLRP to a reader, an ImpinjReader joins
+' RalvariaRFID's clsImpinjRFID calls. Instead of speaking LLRP to a reader, an ImpinjReader joins
 ' the ReaderField kept under its address; tags put into that field are reported on the antennas the
 ' applied settings enable (at once in Individual mode, on QueryTags in WaitForQuery mode).
 

@@ -1,5 +1,5 @@
 /*
- * Stand-in for the Ixrevo AI cloud (Server:ApiUrl) that 008_IxrevoDesignerServerAi calls: the
+ * Stand-in for the Ixrevo AI cloud (Server:ApiUrl) that IxrevoDesignerServerAi calls: the
  * agent databases and their catalog (api/agent/*), the account status, the schema list, the
  * streamed AI routes as server-sent events and the login routes. Its agent databases are SQLite
  * files named in the configuration (Cloud:Databases:N:Id|Name|File|ApiKey|Example); every answer

@@ -19,7 +19,7 @@ Module Program
         Next
         Dim sRoot = FindRoot()
         Dim sConn = "Data Source=" & opts("db")
-        Dim schemas = {"010_RalvariaAuthentication/db/auth_schema.sqlite.sql", "004_XPressEntry/db/xpressentry_schema.sqlite.sql", "007_RalvariaAlarms/db/alarms_schema.sqlite.sql"}
+        Dim schemas = {"RalvariaAuthentication/db/auth_schema.sqlite.sql", "XPressEntry/db/xpressentry_schema.sqlite.sql", "RalvariaAlarms/db/alarms_schema.sqlite.sql"}
         XPressEntryService.m_store = New cDataStore(sConn, schemas.Select(Function(s) Path.Combine(sRoot, s)).Where(AddressOf File.Exists))
         XPressEntryService.LoadSettings()
         If opts.ContainsKey("twilio") Then XPressEntryService.m_sTwilioUrl = opts("twilio")

@@ -54,7 +54,7 @@ Public Class AuthEnvironment
         Run(Dir, "bash", $"""{Path.Combine(Root, "stubs", "ldap", "start-slapd.sh")}"" {LdapPort} ""{Path.Combine(Dir, "ldap")}""")
 
         Db = New cDb("Data Source=" & Path.Combine(Dir, "auth.db"), DB_TYPES.Sqlite)
-        For Each stmt In File.ReadAllText(Path.Combine(Root, "010_RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
+        For Each stmt In File.ReadAllText(Path.Combine(Root, "RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
             Db.ExecuteNonQuery(stmt, Nothing)
         Next
         Seed()

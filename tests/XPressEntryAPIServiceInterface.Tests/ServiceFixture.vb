@@ -31,7 +31,7 @@ Public Class ServiceFixture
         m_trustFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "new-certs", "Trust", Run(Dir, "openssl", "x509 -hash -noout -in cert.pem").Trim() & ".0")
 
         Db = New cDb("Data Source=" & Path.Combine(Dir, "service.db"), DB_TYPES.Sqlite)
-        For Each stmt In File.ReadAllText(Path.Combine(Root, "010_RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
+        For Each stmt In File.ReadAllText(Path.Combine(Root, "RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
             Db.ExecuteNonQuery(stmt, Nothing)
         Next
         Db.ExecuteNonQuery("INSERT INTO client_settings(id, startup_page, enabled_pages) VALUES (1, 3, '1,2,3')", Nothing)

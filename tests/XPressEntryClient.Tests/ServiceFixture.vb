@@ -27,7 +27,7 @@ Public Class ServiceFixture
 
         Dim sRoot As String = FindRoot()
         Db = New cDb("Data Source=" & Path.Combine(Dir, "service.db"), DB_TYPES.Sqlite)
-        For Each stmt In File.ReadAllText(Path.Combine(sRoot, "010_RalvariaAuthentication/db/auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
+        For Each stmt In File.ReadAllText(Path.Combine(sRoot, "RalvariaAuthentication/db/auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
             Db.ExecuteNonQuery(stmt, Nothing)
         Next
         Dim sHash = BCrypt.Net.BCrypt.HashPassword("admin-pw").Replace("$2a$", "$2y$")

@@ -15,7 +15,7 @@ Public Class ServiceStandInFixture
         Directory.CreateDirectory(Dir)
         Dim sRoot As String = FindRoot()
         Dim db As New cDb("Data Source=" & Path.Combine(Dir, "service.db"), DB_TYPES.Sqlite)
-        For Each stmt In File.ReadAllText(Path.Combine(sRoot, "010_RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
+        For Each stmt In File.ReadAllText(Path.Combine(sRoot, "RalvariaAuthentication", "db", "auth_schema.sqlite.sql")).Split(";"c).Where(Function(q) q.Trim() <> "")
             db.ExecuteNonQuery(stmt, Nothing)
         Next
         db.ExecuteNonQuery("INSERT INTO roles(id, name, is_admin) VALUES (1, 'Admin', 1)", Nothing)
