@@ -1186,53 +1186,46 @@ public sealed class SqlSchemaService
     private static void ColumnsFromCatalog(DbConnection connection, bool isSqlite, string tableName, string tableSchema,
         SchemaTable table)
     {
-        try
+        if (isSqlite)
         {
-            if (isSqlite)
+            using var command = connection.CreateCommand();
+            // table_info gives the name at index 1, the declared type at 2 and the key
+            // position at 5, which is 0 for non-key columns; double quotes in the name are
+            // doubled.
+            command.CommandText = "PRAGMA table_info(\"" + tableName.Replace("\"", "\"\"") + "\")";
+            using var reader = command.ExecuteReader();
+            while (reader.Read())
             {
-                using var command = connection.CreateCommand();
-                // table_info gives the name at index 1, the declared type at 2 and the key
-                // position at 5, which is 0 for non-key columns; double quotes in the name are
-                // doubled.
-                command.CommandText = "PRAGMA table_info(\"" + tableName.Replace("\"", "\"\"") + "\")";
-                using var reader = command.ExecuteReader();
-                while (reader.Read())
-                {
-                    string declared = reader.IsDBNull(2) ? "" : reader.GetString(2);
-                    table.Columns.Add(new SchemaColumn
-                    {
-                        Name = reader.GetString(1),
-                        DetectedType = declared,
-                        DataType = LooseType(declared),
-                        IsPrimaryKey = !reader.IsDBNull(5) && reader.GetInt64(5) > 0
-                    });
-                }
-
-                return;
-            }
-
-            // Restrictions are catalog, schema and table; an empty schema becomes null so no
-            // schema filter is applied.
-            var columns = connection.GetSchema("Columns",
-                new string[] { null, string.IsNullOrEmpty(tableSchema) ? null : tableSchema, tableName });
-            string nameColumn = columns.Columns.Contains("COLUMN_NAME") ? "COLUMN_NAME" : columns.Columns[0].ColumnName;
-            // Without DATA_TYPE every column gets an empty declared type and so the String
-            // designer type.
-            string typeColumn = columns.Columns.Contains("DATA_TYPE") ? "DATA_TYPE" : null;
-            foreach (DataRow row in columns.Rows)
-            {
-                string declared = typeColumn != null ? row[typeColumn]?.ToString() ?? "" : "";
+                string declared = reader.IsDBNull(2) ? "" : reader.GetString(2);
                 table.Columns.Add(new SchemaColumn
                 {
-                    Name = row[nameColumn]?.ToString() ?? "",
+                    Name = reader.GetString(1),
                     DetectedType = declared,
-                    DataType = LooseType(declared)
+                    DataType = LooseType(declared),
+                    IsPrimaryKey = !reader.IsDBNull(5) && reader.GetInt64(5) > 0
                 });
             }
+
+            return;
         }
-        catch
+
+        // Restrictions are catalog, schema and table; an empty schema becomes null so no
+        // schema filter is applied.
+        var columns = connection.GetSchema("Columns",
+            new string[] { null, string.IsNullOrEmpty(tableSchema) ? null : tableSchema, tableName });
+        string nameColumn = columns.Columns.Contains("COLUMN_NAME") ? "COLUMN_NAME" : columns.Columns[0].ColumnName;
+        // Without DATA_TYPE every column gets an empty declared type and so the String
+        // designer type.
+        string typeColumn = columns.Columns.Contains("DATA_TYPE") ? "DATA_TYPE" : null;
+        foreach (DataRow row in columns.Rows)
         {
-            throw;
+            string declared = typeColumn != null ? row[typeColumn]?.ToString() ?? "" : "";
+            table.Columns.Add(new SchemaColumn
+            {
+                Name = row[nameColumn]?.ToString() ?? "",
+                DetectedType = declared,
+                DataType = LooseType(declared)
+            });
         }
     }
 

@@ -22,33 +22,29 @@ Public Class JwtMessageInspector
     End Sub
 
     Public Function BeforeSendRequest(ByRef request As Message, channel As IClientChannel) As Object Implements IClientMessageInspector.BeforeSendRequest
-        Try
-            Dim token As String = _tokenProvider()
-            ' Without a token the request is sent unchanged, with neither header attached.
-            If String.IsNullOrEmpty(token) Then
-                Return Nothing
-            End If
+        Dim token As String = _tokenProvider()
+        ' Without a token the request is sent unchanged, with neither header attached.
+        If String.IsNullOrEmpty(token) Then
+            Return Nothing
+        End If
 
-            Dim header = MessageHeader.CreateHeader("Authorization", "http://ralvaria.com/jwt", $"Bearer {token}")
-            request.Headers.Add(header)
+        Dim header = MessageHeader.CreateHeader("Authorization", "http://ralvaria.com/jwt", $"Bearer {token}")
+        request.Headers.Add(header)
 
-            ' Also add as HTTP header for REST calls
-            Dim httpRequest = request.Properties
-            Dim hrp As HttpRequestMessageProperty
+        ' Also add as HTTP header for REST calls
+        Dim httpRequest = request.Properties
+        Dim hrp As HttpRequestMessageProperty
 
-            ' Reuse an existing HTTP property so headers already set on it survive; adding the
-            ' name twice would fail.
-            If httpRequest.ContainsKey(HttpRequestMessageProperty.Name) Then
-                hrp = CType(httpRequest(HttpRequestMessageProperty.Name), HttpRequestMessageProperty)
-            Else
-                hrp = New HttpRequestMessageProperty()
-                httpRequest.Add(HttpRequestMessageProperty.Name, hrp)
-            End If
+        ' Reuse an existing HTTP property so headers already set on it survive; adding the
+        ' name twice would fail.
+        If httpRequest.ContainsKey(HttpRequestMessageProperty.Name) Then
+            hrp = CType(httpRequest(HttpRequestMessageProperty.Name), HttpRequestMessageProperty)
+        Else
+            hrp = New HttpRequestMessageProperty()
+            httpRequest.Add(HttpRequestMessageProperty.Name, hrp)
+        End If
 
-            hrp.Headers("Authorization") = $"Bearer {token}"
-        Catch ex As Exception
-            Throw
-        End Try
+        hrp.Headers("Authorization") = $"Bearer {token}"
 
         ' No correlation state is passed, and AfterReceiveReply does nothing with it.
         Return Nothing
