@@ -47,8 +47,8 @@ Public Class BaseOAuthClient
     ''' </summary>
     Public Async Function LoginAsync(ByVal sServer As String, ByVal iPort As Integer, ByVal cancellationToken As CancellationToken) As Task(Of LoginResult)
         Try
-            Dim m_provider = CreateProviderClient(sServer, iPort)
-            Return Await m_provider.LoginAsync(ProviderId, cancellationToken)
+            Dim providerClient = CreateProviderClient(sServer, iPort)
+            Return Await providerClient.LoginAsync(ProviderId, cancellationToken)
         Catch ex As OperationCanceledException
             Throw  'Rethrow cancelation exception so we can detect it higher up and inform the user.
         Catch ex As Exception

@@ -520,7 +520,7 @@ Public Class cAuthService
             Dim fields As New List(Of String)()
             Dim values As New List(Of Object)()
             Dim sErr As String = ""
-            Dim iErr As Integer = -1
+            Dim iNewLoginId As Integer = -1
             fields.Add("username") : values.Add(validationResult.Username)
             fields.Add("email") : values.Add(validationResult.Email)
             fields.Add("password") : values.Add(sPasswordHash)
@@ -537,11 +537,11 @@ Public Class cAuthService
             fields.Add("created_at") : values.Add(DateTime.UtcNow)
             fields.Add("updated_at") : values.Add(DateTime.UtcNow)
             fields.Add("pw_creation_date") : values.Add(DateTime.UtcNow)
-            If m_db.InsertRecord(fields, values, "logins", 0, Nothing, Nothing, sErr, True, iErr) Then
+            If m_db.InsertRecord(fields, values, "logins", 0, Nothing, Nothing, sErr, True, iNewLoginId) Then
                 If roleId > 0 Then
-                    LogMessage($"Created OAuth login for user {validationResult.Username} (ID: {iErr}, User ID: {newUserId}) with role ID {roleId} and provider ID {providerId}", LOG_TYPE.INFORMATION, LOG_SOURCE.ADM_VB)
+                    LogMessage($"Created OAuth login for user {validationResult.Username} (ID: {iNewLoginId}, User ID: {newUserId}) with role ID {roleId} and provider ID {providerId}", LOG_TYPE.INFORMATION, LOG_SOURCE.ADM_VB)
                 Else
-                    LogMessage($"Created placeholder login for OAuth user: {validationResult.Username} (ID: {iErr}, User ID: {newUserId}) with provider ID {providerId} - no role assigned", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
+                    LogMessage($"Created placeholder login for OAuth user: {validationResult.Username} (ID: {iNewLoginId}, User ID: {newUserId}) with provider ID {providerId} - no role assigned", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
                 End If
                 Return GetXpressEntryLoginInfo(validationResult.Username, "", -1, generateToken)
             Else
@@ -639,7 +639,7 @@ Public Class cAuthService
                 Dim fields As New List(Of String)()
                 Dim values As New List(Of Object)()
                 Dim sErr As String = ""
-                Dim iErr As Integer = -1
+                Dim iNewLoginId As Integer = -1
                 Dim userId As Integer = CreateLDAPUserRecord(user)
                 If userId = -1 Then
                     LogMessage($"Failed to create user record for LDAP user {user.UserPrincipalName}", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
@@ -663,11 +663,11 @@ Public Class cAuthService
                 fields.Add("created_at") : values.Add(DateTime.UtcNow)
                 fields.Add("updated_at") : values.Add(DateTime.UtcNow)
                 fields.Add("pw_creation_date") : values.Add(DateTime.UtcNow)
-                If m_db.InsertRecord(fields, values, "logins", 0, Nothing, Nothing, sErr, True, iErr) Then
+                If m_db.InsertRecord(fields, values, "logins", 0, Nothing, Nothing, sErr, True, iNewLoginId) Then
                     If roleId > 0 Then
-                        LogMessage($"Created LDAP login for user {user.UserPrincipalName} (ID: {iErr}) with role ID {roleId}", LOG_TYPE.INFORMATION, LOG_SOURCE.ADM_VB)
+                        LogMessage($"Created LDAP login for user {user.UserPrincipalName} (ID: {iNewLoginId}) with role ID {roleId}", LOG_TYPE.INFORMATION, LOG_SOURCE.ADM_VB)
                     Else
-                        LogMessage($"Created LDAP login for user {user.UserPrincipalName} (ID: {iErr}) - no role assigned", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
+                        LogMessage($"Created LDAP login for user {user.UserPrincipalName} (ID: {iNewLoginId}) - no role assigned", LOG_TYPE.ERR, LOG_SOURCE.ADM_VB)
                     End If
                     Return GetXpressEntryLoginInfo(user.UserPrincipalName, "", -1, generateToken)
                 Else

@@ -324,8 +324,8 @@ Public Class cFreedomRFIDThread
                         ' The flag is cleared whether or not the upload worked, so a failed upload is
                         ' not retried until the next notify.
                         m_bUpdatePersonel = False
-                        For Each BadgeToDelete In m_lsToUpdate
-                            lsToUpdate.Add(BadgeToDelete)
+                        For Each sBadge In m_lsToUpdate
+                            lsToUpdate.Add(sBadge)
                         Next
                     End SyncLock
                     Dim Err As String = ""
