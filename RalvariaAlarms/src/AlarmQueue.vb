@@ -41,7 +41,9 @@ Public Class AlarmQueue
         al.door_id = iDoorID
         al.enter_exit = iEntryExit
         al.gps_location = sLocation
-        m_alarmQueue.Enqueue(al)
+        SyncLock m_alarmQueue
+            m_alarmQueue.Enqueue(al)
+        End SyncLock
         ProcessNextAlarmQueueIfPossible()
         Return True
     End Function
@@ -53,7 +55,9 @@ Public Class AlarmQueue
         al.description = sDescription
         al.user_id = iUserId
         al.timestamp = cDb.UtcNowForDBInsert()
-        m_alarmQueue.Enqueue(al)
+        SyncLock m_alarmQueue
+            m_alarmQueue.Enqueue(al)
+        End SyncLock
         ProcessNextAlarmQueueIfPossible()
         Return True
     End Function
@@ -136,11 +140,13 @@ Public Class AlarmQueue
                 Loop
             End SyncLock
 
-            ' Commit only if every insert attempted in this run succeeded.
+            ' Commit only if every insert attempted in this run succeeded. A rolled-back batch goes
+            ' back to the head of the queue.
             If bSuccess = False Then
                 If Not trans Is Nothing Then
                     trans.Rollback()
                 End If
+                RequeueRolledBack(lstAlarmsInserted)
             Else
                 If Not trans Is Nothing Then
                     trans.Commit()
@@ -152,6 +158,7 @@ Public Class AlarmQueue
             If Not trans Is Nothing Then
                 trans.Rollback()
             End If
+            RequeueRolledBack(lstAlarmsInserted)
         Finally
             If Not trans Is Nothing Then
                 trans.Dispose()
@@ -180,6 +187,21 @@ Public Class AlarmQueue
                 bProcessing = False
             End SyncLock
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Puts the alarms of a rolled-back batch back at the head of the queue, in their order, so
+    ''' a later run saves them.
+    ''' </summary>
+    Private Sub RequeueRolledBack(lstRolledBack As List(Of AlarmActivityData))
+        SyncLock m_alarmQueue
+            Dim lstRest As New List(Of AlarmActivityData)(m_alarmQueue)
+            m_alarmQueue.Clear()
+            For Each al In lstRolledBack.Concat(lstRest)
+                m_alarmQueue.Enqueue(al)
+            Next
+        End SyncLock
+        lstRolledBack.Clear()
     End Sub
 
     Private Function ProcessAlarmQueueInsertion(ByVal le As AlarmActivityData, conn As DbConnection, ByVal trans As DbTransaction, ByRef iLastInsertedId As Integer, ByRef sErr As String) As Boolean

@@ -51,7 +51,7 @@ Public Module modTwilio
         If sPhone.Length > 0 Then
             sPhone = sPhone.Replace("-", "").Replace("/", "").Replace("\", "").Replace(" ", "").Replace(")", "").Replace("(", "").Replace("_", "")
             Dim bStartsWithOne As Boolean = False
-            If sPhone.Substring(0, 1) <> "+" Then
+            If Not sPhone.StartsWith("+") Then
                 bStartsWithOne = True
             End If
             Dim nLenGoal As Integer = 11

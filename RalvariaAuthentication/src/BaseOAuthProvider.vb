@@ -341,6 +341,17 @@ Public MustInherit Class BaseOAuthProvider
     End Function
 
 
+    ''' <summary>
+    ''' Sends one request with its own Authorization and Accept headers. _httpClient is shared by
+    ''' lookups that may run at once, so its default headers carry no caller's token.
+    ''' </summary>
+    Protected Function SendAuthorizedAsync(method As HttpMethod, sUrl As String, sAuthorization As String, Optional content As HttpContent = Nothing) As Task(Of HttpResponseMessage)
+        Dim request As New HttpRequestMessage(method, sUrl) With {.Content = content}
+        request.Headers.TryAddWithoutValidation("Authorization", sAuthorization)
+        request.Headers.Add("Accept", "application/json")
+        Return _httpClient.SendAsync(request)
+    End Function
+
     Protected Overridable Async Function GetTokenEndpoint() As Task(Of String)
 
         Dim config = Await GetOIDCConfig()

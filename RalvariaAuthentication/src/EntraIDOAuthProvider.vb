@@ -68,8 +68,8 @@ Public Class EntraIDOAuthProvider
                 }
             End If
 
-            ' Extract tenant ID from issuer
-            Dim tenantId As String = ExtractTenantId(_config.discovery_url, result.ErrorMessage)
+            ' Extract tenant ID from issuer (the discovery URL may name the tenant by its domain)
+            Dim tenantId As String = ExtractTenantId(oidcConfig.Issuer, result.ErrorMessage)
 
             ' Configure validation parameters
             Dim validationParameters As New TokenValidationParameters() With {
@@ -149,47 +149,48 @@ Public Class EntraIDOAuthProvider
             ' Use transitiveMemberOf endpoint to get all groups including nested memberships
             Dim graphUrl = $"{GraphBaseUrl}/v1.0/users/{userId}/transitiveMemberOf"
 
-            ' _httpClient is shared, so its default headers are cleared first so that only
-            ' this bearer token is sent.
-            _httpClient.DefaultRequestHeaders.Clear()
-            _httpClient.DefaultRequestHeaders.Add("Authorization", $"Bearer {accessToken}")
-
-            Dim response = Await _httpClient.GetAsync(graphUrl)
-            Dim responseContent = Await response.Content.ReadAsStringAsync()
-
-            If Not response.IsSuccessStatusCode Then
-                result.Success = False
-                result.ErrorMessage = $"Microsoft Graph API error: {response.StatusCode} - {responseContent}"
-                Return result
-            End If
-
-            ' Success is set before parsing, but any parse or cast error below reaches the
-            ' catch, which sets it back to False.
-            result.Success = True
-
-            ' Parse the response
-            Dim jsonResponse = JObject.Parse(responseContent)
             Dim groupsList As New List(Of ExternalGroup)
+            ' Graph returns the groups a page at a time; each page but the last names the next
+            ' in @odata.nextLink.
+            Dim nextLink As String = graphUrl
+            While Not String.IsNullOrEmpty(nextLink)
+                Dim response = Await SendAuthorizedAsync(HttpMethod.Get, nextLink, $"Bearer {accessToken}")
+                Dim responseContent = Await response.Content.ReadAsStringAsync()
 
-            ' A missing "value" yields Nothing and an empty group list. A non-array "value"
-            ' throws and is reported as an error.
-            Dim groups = DirectCast(jsonResponse("value"), JArray)
-            If groups IsNot Nothing Then
-                For Each group In groups
-                    ' The transitiveMemberOf endpoint returns groups, but also directory roles
-                    ' We filter to only include actual groups
-                    Dim odataType = If(group("@odata.type") IsNot Nothing, group("@odata.type").ToString(), "")
-                    ' transitiveMemberOf also returns directory roles and other object types.
-                    ' Items without @odata.type become "" and are skipped.
-                    If odataType.Contains("#microsoft.graph.group") Then
-                        groupsList.Add(New ExternalGroup() With {
-                            .Id = If(group("id") IsNot Nothing, group("id").ToString(), ""),
-                            .DisplayName = If(group("displayName") IsNot Nothing, group("displayName").ToString(), ""),
-                            .Description = If(group("description") IsNot Nothing, group("description").ToString(), "")
-                        })
-                    End If
-                Next
-            End If
+                If Not response.IsSuccessStatusCode Then
+                    result.Success = False
+                    result.ErrorMessage = $"Microsoft Graph API error: {response.StatusCode} - {responseContent}"
+                    Return result
+                End If
+
+                ' Success is set before parsing, but any parse or cast error below reaches the
+                ' catch, which sets it back to False.
+                result.Success = True
+
+                ' Parse the response
+                Dim jsonResponse = JObject.Parse(responseContent)
+
+                ' A missing "value" yields Nothing and an empty group list. A non-array "value"
+                ' throws and is reported as an error.
+                Dim groups = DirectCast(jsonResponse("value"), JArray)
+                If groups IsNot Nothing Then
+                    For Each group In groups
+                        ' The transitiveMemberOf endpoint returns groups, but also directory roles
+                        ' We filter to only include actual groups
+                        Dim odataType = If(group("@odata.type") IsNot Nothing, group("@odata.type").ToString(), "")
+                        ' transitiveMemberOf also returns directory roles and other object types.
+                        ' Items without @odata.type become "" and are skipped.
+                        If odataType.Contains("#microsoft.graph.group") Then
+                            groupsList.Add(New ExternalGroup() With {
+                                .Id = If(group("id") IsNot Nothing, group("id").ToString(), ""),
+                                .DisplayName = If(group("displayName") IsNot Nothing, group("displayName").ToString(), ""),
+                                .Description = If(group("description") IsNot Nothing, group("description").ToString(), "")
+                            })
+                        End If
+                    Next
+                End If
+                nextLink = If(jsonResponse("@odata.nextLink") IsNot Nothing, jsonResponse("@odata.nextLink").ToString(), Nothing)
+            End While
 
             result.Groups = groupsList
         Catch ex As Exception
@@ -230,9 +231,6 @@ Public Class EntraIDOAuthProvider
 
             Dim groupsList As New List(Of ExternalGroup)
 
-            _httpClient.DefaultRequestHeaders.Clear()
-            _httpClient.DefaultRequestHeaders.Add("Authorization", $"Bearer {accessToken}")
-
             ' If specific group IDs are provided, fetch them individually (batched)
             If groupIds IsNot Nothing AndAlso groupIds.Count > 0 Then
                 ' Process in batches of 20 requests
@@ -261,13 +259,18 @@ Public Class EntraIDOAuthProvider
                     Dim batchUrl = GraphBaseUrl & "/v1.0/$batch"
                     Dim batchContent As New StringContent(batchPayload.ToString(), Text.Encoding.UTF8, "application/json")
 
-                    Dim batchResponse = Await _httpClient.PostAsync(batchUrl, batchContent)
+                    Dim batchResponse = Await SendAuthorizedAsync(HttpMethod.Post, batchUrl, $"Bearer {accessToken}", batchContent)
                     Dim batchResponseContent = Await batchResponse.Content.ReadAsStringAsync()
 
-                    ' A failed batch call adds nothing, and the method still reports Success.
+                    ' A failed batch call fails the whole lookup, as a failed page does below.
                     ' Only items with status 200 are kept, so unknown or deleted IDs simply
                     ' drop out.
-                    If batchResponse.IsSuccessStatusCode Then
+                    If Not batchResponse.IsSuccessStatusCode Then
+                        Return New AllGroupsResult() With {
+                            .Success = False,
+                            .ErrorMessage = $"Microsoft Graph API error: {batchResponse.StatusCode} - {batchResponseContent}"
+                        }
+                    Else
                         Dim batchJson = JObject.Parse(batchResponseContent)
                         Dim responses = DirectCast(batchJson("responses"), JArray)
 
@@ -315,7 +318,7 @@ Public Class EntraIDOAuthProvider
             ' The loop follows @odata.nextLink, an absolute URL carrying the continuation,
             ' until a page has none. A failed page discards the groups already collected.
             While Not String.IsNullOrEmpty(nextLink)
-                Dim response = Await _httpClient.GetAsync(nextLink)
+                Dim response = Await SendAuthorizedAsync(HttpMethod.Get, nextLink, $"Bearer {accessToken}")
                 Dim responseContent = Await response.Content.ReadAsStringAsync()
 
                 If Not response.IsSuccessStatusCode Then
@@ -370,7 +373,7 @@ Public Class EntraIDOAuthProvider
             ' to callers only as Nothing.
             Dim sErr As String = ""
             ' Use client credentials flow to get an application token for Microsoft Graph
-            Dim tokenUrl As String = $"{LoginBaseUrl}/{ExtractTenantId(_config.discovery_url, sErr)}/oauth2/v2.0/token"
+            Dim tokenUrl As String = $"{LoginBaseUrl}/{ExtractTenantId(Await GetIssuerFromDiscoveryURLAsync(), sErr)}/oauth2/v2.0/token"
 
             Dim tokenParams As New Dictionary(Of String, String) From {
                 {"grant_type", "client_credentials"},

@@ -290,6 +290,15 @@ Public Class InternalJwtTokenService
 
             validatedPrincipal = tokenHandler.ValidateToken(jwtToken, _validationParameters, validatedToken)
 
+            ' A refresh token has the same issuer, audience and key; its token_type claim keeps it
+            ' from standing in for an access token.
+            If validatedPrincipal.FindFirst("token_type")?.Value = "refresh" Then
+                Return New TokenValidationResult() With {
+                    .IsValid = False,
+                    .ErrorMessage = "Token is a refresh token"
+                }
+            End If
+
             ' Extract claims
             Dim claimsDict As New Dictionary(Of String, String)
 

@@ -77,8 +77,9 @@ Public Class OktaOAuthProvider
             Dim validationParameters = New TokenValidationParameters() With {
                 .ValidateIssuer = True,
                 .ValidIssuer = Await GetIssuerFromDiscoveryURLAsync(),
-                .ValidateAudience = False, ' Okta default typically just needs the issuer
-                .ValidAudience = "api://default",
+                .ValidateAudience = True,
+                .ValidAudiences = New List(Of String) From {_config.client_id, "api://default"},
+                .AudienceValidator = AddressOf ValidateAudience,
                 .ValidateLifetime = True,
                 .ValidateIssuerSigningKey = True,
                 .IssuerSigningKeys = config.SigningKeys,
@@ -89,6 +90,17 @@ Public Class OktaOAuthProvider
         Catch ex As Exception
             Return New TokenValidationResult() With {.IsValid = False, .ErrorMessage = "Error validating Okta token: " & GetExceptionText(ex, 25)}
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Accepts this client's ID tokens, and access tokens for the default API only when their cid
+    ''' claim names this client, so a token issued to another application does not validate here.
+    ''' </summary>
+    Private Function ValidateAudience(audiences As IEnumerable(Of String), securityToken As SecurityToken, validationParameters As TokenValidationParameters) As Boolean
+        If audiences Is Nothing OrElse String.IsNullOrEmpty(_config.client_id) Then Return False
+        If audiences.Contains(_config.client_id) Then Return True
+        Dim jwt = TryCast(securityToken, System.IdentityModel.Tokens.Jwt.JwtSecurityToken)
+        Return audiences.Contains("api://default") AndAlso jwt IsNot Nothing AndAlso jwt.Claims.Any(Function(c) c.Type = "cid" AndAlso c.Value = _config.client_id)
     End Function
 
     ''' <summary>
@@ -112,12 +124,7 @@ Public Class OktaOAuthProvider
             Dim oktaDomain As String = ExtractOktaDomain(_config.discovery_url)
             Dim apiUrl As String = $"https://{oktaDomain}/api/v1/users/{userId}/groups"
 
-            ' Add Okta SSWS token to request
-            _httpClient.DefaultRequestHeaders.Clear()
-            _httpClient.DefaultRequestHeaders.Add("Authorization", "SSWS " & oktaApiToken)
-            _httpClient.DefaultRequestHeaders.Add("Accept", "application/json")
-
-            Dim response = Await _httpClient.GetAsync(apiUrl)
+            Dim response = Await SendAuthorizedAsync(HttpMethod.Get, apiUrl, "SSWS " & oktaApiToken)
             Dim responseContent As String = Await response.Content.ReadAsStringAsync()
 
             If Not response.IsSuccessStatusCode Then
@@ -171,17 +178,12 @@ Public Class OktaOAuthProvider
             ' Build URL with optional search filter
             Dim apiUrl As String
 
-            ' Add Okta SSWS token to request
-            _httpClient.DefaultRequestHeaders.Clear()
-            _httpClient.DefaultRequestHeaders.Add("Authorization", "SSWS " & oktaApiToken)
-            _httpClient.DefaultRequestHeaders.Add("Accept", "application/json")
-
             ' If specific group IDs requested, fetch only those
             If groupIds IsNot Nothing AndAlso groupIds.Count > 0 Then
                 For Each groupId In groupIds
                     Try
                         Dim groupUrl As String = $"https://{oktaDomain}/api/v1/groups/{groupId}"
-                        Dim groupResponse = Await _httpClient.GetAsync(groupUrl)
+                        Dim groupResponse = Await SendAuthorizedAsync(HttpMethod.Get, groupUrl, "SSWS " & oktaApiToken)
                         Dim groupContent As String = Await groupResponse.Content.ReadAsStringAsync()
 
                         If groupResponse.IsSuccessStatusCode Then
@@ -211,7 +213,7 @@ Public Class OktaOAuthProvider
             End If
 
             Do While Not String.IsNullOrEmpty(apiUrl)
-                Dim response = Await _httpClient.GetAsync(apiUrl)
+                Dim response = Await SendAuthorizedAsync(HttpMethod.Get, apiUrl, "SSWS " & oktaApiToken)
                 Dim responseContent As String = Await response.Content.ReadAsStringAsync()
 
                 If Not response.IsSuccessStatusCode Then

@@ -183,11 +183,12 @@ Public MustInherit Class cSyncDB
                         ' A table whose attribute version exceeds its stored version is dropped
                         ' and recreated, losing its rows. Off SQL Server the stored version stays
                         ' 0, so any table versioned above 0 is rebuilt on every upgrade run. On
-                        ' SQL Server a missing property reads as -1.
+                        ' SQL Server a missing property (-1) counts as 0, since tables versioned 0
+                        ' are never stamped.
                         If attr IsNot Nothing Then
                             iTableCreationDBVersion = attr.iTableVersion
                             If m_db.GetDBType = DB_TYPES.SQLSERVER Then
-                                iTableCurrentDBVersion = GetExtendedPropertyDBVersion(sTableName, Nothing, Nothing)
+                                iTableCurrentDBVersion = Math.Max(0, GetExtendedPropertyDBVersion(sTableName, Nothing, Nothing))
                             End If
 
                             If iTableCreationDBVersion > iTableCurrentDBVersion Then
@@ -204,6 +205,9 @@ Public MustInherit Class cSyncDB
                                     'keep track of the version of the table we added to our database
                                     AddOrUpdateExtendedPropertyDBVersion(sTableName, iTableCreationDBVersion, Nothing, Nothing)
                                 End If
+                                ' A failed recreate ends the run, so no later success hides it and the
+                                ' version row is not bumped.
+                                If Not bResult Then Exit For
                             End If
                         End If
                     Next

@@ -187,6 +187,7 @@ Public Class cFreedomRFIDObject
             If bResult And m_iLastReadByte <> _lastByteRead Then
                 SaveMemoryEventCallback.Invoke(m_iRFIDReaderID, baEmulate, m_iLastReadByte)
             End If
+            LockBoard(False)
         Else
             If fh.CurrentNumberOfActivities <= 0 Then
                 LockBoard(False)
@@ -1147,7 +1148,8 @@ Public Class cFreedomRFIDObject
                     End If
                 End If
             Else
-                If m_bVersionOld Then
+                ' With every slot filled no slot ends in 0xFF, and the read marker stays.
+                If m_bVersionOld AndAlso baPageNums.Count > 0 Then
                     m_iLastReadByte = baPageNums(0)
                 End If
                 Return True 'No Need to Nuke - If nothing else do not save emulate.

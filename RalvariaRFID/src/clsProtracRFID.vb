@@ -607,7 +607,7 @@ Public Class clsRFIDTag
         Dim triASByte As ULong = baData(1)
         triASByte += baData(2) * &H100
         triASByte += baData(3) * &H10000
-        triASByte += baData(4) * &H1000000
+        triASByte += CULng(baData(4)) * &H1000000UL
 
         'Attempt to Create Timestamp using new 2015 firmware base
         'This Converts Remaining UInt64 into seconds, then into a datetime starting Jan 1st, 1970 (AKA Unix Time)

@@ -660,7 +660,9 @@ Public Class clsTagMaster
             request.Referer = uri.AbsoluteUri
             request.ProtocolVersion = HttpVersion.Version10
 
-            requestStream = request.GetRequestStream()
+            ' A GET carries no body (GetRequestStream throws for it), so its parts go to a stream
+            ' that is not sent.
+            requestStream = If(bPost, request.GetRequestStream(), New MemoryStream())
 
             Dim iByteSize As Integer
             iByteSize = 0

@@ -268,18 +268,22 @@ Public Class clsTagMasterControl
 				' partial update clears its lists only on success. m_bUpdatePersonel is reset
 				' either way, so a failed update waits for the interval before it is tried again.
 				If m_bUpdatePersonel Or tUpdatePersonel <= Date.Now - m_dLastUpdatePersonel Then
-					If m_lsBadgeNo.Count > 0 Or m_lsUsersToDelete.Count > 0 Then
-						bOK = AddOrDeletePersonel(m_lsBadgeNo, m_lsUsersToDelete)
-						If bOK Then
-							m_lsBadgeNo.Clear()
-							m_lsUsersToDelete.Clear()
+					' The DB thread adds to the queues under the same lock, so none is added while they
+					' are sent or cleared.
+					SyncLock m_lsBadgeNo
+						If m_lsBadgeNo.Count > 0 Or m_lsUsersToDelete.Count > 0 Then
+							bOK = AddOrDeletePersonel(m_lsBadgeNo, m_lsUsersToDelete)
+							If bOK Then
+								m_lsBadgeNo.Clear()
+								m_lsUsersToDelete.Clear()
+							End If
+						Else
+							bOK = AddOrDeletePersonel(Nothing, Nothing)
+							If bOK Then
+								m_dLastUpdatePersonel = Date.Now
+							End If
 						End If
-					Else
-						bOK = AddOrDeletePersonel(Nothing, Nothing)
-						If bOK Then
-							m_dLastUpdatePersonel = Date.Now
-						End If
-					End If
+					End SyncLock
 					RaiseEvent SetPersonelToMatch(bOK)
 					m_bUpdatePersonel = False
 				End If
@@ -383,7 +387,7 @@ Public Class clsTagMasterControl
 
 	''' <summary>
 	''' Alert the thread to copy the list of badges to the reader.
-	'''    Needs to be threadsafe, since this is called from the DB thread
+	'''    Threadsafe, since this is called from the DB thread: the queues are changed under the lock the control thread holds while it sends them
 	''' </summary>
 	''' <param name="lsBadgeNo">A list of Badges</param>
 	''' <param name="lsBadgesToDelete">A list of badges to remove from the access list</param>
@@ -393,28 +397,30 @@ Public Class clsTagMasterControl
 		' is dropped, keeping the first queued BadgeData. Deletions are deduplicated by exact
 		' string. With no arguments it only sets the flag.
 		Dim bFound As Boolean = False
-		If Not lsBadgeNo Is Nothing Then
-			For Each badge In lsBadgeNo
-				bFound = False
-				For Each oldbadge In m_lsBadgeNo
-					If oldbadge.badge_no = badge.badge_no Then
-						bFound = True
-						Exit For
+		SyncLock m_lsBadgeNo
+			If Not lsBadgeNo Is Nothing Then
+				For Each badge In lsBadgeNo
+					bFound = False
+					For Each oldbadge In m_lsBadgeNo
+						If oldbadge.badge_no = badge.badge_no Then
+							bFound = True
+							Exit For
+						End If
+					Next
+					If Not bFound Then
+						m_lsBadgeNo.Add(badge)
 					End If
 				Next
-				If Not bFound Then
-					m_lsBadgeNo.Add(badge)
-				End If
-			Next
-		End If
+			End If
 
-		If Not lsBadgesToDelete Is Nothing Then
-			For Each b In lsBadgesToDelete
-				If Not m_lsUsersToDelete.Contains(b) Then
-					m_lsUsersToDelete.Add(b)
-				End If
-			Next
-		End If
+			If Not lsBadgesToDelete Is Nothing Then
+				For Each b In lsBadgesToDelete
+					If Not m_lsUsersToDelete.Contains(b) Then
+						m_lsUsersToDelete.Add(b)
+					End If
+				Next
+			End If
+		End SyncLock
 
 		m_bUpdatePersonel = True
 	End Sub
@@ -1130,6 +1136,8 @@ Public Class clsTagMasterControl
 			If lsBadgeNumbersToDelete.Count > 0 Then
 				'delete the users, which is the tagms uniqueidentifier
 				sRetVal = DeleteUsers(lsBadgeNumbersToDelete, sErr)
+				' A refused or failed request returns "" with the reason in sErr.
+				bRet = (sRetVal <> "")
 
 				If Not bRet Then
 					RaiseRFIDMessage(Utilities.Logging.LOG_TYPE.LOG_ERROR, "Failed to Delete Badges: " & sErr + vbNewLine + sRetVal)
@@ -1307,7 +1315,7 @@ Public Class clsTagMasterControl
 				" INNER JOIN groups_users ON groups_users.user_id = u.id" &
 				" AND groups_users.group_id = groups_readers.group_id" &
 				" WHERE groups_readers.deleted_at IS NULL AND groups_users.deleted_at IS NULL" &
-				" AND tz.deleted_at IS NULL AND tz.[id] IS NULL" &
+				" AND tz.deleted_at IS NULL AND tz.id IS NULL" &
 				" AND rfid_readers.id = " & iID &
 				"))" &
 					" as '24x7',MAX(tz_early.name) as 'Early',MAX(tz_peak.name) as 'Peak',MAX(tz_eve.name) as 'Eve'" &

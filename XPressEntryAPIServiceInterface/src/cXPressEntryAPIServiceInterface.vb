@@ -288,6 +288,8 @@ Partial Public Class cXPressEntryAPIServiceInterface
             ElseIf Not bCheckingClientStatus Then
                 ' No token is present, so we can't authenticate to the service.
                 ' The only case where we can do this is when we are checking the client status, which can skip the authentication
+                ' The client is dropped, so the next call builds it again rather than opening it without the token behavior or handlers.
+                _XPressEntryAPIClient = Nothing
                 Throw New System.ServiceModel.Security.MessageSecurityException("JWT token is missing or empty", New Exception("Unauthorized"))
             End If
 

@@ -3,7 +3,7 @@
 // P/.well-known/openid-configuration, /keys (JWKS), the authorize and token endpoints named in
 // discovery (authorization code with PKCE, refresh token, client credentials), Okta's
 // /api/v1/users/{id}/groups, /api/v1/groups[/{id}] (SSWS token) and Graph's
-// /v1.0/users/{id}/transitiveMemberOf, /v1.0/groups, /v1.0/$batch (bearer token from client
+// /v1.0/users/{id}/transitiveMemberOf (paged), /v1.0/groups, /v1.0/$batch (bearer token from client
 // credentials). Users, groups and clients come from a JSON file (--data, default directory.json).
 // An issuer path ending in /v2.0 gets Entra's endpoint shapes (/{tenant}/oauth2/v2.0/...), any other Okta's (P/v1/...).
 // Start: dotnet OidcStub.dll --urls https://127.0.0.1:PORT --Kestrel:Certificates:Default:Path=x.pfx --Kestrel:Certificates:Default:Password=pw
@@ -137,7 +137,16 @@ app.Run(async c =>
         var bearer = ((string?)c.Request.Headers.Authorization ?? "").Replace("Bearer ", "");
         if (!appTokens.ContainsKey(bearer)) result = Error("InvalidAuthenticationToken", "Access token is missing or invalid", 401);
         else if (parts.Length == 4 && parts[1] == "users" && parts[3] == "transitiveMemberOf")
-            result = User(parts[2]) is { } u ? Results.Json(new { value = UserGroups(u).Select(Graph) }) : Error("Request_ResourceNotFound", "user not found", 404);
+        {
+            // One group a page; a page with more to come names the next in @odata.nextLink.
+            var skip = int.TryParse(q["$skiptoken"], out var n) ? n : 0;
+            var all = User(parts[2]) is { } u ? UserGroups(u).ToList() : null;
+            result = all == null ? Error("Request_ResourceNotFound", "user not found", 404) : Results.Json(new Dictionary<string, object?>
+            {
+                ["value"] = all.Skip(skip).Take(1).Select(Graph),
+                ["@odata.nextLink"] = skip + 1 < all.Count ? $"{Base(c)}{path}?$skiptoken={skip + 1}" : null,
+            });
+        }
         else if (parts.Length == 2 && parts[1] == "groups")
         {
             var prefix = System.Text.RegularExpressions.Regex.Match(q["$filter"].ToString(), @"startswith\(displayName,'(.*)'\)").Groups[1].Value.Replace("''", "'");

@@ -16,7 +16,9 @@ public class ServerStartTests
         var health = await client.GetFromJsonAsync<JsonElement>("/api/health");
 
         Assert.Equal("ok", health.GetProperty("status").GetString());
-        Assert.Equal(server.DataPath, health.GetProperty("dataPath").GetString());
+        // Anyone may ask: the data path and the aliases stay out of the answer.
+        Assert.False(health.TryGetProperty("dataPath", out _));
+        Assert.False(health.TryGetProperty("aliases", out _));
         Assert.True(Directory.Exists(Path.Combine(server.DataPath, "informes")));
         Assert.True(File.Exists(Path.Combine(server.DataPath, "dbxconnections.ini")));
         Assert.True(DbProviderFactories.TryGetFactory("SQLiteCore", out _));

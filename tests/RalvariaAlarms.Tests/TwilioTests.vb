@@ -74,7 +74,7 @@ Public Class TwilioTests
             Assert.True(modTwilio.TryFormatPhoneForDbInsert(sPhone, sErr), sErr)
             Assert.Equal(c(1), sPhone)
         Next
-        For Each sBad In {"555-12", "555-CALL-NOW"}
+        For Each sBad In {"555-12", "555-CALL-NOW", " - "}
             Dim sPhone As String = sBad, sErr As String = ""
             Assert.False(modTwilio.TryFormatPhoneForDbInsert(sPhone, sErr))
             Assert.Equal(sBad, sPhone)

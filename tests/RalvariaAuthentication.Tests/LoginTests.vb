@@ -37,6 +37,7 @@ Public Class LoginTests
         Dim wrong = Grant("refresh_token", refresh:=login.AccessToken)
         Assert.False(wrong.Success)
         Assert.Equal("Token is not a refresh token", wrong.ErrorMessage)
+        Assert.False(cAuthService.JwtService.ValidateTokenAsync(login.RefreshToken).Result.IsValid)
     End Sub
 
     <Fact>
@@ -55,21 +56,27 @@ Public Class LoginTests
     <Fact>
     Public Sub ExternalTokenIsValidatedThroughTheProvidersKeys()
         ' An ID token from the stand-in's authorization code flow, as Okta would issue it.
+        Dim idToken = OktaIdToken(AuthEnvironment.OktaClient)
+        Dim v = cAuthService.JwtService.ValidateTokenAsync(idToken).Result
+        Assert.True(v.IsValid, v.ErrorMessage)
+        Assert.Equal("olive@okta.test", v.Email)
+        Dim parts = idToken.Split("."c)
+        Dim forged = parts(0) & "." & parts(1).Substring(0, parts(1).Length - 2) & "AA." & parts(2)
+        Assert.False(cAuthService.JwtService.ValidateTokenAsync(forged).Result.IsValid)
+        ' The same authorization server's token for another application.
+        Assert.False(cAuthService.JwtService.ValidateTokenAsync(OktaIdToken(AuthEnvironment.EntraClient)).Result.IsValid)
+    End Sub
+
+    Private Function OktaIdToken(sClient As String) As String
         Dim verifier = "v" & New String("x"c, 50)
         Dim challenge = Convert.ToBase64String(Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.ASCII.GetBytes(verifier))).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
-        Dim cb = m_env.Authorize($"{m_env.OidcUrl}/oauth2/default/v1/authorize?client_id={AuthEnvironment.OktaClient}&redirect_uri=https://client/cb&state=s&code_challenge={challenge}&code_challenge_method=S256")
+        Dim cb = m_env.Authorize($"{m_env.OidcUrl}/oauth2/default/v1/authorize?client_id={sClient}&redirect_uri=https://client/cb&state=s&code_challenge={challenge}&code_challenge_method=S256")
         Dim code = Web.HttpUtility.ParseQueryString(cb.Query)("code")
         Using http As New HttpClient()
             Dim resp = http.PostAsync($"{m_env.OidcUrl}/oauth2/default/v1/token", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
-                {"grant_type", "authorization_code"}, {"code", code}, {"redirect_uri", "https://client/cb"}, {"client_id", AuthEnvironment.OktaClient}, {"code_verifier", verifier}})).Result
-            Dim idToken = Newtonsoft.Json.Linq.JObject.Parse(resp.Content.ReadAsStringAsync().Result)("id_token").ToString()
-            Dim v = cAuthService.JwtService.ValidateTokenAsync(idToken).Result
-            Assert.True(v.IsValid, v.ErrorMessage)
-            Assert.Equal("olive@okta.test", v.Email)
-            Dim parts = idToken.Split("."c)
-            Dim forged = parts(0) & "." & parts(1).Substring(0, parts(1).Length - 2) & "AA." & parts(2)
-            Assert.False(cAuthService.JwtService.ValidateTokenAsync(forged).Result.IsValid)
+                {"grant_type", "authorization_code"}, {"code", code}, {"redirect_uri", "https://client/cb"}, {"client_id", sClient}, {"code_verifier", verifier}})).Result
+            Return Newtonsoft.Json.Linq.JObject.Parse(resp.Content.ReadAsStringAsync().Result)("id_token").ToString()
         End Using
-    End Sub
+    End Function
 
 End Class

@@ -27,6 +27,9 @@ Public Class FreedomTests
             Assert.Equal(2, run.ScannedTag("0x107777")(0).iAntennaPort)
             Assert.Equal(0, board.ActivityCount)
         End Using
+        ' The all-FF record a tag sends when it is removed is marked invalid, not thrown on.
+        Dim sErr As String = ""
+        Assert.False(New clsRFIDTag(Enumerable.Repeat(CByte(&HFF), 12).ToArray(), Date.Now, 7, sErr).bValid)
     End Sub
 
     <Fact>

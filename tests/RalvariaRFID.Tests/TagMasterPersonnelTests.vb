@@ -1,9 +1,6 @@
 Imports Ralvaria.Utilities
 
-''' <summary>
-''' TagMaster personnel sync against MariaDB. The given MySQL query quotes one name as tz.[id], which
-''' MariaDB reads only in sql_mode MSSQL: the test's own database user gets that mode on each new connection.
-''' </summary>
+''' <summary>TagMaster personnel sync against MariaDB, in its default sql_mode.</summary>
 Public Class TagMasterPersonnelTests
 
     Private Shared Sub RootSql(sSql As String)
@@ -18,7 +15,7 @@ Public Class TagMasterPersonnelTests
     Public Sub PersonnelSyncAddsEditsAndDeletesReaderUsers()
         RootSql("DROP DATABASE IF EXISTS xpe_rfid; CREATE DATABASE xpe_rfid; USE xpe_rfid;
 CREATE USER IF NOT EXISTS 'xpe_rfid'@'127.0.0.1' IDENTIFIED BY 'xpe_rfid'; GRANT ALL ON xpe_rfid.* TO 'xpe_rfid'@'127.0.0.1';
-SET GLOBAL init_connect = ""SET SESSION sql_mode = IF(SUBSTRING_INDEX(USER(), '@', 1) = 'xpe_rfid', 'MSSQL', @@SESSION.sql_mode)"";
+SET GLOBAL init_connect = '';
 CREATE TABLE users (id INT PRIMARY KEY, first_name VARCHAR(50), last_name VARCHAR(50), company_id INT, deleted_at DATETIME NULL);
 CREATE TABLE badges (id INT PRIMARY KEY, user_id INT, badge_no VARCHAR(50), badge_type_id INT, activation_date DATETIME NULL, expiration_date DATETIME NULL, invalid VARCHAR(10) NULL, deleted_at DATETIME NULL);
 CREATE TABLE companies (id INT PRIMARY KEY, name VARCHAR(50));

@@ -50,6 +50,8 @@ Public Class ConnectionTests
     Public Sub NoTokenRefusesToConnect()
         Using api = m_svc.NewClient("no-token", New Ralvaria.Authentication.LoginResult)
             Assert.Throws(Of System.ServiceModel.Security.MessageSecurityException)(Function() api.GetXPEAPIClient(False))
+            ' A second call is refused as well, not answered by the client the first call left half built.
+            Assert.Throws(Of System.ServiceModel.Security.MessageSecurityException)(Function() api.GetXPEAPIClient(False))
         End Using
     End Sub
 End Class

@@ -1,11 +1,10 @@
 /*
- * Public health endpoint: it returns a fixed "ok" status with the server and engine versions, the
- * data path and the report store's alias list, and it performs no administrator check.
+ * Public health endpoint: it returns a fixed "ok" status with the server and engine versions, and it
+ * performs no administrator check, so it shows no data path or alias (the console's diagnostics and
+ * the session's filtered alias list do).
  */
 using System.Reflection;
 using Microsoft.AspNetCore.Mvc;
-using Ixrevo.Server.Configuration;
-using Ixrevo.Designer.Server;
 
 namespace Ixrevo.Server.Controllers;
 
@@ -13,25 +12,11 @@ namespace Ixrevo.Server.Controllers;
 [Route("api/health")]
 public sealed class HealthController : ControllerBase
 {
-    private readonly ServerPaths _paths;
-    private readonly IReportStore _store;
-
-    public HealthController(ServerPaths paths, IReportStore store)
-    {
-        _paths = paths;
-        _store = store;
-    }
-
-    /// <summary>
-    /// Aliases come from IReportStore.ListAliases rather than from the server config file.
-    /// </summary>
     [HttpGet]
     public IActionResult Get() => Ok(new
     {
         status = "ok",
         version = Assembly.GetExecutingAssembly().GetName().Version?.ToString(),
         engine = typeof(Ixrevo.Reporting.Report).Assembly.GetName().Version?.ToString(),
-        dataPath = _paths.DataPath,
-        aliases = _store.ListAliases(),
     });
 }
