@@ -78,7 +78,6 @@ Public Class OktaOAuthProvider
                 .ValidateIssuer = True,
                 .ValidIssuer = Await GetIssuerFromDiscoveryURLAsync(),
                 .ValidateAudience = True,
-                .ValidAudiences = New List(Of String) From {_config.client_id, "api://default"},
                 .AudienceValidator = AddressOf ValidateAudience,
                 .ValidateLifetime = True,
                 .ValidateIssuerSigningKey = True,
