@@ -304,6 +304,7 @@ Public Class cTwilio
                                 NewRecieved.Add(sms)
                             Else
                                 bAllStored = False
+                                DatabaseLogger.AddToDatabaseLog(errMsg, LOG_TYPE.LT_ERROR, LOG_SOURCE.LS_WEB_ADMIN)
                             End If
                         End If
                     Next
@@ -320,6 +321,7 @@ Public Class cTwilio
                     End If
                 Catch ex As Exception
                     errMsg = ex.Message
+                    DatabaseLogger.AddToDatabaseLog(errMsg, LOG_TYPE.LT_ERROR, LOG_SOURCE.LS_WEB_ADMIN)
                     If trans IsNot Nothing Then
                         trans.Rollback()
                     End If

@@ -796,16 +796,17 @@ Public Class cFreedomRFIDObject
         Dim bResult As Boolean = False
         Dim sCompleteString As String = ""
         For Each i As Integer In liPageNums
-            Dim iStart As Integer = (i * m_iPageSize) - 1
+            Dim iStart As Integer = i * m_iPageSize
             Dim iEnd As Integer = iStart + m_iPageSize
             Dim baPage(m_iPageSize - 1) As Byte
+            Dim baindex As Integer = 0
             While iStart < iEnd
                 If ba.Length <= iStart Then
                     Return True
                 End If
                 baEmulate(iStart) = ba(iStart)
-                baPage(i) = ba(iStart)
-                i += 1
+                baPage(baindex) = ba(iStart)
+                baindex += 1
                 iStart += 1
             End While
             Dim sHex As String = ""
@@ -819,7 +820,7 @@ Public Class cFreedomRFIDObject
         bResult = sResult.Contains("Success")
         If bResult Then
             For Each i As Integer In liPageNums
-                Dim iStart As Integer = (i * m_iPageSize) - 1
+                Dim iStart As Integer = i * m_iPageSize
                 Dim iEnd As Integer = iStart + m_iPageSize
                 While iStart < iEnd
                     baEmulate(iStart) = ba(iStart)

@@ -581,7 +581,7 @@ Public Class clsTagMasterControl
 #End Region
 #Region "Private Accessors"
 	Private tmReader As clsTagMaster
-	Private m_sCarrierOneOn As String
+	Private m_sCarrierOneOn As Boolean
 	Private m_iAntennaOneLevel As Integer
 
 	Private m_iSecondsUntilUpdatePersonel As Integer = 300 'defaults to 5 minutes

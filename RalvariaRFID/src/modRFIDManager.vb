@@ -797,8 +797,8 @@ Public Module modRFIDManager
                 ' cycle ends here, and the search for the first sequence starts just after it.
                 Dim iLastEntrySequence As Int32 = raLastScan.TagSequence
 
-                ' Only the FIRST_SCAN filter sets these start sequences. Under LAST_SCAN they stay
-                ' -1, which processByCenterOfMass treats as that side having no scans.
+                ' The FIRST_SCAN and LAST_SCAN filters set these start sequences. A side left at -1
+                ' is treated by processByCenterOfMass as having no scans.
                 Dim iEntryStartSequence As Int32 = -1
                 Dim iExitStartSequence As Int32 = -1
 
@@ -862,9 +862,11 @@ Public Module modRFIDManager
                                 End If
                             ElseIf m_FilterMode = RFID_FILTER_MODE.LAST_SCAN Then
                                 If dLastEntryTagTime = Nothing Then
+                                    iEntryStartSequence = ra.TagSequence
                                     raLastEntry = ra
                                     dLastEntryTagTime = ra.TimeStamp
                                 ElseIf dLastEntryTagTime < ra.TimeStamp Then
+                                    iEntryStartSequence = ra.TagSequence
                                     raLastEntry = ra
                                     dLastEntryTagTime = ra.TimeStamp
                                 End If
@@ -905,9 +907,11 @@ Public Module modRFIDManager
                                 End If
                             ElseIf m_FilterMode = RFID_FILTER_MODE.LAST_SCAN Then
                                 If dLastExitTagTime = Nothing Then
+                                    iExitStartSequence = ra.TagSequence
                                     raLastExit = ra
                                     dLastExitTagTime = ra.TimeStamp
                                 ElseIf dLastExitTagTime < ra.TimeStamp Then
+                                    iExitStartSequence = ra.TagSequence
                                     raLastExit = ra
                                     dLastExitTagTime = ra.TimeStamp
                                 End If
@@ -1044,8 +1048,8 @@ Public Module modRFIDManager
             sExitValues += "Reader, index, raw, used" & vbCrLf
 
             ' With both sides required, a side whose start sequence is -1 ends the evaluation
-            ' here. Only the FIRST_SCAN filter sets start sequences, so under any other filter
-            ' this returns Nothing whenever both sides are required.
+            ' here. Only the FIRST_SCAN and LAST_SCAN filters set start sequences, so under any
+            ' other filter this returns Nothing whenever both sides are required.
             If (m_bRequireScanFromBothSides) Then
                 If ((iEntryStartSequence <= -1) Or (iExitStartSequence <= -1)) Then
                     If m_bEnableTrendDebug Then
@@ -1394,9 +1398,12 @@ Public Module modRFIDManager
                 Dim CalcEntryCenterOfMass As Decimal = (CalcSmoothedEntryValue / CalcEntryCheSum)
                 Dim CalcExitCenterOfMass As Decimal = (CalcSmoothedExitValue / CalcExitCheSum)
 
-                ' Maps an unwrapped center back onto 0 to 255, so 258.4 becomes 2.4.
-                If CalcEntryCenterOfMass > 255 Then CalcEntryCenterOfMass = CalcEntryCenterOfMass - 256
-                If CalcExitCenterOfMass > 255 Then CalcExitCenterOfMass = CalcExitCenterOfMass - 256
+                ' Maps the unwrapped centers back onto 0 to 255, so 258.4 becomes 2.4, only when
+                ' both are past 255; a pair across the rollover keeps its order.
+                If CalcEntryCenterOfMass > 255 AndAlso CalcExitCenterOfMass > 255 Then
+                    CalcEntryCenterOfMass = CalcEntryCenterOfMass - 256
+                    CalcExitCenterOfMass = CalcExitCenterOfMass - 256
+                End If
 
                 If Not dgi Is Nothing Then
                     dgi.dEntryCenter = CalcEntryCenterOfMass
@@ -1501,6 +1508,7 @@ Public Module modRFIDManager
                         raReturn.bReturnedSameDirection = False
                     Else
                         raReturn = ProcessBySmooth(aiEntry, aiExit, iFirstSequence, iLastSequence, iLastSequenceToProcess, raEntryToUse, raExitToUse, bRequiresMinthreshold, "", Nothing)
+                        If raReturn Is Nothing Then Return Nothing
                         raReturn.bReturnedSameDirection = False
                     End If
                 End If
@@ -1858,11 +1866,12 @@ Public Module modRFIDManager
         ''' iLastSequence are considered.
         ''' </summary>
         Private Function ProcessBySequence(aiEntry() As Integer, aiExit() As Integer, iFirstSequence As Int32, iLastSequence As Int32, raEntryToUse As RecentActivity, raExitToUse As RecentActivity, Optional ByRef sMsg As String = "") As RecentActivity
-            Dim sTag As String = raEntryToUse.TagNo
+            Dim sTag As String = If(raEntryToUse IsNot Nothing, raEntryToUse.TagNo, raExitToUse.TagNo)
             Dim kvpEntryMaxAndIndex As New KeyValuePair(Of Int32, Int32)(-1, -1)
             Dim kvpExitMaxAndIndex As New KeyValuePair(Of Int32, Int32)(-1, -1)
             ' The strict comparison keeps the earliest slot among equal peaks. The pair starts at
-            ' value -1, so a key stays -1 only when no slot in range holds a value above -1.
+            ' value -1, so an empty slot (0) still sets a key; a side with no read in range keeps
+            ' a peak value of 0.
             For iLoopIndex = 0 To 255
 
                 Dim iindex As Int32 = iFirstSequence + iLoopIndex
@@ -1875,7 +1884,7 @@ Public Module modRFIDManager
 
             Next
 
-            If (m_bRequireScanFromBothSides) AndAlso ((kvpEntryMaxAndIndex.Key = -1) Or (kvpExitMaxAndIndex.Key = -1)) Then
+            If (m_bRequireScanFromBothSides) AndAlso ((kvpEntryMaxAndIndex.Value < 1) Or (kvpExitMaxAndIndex.Value < 1)) Then
                 sMsg &= "Return Nothing- Tag " & sTag & " Must be scanned by both Entry and Exit readers"
                 If m_bEnableTrendDebug Then RaiseRFIDMessage(sMsg, LOG_TYPE.DEBUG, sTag)
                 Return Nothing

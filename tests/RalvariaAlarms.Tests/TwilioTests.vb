@@ -56,7 +56,11 @@ Public Class TwilioTests
         Next
         m_srv.AddMessage("+15550001111", "+15550001111", "own", "outbound-api", "sent")
         Exec(db, "ALTER TABLE twilio_messages_recieved RENAME TO t_away")
+        Dim log As New IO.StringWriter()
+        Dim listener As New TextWriterTraceListener(log)
+        Trace.Listeners.Add(listener)
         lis.DownloadNow()
+        Trace.Listeners.Remove(listener)
         Exec(db, "ALTER TABLE t_away RENAME TO twilio_messages_recieved")
         lis.DownloadNow()
         lis.DownloadNow()
@@ -65,6 +69,7 @@ Public Class TwilioTests
         Dim dr = Rows(db, "SELECT * FROM twilio_messages_recieved WHERE Body = 'early'")
         Assert.Equal({"+15559990000", "+15550001111"}, {CStr(dr(0)("FromPhone")), CStr(dr(0)("ToPhone"))})
         Assert.Equal(56, Rows(db, "SELECT * FROM twilio_messages_recieved").Count)
+        Assert.Contains("twilio_messages_recieved", log.ToString())
     End Sub
 
     <Fact>

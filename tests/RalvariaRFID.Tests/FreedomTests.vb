@@ -60,4 +60,16 @@ Public Class FreedomTests
             Assert.True(mem.Skip(128).All(Function(b) b = &HFF))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PagesAreWrittenWhereTheirNumbersSay()
+        Using board As New FreedomBoard("")
+            Dim image = Enumerable.Repeat(CByte(&HFF), FreedomBoard.TotalBytes).ToArray()
+            image(200 * 128) = &H12 : image(200 * 128 + 127) = &H34
+            Dim saved As Byte() = Nothing
+            Dim obj As New cFreedomRFIDObject("127.0.0.1", board.Port, "", 34, image, Sub(id, ba, i) saved = ba, -1, New List(Of RFIDAntenna), False, 100, False)
+            Assert.True(obj.WriteManyPages(New List(Of Integer) From {200}, image, ""))
+            Assert.Equal(image.Skip(200 * 128).Take(128), board.Memory().Skip(200 * 128).Take(128))
+        End Using
+    End Sub
 End Class

@@ -78,6 +78,25 @@ Public Class TrendAndFilterTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Protrac reads of one tag as the pass hands them to the trend evaluation, half a second apart: sequence and side
+    ''' (E entry, X exit). The answer is the side reported, or "" for no movement.
+    ''' </summary>
+    <Theory>
+    <InlineData("252E,253E,254E,255X,0X,1X", RFID_FILTER_MODE.FIRST_SCAN, TREND_EVALUATION_METHOD.CENTER_OF_MASS, False, False, "X")>
+    <InlineData("10X,11X,12X,13E,14E,15E", RFID_FILTER_MODE.LAST_SCAN, TREND_EVALUATION_METHOD.CENTER_OF_MASS, False, False, "E")>
+    <InlineData("10E,10X,12E,12X", RFID_FILTER_MODE.FIRST_SCAN, TREND_EVALUATION_METHOD.CENTER_OF_MASS, False, True, "")>
+    <InlineData("10X,11X,12X", RFID_FILTER_MODE.FIRST_SCAN, TREND_EVALUATION_METHOD.HIGH_SEQUENCE, False, False, "X")>
+    <InlineData("10E,11E,12E", RFID_FILTER_MODE.FIRST_SCAN, TREND_EVALUATION_METHOD.HIGH_SEQUENCE, True, False, "")>
+    Public Sub ProtracTrendRules(sReads As String, filter As RFID_FILTER_MODE, method As TREND_EVALUATION_METHOD, bBothSides As Boolean, bThreshold As Boolean, sExpected As String)
+        Dim manager As New cRFIDManager(Nothing, 0, filter, Nothing, 2500, iTrendIntervalMs:=500, bTrendRequireScanFromBothSides:=bBothSides, iTrendEvaluationMethod:=method)
+        Dim dt = DateTime.Now
+        Dim lra = sReads.Split(","c).Select(Function(s, i) New RecentActivity With {.TagNo = "4242", .RSSI = 60, .TagSequence = CInt(s.TrimEnd("E"c, "X"c)), .TimeStamp = dt.AddMilliseconds(i * 500),
+                                                .lAntennaModes = New List(Of Integer) From {If(s.EndsWith("E"), RFID_ENTRY_MODE.MODE_ENTRY, RFID_ENTRY_MODE.MODE_EXIT)}}).ToList()
+        Dim ra = manager.EvaluateProtractTrendAndProcess(lra, "", bThreshold)
+        Assert.Equal(sExpected, If(ra Is Nothing, "", If(ra.lAntennaModes(0) = RFID_ENTRY_MODE.MODE_ENTRY, "E", "X")))
+    End Sub
+
     <Fact>
     Public Sub ProtracTagHeardWithoutSignalGivesNoMovementAndHoldsBackNoOther()
         Using devIn As New ProtracDevice("127.0.0.13"), devOut As New ProtracDevice("127.0.0.14"), run As New RFIDRun()
